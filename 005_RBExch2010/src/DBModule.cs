@@ -33,9 +33,9 @@ namespace RBExch2010
                 if (_ConnString == null)
                 {
                     RegistryKey rk = null;
-                    rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Quantum Tech, Inc.\Remote Backup\Settings", true);
+                    rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FennoVik, Inc.\Remote Backup\Settings", true);
                     if (rk == null)
-                        rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Wow6432Node\Quantum Tech, Inc.\Remote Backup\Settings", true);
+                        rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings", true);
                     _DBPath = AppendBS(Convert.ToString(rk.GetValue("ClientDB")));
                     _DBPath = _DBPath + "backup.mdb";
 
@@ -72,9 +72,9 @@ namespace RBExch2010
 
                 //Get the Backup Type from the registry.
                 RegistryKey rk = null;
-                rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Quantum Tech, Inc.\Remote Backup\Plugins\Exchange Server", true);
+                rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server", true);
                 if (rk == null)
-                    rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Wow6432Node\Quantum Tech, Inc.\Remote Backup\Plugins\Exchange Server", true);
+                    rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Wow6432Node\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server", true);
                 blnForceFull = Convert.ToBoolean(rk.GetValue("ForceFull", "False"));
                 intIncLimit = Convert.ToInt32(rk.GetValue("IncLimit", "10"));
 

@@ -617,7 +617,7 @@ namespace RemoteExchClient
             try
             {
                 Microsoft.Win32.RegistryKey RemKey, SoftKey;
-                RemKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+                RemKey = Microsoft.Win32.Registry.LocalMachine;
                 SoftKey = RemKey.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Plugins\\Exchange Server");
                 Object lan = SoftKey.GetValue("IncrementLimit", Def);
                 iIncrementLimit = Convert.ToInt32(lan);

@@ -1,8 +1,8 @@
 Imports System.Data.SqlClient
 Public Class DBModule
 
-    Private Const REG_CLIENT_SETTINGS As String = "Software\Northwind Labs\Remote Backup\Settings"
-    Private Const REG_CLIENT_SETTINGS_64 As String = "SOFTWARE\Wow6432Node\Northwind Labs\Remote Backup\Settings"
+    Private Const REG_CLIENT_SETTINGS As String = "Software\FennoVik, Inc.\Remote Backup\Settings"
+    Private Const REG_CLIENT_SETTINGS_64 As String = "SOFTWARE\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings"
 
     Public gConnectionString As String
     ''' <summary>

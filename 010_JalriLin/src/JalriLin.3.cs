@@ -47,7 +47,7 @@ namespace JalriLin
             bool patchExists = false;
             string dependentFolder = null;
             string path;
-            RegistryKey registryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey registryKey = Registry.LocalMachine;
             registryKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
             if(gCulture != null && gCulture != "English US")
             {

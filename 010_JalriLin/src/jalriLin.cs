@@ -118,7 +118,7 @@ namespace JalriLin
         {
             InitializeComponent();
 
-            RegistryKey hklmReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey hklmReg = Microsoft.Win32.Registry.LocalMachine;
             RegistryKey hklmRemoteBackup = hklmReg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
 
             try
@@ -231,7 +231,7 @@ namespace JalriLin
                 /*
                  * Read the Database Path from Registry.
                  */
-                RegistryKey hklmReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey hklmReg = Microsoft.Win32.Registry.LocalMachine;
                 RegistryKey hklmRemoteBackup = hklmReg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
                 try
                 {
@@ -606,7 +606,7 @@ namespace JalriLin
             string strLocalRegSetting = null;
             try
             {
-                RegistryKey hklmReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey hklmReg = Microsoft.Win32.Registry.LocalMachine;
 
                 RegistryKey hklmRemoteBackup = hklmReg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
                 try
@@ -642,7 +642,7 @@ namespace JalriLin
             string strLocalRegSetting = null;
             try
             {
-                RegistryKey hklmReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey hklmReg = Microsoft.Win32.Registry.LocalMachine;
 
                 RegistryKey hklmRemoteBackup = hklmReg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
                 try
@@ -694,7 +694,7 @@ namespace JalriLin
         {
             try
             {
-                RegistryKey hklmReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey hklmReg = Microsoft.Win32.Registry.LocalMachine;
                 RegistryKey hklmRemoteBackup = hklmReg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
                 string strLocalDBPath = hklmRemoteBackup.GetValue("ClientDB").ToString();
                 string file = RBrestoreUI.AppendBS(strLocalDBPath) + "cinfo.ini";
@@ -734,7 +734,7 @@ namespace JalriLin
 
             try
             {
-                RegistryKey hklmReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey hklmReg = Microsoft.Win32.Registry.LocalMachine;
 
                 RegistryKey hklmRemoteBackup = hklmReg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
                 string strLocalDBPath = hklmRemoteBackup.GetValue("ClientDB").ToString();
@@ -755,7 +755,7 @@ namespace JalriLin
         {
             try
             {
-                RegistryKey hklmReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey hklmReg = Microsoft.Win32.Registry.LocalMachine;
 
                 RegistryKey hklmRemoteBackup = hklmReg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
                 gCulture = hklmRemoteBackup.GetValue("Culture").ToString();
@@ -790,7 +790,7 @@ namespace JalriLin
             string strLocalRegSetting = null;
             try
             {
-                RegistryKey hklmReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey hklmReg = Microsoft.Win32.Registry.LocalMachine;
 
                 RegistryKey hklmRemoteBackup = hklmReg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
                 try

@@ -179,12 +179,12 @@ namespace rbregconsole
             {
                 //Get Source Path from registry.
                 RegistryKey rKey = null;
-                rKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Quantum Tech, Inc.\Remote Backup\Settings", true);
+                rKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FennoVik, Inc.\Remote Backup\Settings", true);
 
 
                 if (rKey == null)
                 {
-                    rKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Wow6432Node\Quantum Tech, Inc.\Remote Backup\Settings", true);
+                    rKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings", true);
                 }
 
                 if (rKey != null)

@@ -23,8 +23,8 @@ namespace RBRestoreControl
 			string DBpath = null;
 			if (Manager.DevLog.ToUpper() == "TRUE" || Manager.DevLog.ToUpper() == "SREST")
 				Manager.WriteLog("Loading CreateLongPaths256() start...", 3);
-			RegistryKey lmRegOp = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-			RegistryKey subKeyOpReg = lmRegOp.OpenSubKey("Software\\Sample Vendor\\Remote Backup\\Settings");
+			RegistryKey lmRegOp = Registry.LocalMachine;
+			RegistryKey subKeyOpReg = lmRegOp.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
 			try {
 				string strSPath = subKeyOpReg.GetValue("ClientDB").ToString();
 				bDevLog = Convert.ToBoolean(subKeyOpReg.GetValue("DevLog"));
@@ -417,8 +417,8 @@ namespace RBRestoreControl
 		{
 			string conStr = null;
 			string DBpath = null;
-			RegistryKey lmRegOp = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-			RegistryKey subKeyOpReg = lmRegOp.OpenSubKey("Software\\Sample Vendor\\Remote Backup\\Settings");
+			RegistryKey lmRegOp = Registry.LocalMachine;
+			RegistryKey subKeyOpReg = lmRegOp.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
 			try {
 				string strSPath = subKeyOpReg.GetValue("ClientDB").ToString();
 				DBpath = Path.Combine(strSPath, "backup.mdb");

@@ -628,11 +628,11 @@ namespace RBRestoreControl
 			{
 				rbManager.WriteLog("CALLING WriteRegistry() . . . - ", 0);
 
-				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\Quantum Tech, Inc.\\Remote Backup\\Settings", "DBType", "1");
-				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\Quantum Tech, Inc.\\Remote Backup\\Settings", "DBName", txtSQLDatabase.Text);
-				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\Quantum Tech, Inc.\\Remote Backup\\Settings", "DBServer", txtSQLServerName.Text);
-				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\Quantum Tech, Inc.\\Remote Backup\\Settings", "DBUser", txtSQLUsername.Text);
-				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\Quantum Tech, Inc.\\Remote Backup\\Settings", "DBPass", txtSQLPassword.Text);
+				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\FennoVik, Inc.\\Remote Backup\\Settings", "DBType", "1");
+				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\FennoVik, Inc.\\Remote Backup\\Settings", "DBName", txtSQLDatabase.Text);
+				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\FennoVik, Inc.\\Remote Backup\\Settings", "DBServer", txtSQLServerName.Text);
+				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\FennoVik, Inc.\\Remote Backup\\Settings", "DBUser", txtSQLUsername.Text);
+				WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\\FennoVik, Inc.\\Remote Backup\\Settings", "DBPass", txtSQLPassword.Text);
 					
 				rbManager.WriteLog("WriteRegistry() end . . . - ", 0);
 			}

@@ -852,8 +852,8 @@ namespace RBRestoreControl
                 objConnection.CursorLocation = CursorLocationEnum.adUseClient;
 
 
-                RegistryKey localKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-                RegistryKey objRegistry = localKey.OpenSubKey("Software\\Quantum Tech, Inc.\\Remote Backup\\Plugins\\SQL Server");
+                RegistryKey localKey = Registry.LocalMachine;
+                RegistryKey objRegistry = localKey.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Plugins\\SQL Server");
                 //MSC12-32: Bug 10,882
 
                 int intTimeout = 0;
@@ -990,7 +990,7 @@ namespace RBRestoreControl
                     }
                     else
                     {
-                        WriteLog("SQL Server Restore Failed. Database: " + sInstance + " Data File Location is null, Please create a Registry Key RedirectSQLLocation in Software\\Quantum Tech, Inc.\\Remote Backup\\Plugins\\SQL Server and set this key to a valid path.", (int)Log_Level.Log_Standard);
+                        WriteLog("SQL Server Restore Failed. Database: " + sInstance + " Data File Location is null, Please create a Registry Key RedirectSQLLocation in Software\\FennoVik, Inc.\\Remote Backup\\Plugins\\SQL Server and set this key to a valid path.", (int)Log_Level.Log_Standard);
                         return false;
                     }
                 }

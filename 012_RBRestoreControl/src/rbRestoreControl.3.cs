@@ -230,8 +230,8 @@ namespace RBRestoreControl
 				string sSwitchSQL;
 				try
 				{
-					Key = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, ""); 
-					SubKey = Key.OpenSubKey("Software\\Quantum Tech, Inc.\\Remote Backup\\Settings");
+					Key = Microsoft.Win32.Registry.LocalMachine; 
+					SubKey = Key.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
 
 					sSwitchSQL = SubKey.GetValue("SwitchSQL").ToString();
 					

@@ -643,7 +643,7 @@ namespace RBRestoreControl
 			string strConnString = null;
 			string strPath = null;
 
-			RegistryKey keyBase = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+			RegistryKey keyBase = Registry.LocalMachine;
 			RegistryKey key = keyBase.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
 
 			try

@@ -11,8 +11,8 @@ namespace dalriRo
 {
     public class BMRAction
     {
-        private const string REG_CLIENT_SETTINGS = @"Software\Quantum Tech, Inc.\Remote Backup\Settings";
-        private const string REG_CLIENT_SETTINGS_64 = @"Software\Wow6432Node\Quantum Tech, Inc.\Remote Backup\Settings";
+        private const string REG_CLIENT_SETTINGS = @"Software\FennoVik, Inc.\Remote Backup\Settings";
+        private const string REG_CLIENT_SETTINGS_64 = @"Software\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings";
 
         string strSessionLog = string.Empty;
         string strLogPath = string.Empty;
@@ -24,7 +24,7 @@ namespace dalriRo
         /// </summary>
         public BMRAction()
         {
-            RegistryKey clientRegistryMachine = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey clientRegistryMachine = Registry.LocalMachine;
             RegistryKey clientRegistryKey64 = clientRegistryMachine.OpenSubKey(BMRAction.REG_CLIENT_SETTINGS_64, true);
             if (clientRegistryKey64 != null)
             {
@@ -59,7 +59,7 @@ namespace dalriRo
             string fileName = string.Empty;
             string cParams = string.Empty;
             string overridePCheck = string.Empty;
-            RegistryKey clientRegistryMachine = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey clientRegistryMachine = Registry.LocalMachine;
             RegistryKey clientRegistryKey64 = clientRegistryMachine.OpenSubKey(BMRAction.REG_CLIENT_SETTINGS_64, true);
             if (clientRegistryKey64 != null)
             {
@@ -114,7 +114,7 @@ namespace dalriRo
                 if (BMRAction.CreateLogFile("BMR Backup Action - Exe Parameters : " + cParams.ToString()) == true) { }
             }
 
-            RegistryKey clientRegistry = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey clientRegistry = Registry.LocalMachine;
             RegistryKey clientRegistryBMR = clientRegistryMachine.OpenSubKey(BMRAction.REG_CLIENT_SETTINGS_64, true);
             if (clientRegistryBMR != null)
             {
@@ -148,7 +148,7 @@ namespace dalriRo
             if (BMRAction.CreateLogFile("BMR Restore Action - Restore Process") == true) { }
             cParams = string.Empty;
             // Read the Registry for PCheck Value
-            RegistryKey clientRegistryMachine = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey clientRegistryMachine = Registry.LocalMachine;
             RegistryKey clientRegistryKey64 = clientRegistryMachine.OpenSubKey(BMRAction.REG_CLIENT_SETTINGS_64, true);
             if (clientRegistryKey64 != null)
             {
@@ -269,7 +269,7 @@ namespace dalriRo
             string strLogPath = string.Empty;
             try
             {
-                RegistryKey clientRegistryMachine = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey clientRegistryMachine = Registry.LocalMachine;
                 RegistryKey clientRegistryKey64 = clientRegistryMachine.OpenSubKey(REG_CLIENT_SETTINGS_64, true);
                 if (clientRegistryKey64 != null)
                 {
@@ -323,7 +323,7 @@ namespace dalriRo
             if (BMRAction.CreateLogFile("BMR Action - cParams = " + cParams.ToString()) == true) { }
 
             string strIsVista = string.Empty;
-            RegistryKey clientRegistryMachine = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey clientRegistryMachine = Registry.LocalMachine;
             RegistryKey clientRegistryKey64 = clientRegistryMachine.OpenSubKey(REG_CLIENT_SETTINGS_64, true);
             if (clientRegistryKey64 != null)
             {
@@ -496,7 +496,7 @@ namespace dalriRo
             restore.StartInfo.WindowStyle = ProcessWindowStyle.Hidden;
 
             string strIsVista = string.Empty;
-            RegistryKey clientRegistryMachine = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey clientRegistryMachine = Registry.LocalMachine;
             RegistryKey clientRegistryKey64 = clientRegistryMachine.OpenSubKey(REG_CLIENT_SETTINGS_64, true);
             if (clientRegistryKey64 != null)
             {

@@ -33,7 +33,7 @@ namespace Restore.UIControls
                 string sRedirFolder = "";
                 try
                 {
-                    RegistryKey key = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                    RegistryKey key = Registry.LocalMachine;
                     RegistryKey regkey = key.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
                     sRedirFolder = regkey.GetValue("ApplicationFolder").ToString();
 
@@ -73,7 +73,7 @@ namespace Restore.UIControls
                             strRedirect = fldrRestore.SelectedPath;
                             Manager.strVMBackupPath = strRedirect;
                             Manager.sDPathNew=strRedirect;
-                            RegistryKey key = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                            RegistryKey key = Registry.LocalMachine;
                             RegistryKey regkey = key.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
                             try
                             {
@@ -333,7 +333,7 @@ namespace Restore.UIControls
                                     strRedirect = fldrRestore.SelectedPath;
                                     Manager.strVMBackupPath = strRedirect;
                                     Manager.sDPathNew = strRedirect;
-                                    RegistryKey key = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                                    RegistryKey key = Registry.LocalMachine;
                                     RegistryKey regkey = key.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
                                     try
                                     {

@@ -628,7 +628,7 @@ namespace Restore.UIControls
                         strRedirect = fldrRestore.SelectedPath;
                         Manager.strVMBackupPath = strRedirect;
                         Manager.RestoreLocation = fldrRestore.SelectedPath;
-                        rkHKLMAccess = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Settings", true);
+                        rkHKLMAccess = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings", true);
 
                         try
                         {
@@ -643,7 +643,7 @@ namespace Restore.UIControls
                 else
                 {
                     strRedirect = "";
-                    rkHKLMAccess = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Settings", true);
+                    rkHKLMAccess = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings", true);
 
                     try
                     {

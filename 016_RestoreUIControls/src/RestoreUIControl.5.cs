@@ -284,8 +284,8 @@ namespace Restore.UIControls
 
 		try
 		{
-			RegistryKey OurKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine,"");
-			RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Settings");
+			RegistryKey OurKey = Microsoft.Win32.Registry.LocalMachine;
+			RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
 			try
 			{
 
@@ -320,8 +320,8 @@ namespace Restore.UIControls
 
 		try
 		{
-			RegistryKey OurKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine,"");
-			RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Settings");
+			RegistryKey OurKey = Microsoft.Win32.Registry.LocalMachine;
+			RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
 			try
 			{	
 				strKeyVal = OurKey2.GetValue(strKey).ToString();
@@ -358,8 +358,8 @@ namespace Restore.UIControls
 	{
 		try
 		{
-			RegistryKey OurKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine,"");
-			RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Plugins\Exchange Server");
+			RegistryKey OurKey = Microsoft.Win32.Registry.LocalMachine;
+			RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server");
 
 
 			string strValue = OurKey2.GetValue("exch2010").ToString();
@@ -383,8 +383,8 @@ namespace Restore.UIControls
     {
         try
         {
-            RegistryKey OurKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-            RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Plugins\Exchange Server");
+            RegistryKey OurKey = Microsoft.Win32.Registry.LocalMachine;
+            RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server");
 
 
             string strValue = OurKey2.GetValue("exch2013").ToString();
@@ -425,8 +425,8 @@ namespace Restore.UIControls
 				try
 				{
 					
-					RegistryKey OurKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine,"");
-					RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Plugins\Exchange Server");
+					RegistryKey OurKey = Microsoft.Win32.Registry.LocalMachine;
+					RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server");
 
 					string is64Bit = OurKey2.GetValue("64Bit").ToString();
 					if (is64Bit.ToLower() == "true")
@@ -519,8 +519,8 @@ namespace Restore.UIControls
 			if (cRestoreList.ExchRestoreCount()> 0)
 			{
 				//fill in the registry stuff for exch2010
-				RegistryKey OurKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine,"");
-				RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Plugins\Exchange Server");
+				RegistryKey OurKey = Microsoft.Win32.Registry.LocalMachine;
+				RegistryKey OurKey2 = OurKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server");
 			
 				try
 				{

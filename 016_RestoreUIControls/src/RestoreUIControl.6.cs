@@ -38,8 +38,8 @@ namespace Restore.UIControls
             delList.Add(" ");
             if (cRestoreList.ExchRestoreCount() > 0)
             {
-                RegistryKey remoteHive = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-                RegistryKey subKey = remoteHive.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Plugins\Exchange Server");
+                RegistryKey remoteHive = Registry.LocalMachine;
+                RegistryKey subKey = remoteHive.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server");
                 try
                 {
                     Domain = subKey.GetValue("Domain").ToString();
@@ -398,8 +398,8 @@ namespace Restore.UIControls
             delList.Add(" ");
             if (cRestoreList.ExchRestoreCount() > 0)
             {
-                RegistryKey remoteHive = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-                RegistryKey subKey = remoteHive.OpenSubKey(@"Software\Quantum Tech, Inc.\Remote Backup\Plugins\Exchange Server");
+                RegistryKey remoteHive = Registry.LocalMachine;
+                RegistryKey subKey = remoteHive.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server");
                 try
                 {
                     Domain = subKey.GetValue("Domain").ToString();

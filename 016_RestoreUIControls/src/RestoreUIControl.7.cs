@@ -36,7 +36,7 @@ namespace Restore.UIControls
 			aExchangeTemp.Add(" ");
 			if (cRestoreList.ExchRestoreCount() > 0L)
 			{
-				var basekey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				var basekey = Registry.LocalMachine;
 				RegistryKey subKey = basekey.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Plugins\\Exchange Server");
 				try
 				{
@@ -457,7 +457,7 @@ namespace Restore.UIControls
 
 			try
 			{
-				var basekey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				var basekey = Registry.LocalMachine;
 				RegistryKey subKey = basekey.OpenSubKey("SOFTWARE\\Microsoft\\Windows NT\\CurrentVersion");
 				try
 				{
@@ -487,7 +487,7 @@ namespace Restore.UIControls
 
 			try
 			{
-				var basekey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				var basekey = Registry.LocalMachine;
 				RegistryKey subKey = basekey.OpenSubKey("SOFTWARE\\Microsoft\\Windows NT\\CurrentVersion");
 				try
 				{
@@ -674,7 +674,7 @@ namespace Restore.UIControls
         {
             try
             {
-                var basekey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                var basekey = Registry.LocalMachine;
                 RegistryKey subKey = basekey.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
                 var sPath = subKey.GetValue("ClientDB").ToString();
                 string langfile = AppendBS(sPath) + "cinfo.ini";
@@ -710,7 +710,7 @@ namespace Restore.UIControls
 
             try
             {
-                var basekey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                var basekey = Registry.LocalMachine;
                 RegistryKey subKey = basekey.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
                 var sPath = subKey.GetValue("ClientDB").ToString();
                 string langfile = AppendBS(AppendBS(sPath) + @"Culture\" + lang) + lang + ".ini";
@@ -773,7 +773,7 @@ namespace Restore.UIControls
             string DBName = null;
 			string ConnString = null;
 
-			var basekey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+			var basekey = Registry.LocalMachine;
 			RegistryKey subKey = basekey.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
 			string sPath;
             try

@@ -214,18 +214,18 @@ namespace Restore.UIControls
 
             if (IntPtr.Size == 8)
             {
-                regWOW64 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\Example Vendor LLC\Remote Backup\Settings", false);
+                regWOW64 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings", false);
                 Manager.sDEVLOG = regWOW64.GetValue("DLog", "False").ToString();
             }
             else
             {
 
-                reg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Example Vendor LLC\Remote Backup\Settings", false);
+                reg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings", false);
                 Manager.sDEVLOG = reg.GetValue("DLog", "False").ToString();
             }
 
-            Microsoft.Win32.RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-            Microsoft.Win32.RegistryKey regKey1 = regKey.OpenSubKey(@"Software\Example Vendor LLC\Remote Backup\Settings");
+            Microsoft.Win32.RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+            Microsoft.Win32.RegistryKey regKey1 = regKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
             string strLogFolder = AppDomain.CurrentDomain.BaseDirectory;
             int iLogLevel = 0;
             intDownloadRetryCount = 10;
@@ -394,21 +394,21 @@ namespace Restore.UIControls
 
             if (IntPtr.Size == 8)
             {
-                regWOW64 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\Example Vendor LLC\Remote Backup\Settings", false);
+                regWOW64 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings", false);
                 Manager.sDEVLOG = regWOW64.GetValue("DLog", "False").ToString();
             }
             else
             {
                 
-                reg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Example Vendor LLC\Remote Backup\Settings", false);
+                reg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings", false);
                 Manager.sDEVLOG = reg.GetValue("DLog", "False").ToString();
             }
 
             
            
 
-            Microsoft.Win32.RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-            Microsoft.Win32.RegistryKey regKey1 = regKey.OpenSubKey(@"Software\Example Vendor LLC\Remote Backup\Settings");
+            Microsoft.Win32.RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+            Microsoft.Win32.RegistryKey regKey1 = regKey.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings");
             string strLogFolder = AppDomain.CurrentDomain.BaseDirectory;
             int iLogLevel = 0;
             intDownloadRetryCount = 5;

@@ -47,7 +47,7 @@ namespace VssLibrary
             {
                 try
                 {
-                    RegistryKey reg = RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+                    RegistryKey reg = Microsoft.Win32.Registry.LocalMachine;
                     RegistryKey regKey;
                     object objstore = null;
                     regKey = reg.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Plugins\Exchange Server");
