@@ -14,6 +14,20 @@ namespace dalriRo
         private const string REG_CLIENT_SETTINGS = @"Software\FennoVik, Inc.\Remote Backup\Settings";
         private const string REG_CLIENT_SETTINGS_64 = @"Software\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings";
 
+        // The settings key the rest of the class uses: the Wow6432Node one where it is there (a 32-bit
+        // process on 64-bit Windows lands there anyway), else the plain one; the bitness of this process
+        // alone picks a key that does not exist where the registry is not redirected.
+        private static bool Uses64BitKey
+        {
+            get { using (RegistryKey key = Registry.LocalMachine.OpenSubKey(REG_CLIENT_SETTINGS_64)) return key != null; }
+        }
+
+        // A POSIX exit status keeps only the low byte of the tool's code: its negative codes come back as 251..255.
+        private static int ToolExitCode(Process tool)
+        {
+            return Environment.OSVersion.Platform == PlatformID.Unix ? (sbyte)tool.ExitCode : tool.ExitCode;
+        }
+
         string strSessionLog = string.Empty;
         string strLogPath = string.Empty;
         string gDevLog = string.Empty;
@@ -184,7 +198,7 @@ namespace dalriRo
                 WriteLog("BMR Restore Action - Exe Parameters : " + cParams.ToString());
             }
 
-            if (IntPtr.Size == 8)
+            if (Uses64BitKey)
             {
                 RegistryKey clientRegistry = Registry.LocalMachine.CreateSubKey(REG_CLIENT_SETTINGS_64);
                 clientRegistry.SetValue("BMRStatusR", "Started");
@@ -209,7 +223,7 @@ namespace dalriRo
         public void WriteLog(string strMessage)
         {
             RegistryKey registryReadKey;
-            if (IntPtr.Size == 8)
+            if (Uses64BitKey)
             {
                 registryReadKey = Registry.LocalMachine.OpenSubKey(REG_CLIENT_SETTINGS_64, false);
                 strLogPath = registryReadKey.GetValue("LogFolder", "").ToString();
@@ -365,7 +379,7 @@ namespace dalriRo
                 if (BMRAction.CreateLogFile("BMR Backup Action - After process start...") == true) { }
                 backup.WaitForExit();
                 if (BMRAction.CreateLogFile("BMR Backup Action - After Wait for Exit...") == true) { }
-                int ExitCode = backup.ExitCode;
+                int ExitCode = ToolExitCode(backup);
                 if (BMRAction.CreateLogFile("BMR Backup Action - Exit Code = " + ExitCode.ToString()) == true) { }
                 if (ExitCode == 0)
                 {
@@ -517,7 +531,7 @@ namespace dalriRo
             if (BMRAction.CreateLogFile("BMR Restore Action - Process Restore Started") == true) { }
             restore.Start();
 
-            if (IntPtr.Size == 8)
+            if (Uses64BitKey)
             {
                 RegistryKey clientRegistry = Registry.LocalMachine.CreateSubKey(REG_CLIENT_SETTINGS_64);
                 clientRegistry.SetValue("BMRStatusR", "Running");
@@ -531,7 +545,7 @@ namespace dalriRo
             }
 
             restore.WaitForExit();
-            int ExitCode = restore.ExitCode;
+            int ExitCode = ToolExitCode(restore);
             if (ExitCode == 0)
             {
                 bmrStatus = "BMR Action - Status : VHDB_RUN_OK";
@@ -563,7 +577,7 @@ namespace dalriRo
                 if (BMRAction.CreateLogFile("BMR Restore Action - Status : VHDB_WRONG_COMMAND_LINE") == true) { }
             }
 
-            if (IntPtr.Size == 8)
+            if (Uses64BitKey)
             {
                 RegistryKey clientRegistry = Registry.LocalMachine.CreateSubKey(REG_CLIENT_SETTINGS_64);
                 clientRegistry.SetValue("BMRExitCodeR", ExitCode.ToString());
@@ -591,7 +605,7 @@ namespace dalriRo
             }
             if (BMRAction.CreateLogFile("BMR Action - Process End..") == true) { }
 
-            if (IntPtr.Size == 8)
+            if (Uses64BitKey)
             {
                 if (ExitCode != 0)
                 {
