@@ -20,7 +20,7 @@ namespace System.Management.HyperV
         public string OtherEnabledState { get { return (string)ManagementServiceInstance.Properties["OtherEnabledState"].Value; } }
         public EnabledStateOption RequestedState { get { return (EnabledStateOption)ManagementServiceInstance.Properties["RequestedState"].Value; } }
         public EnabledDefaultOption EnabledDefault { get { return (EnabledDefaultOption)ManagementServiceInstance.Properties["EnabledDefault"].Value; } }
-        public DateTime? TimeOfLastStateChange { get { return (DateTime?)ManagementServiceInstance.Properties["TimeOfLastStateChange"].Value; } }
+        public DateTime? TimeOfLastStateChange { get { var dmtf = (string)ManagementServiceInstance.Properties["TimeOfLastStateChange"].Value; return dmtf == null ? (DateTime?)null : ManagementDateTimeConverter.ToDateTime(dmtf); } }
         public string SystemCreationClassName { get { return ManagementServiceInstance.Properties["SystemCreationClassName"].Value.ToString(); } }
         public string SystemName { get { return ManagementServiceInstance.Properties["SystemName"].Value.ToString(); } }
         public string CreationClassName { get { return ManagementServiceInstance.Properties["CreationClassName"].Value.ToString(); } }

@@ -29,6 +29,8 @@ namespace System.Management.HyperV
         public ImportSettingData(PropertyData propertyData)
         {
             this.propertyData = propertyData;
+            foreach (var property in typeof(ImportSettingData).GetProperties())
+                property.SetValue(this, ((ManagementBaseObject)propertyData.Value)[property.Name]);
         }
     }
 }

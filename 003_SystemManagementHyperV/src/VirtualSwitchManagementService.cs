@@ -20,10 +20,10 @@ namespace System.Management.HyperV
                 methodParms["FriendlyName"] = switchDisplayName;
                 methodParms["Name"] = switchName;
                 methodParms["NumLearnableAddresses"] = maxLearnableAddresses;
-                methodParms["ScopeofResidence"] = null;
+                methodParms["ScopeofResidence"] = scopeOfResidence;
 
                 var ret = InvokeMethod(methodName, methodParms, waitForCompleted: true);
-                return new Model.VirtualSwitch((System.Management.ManagementObject)ret.OutParameters["CreatedVirtualSwitch"].Value);
+                return new Model.VirtualSwitch(new System.Management.ManagementObject(ret.OutParameters["CreatedVirtualSwitch"].Value.ToString()));
             }
         }
 

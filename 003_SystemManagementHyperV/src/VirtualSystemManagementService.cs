@@ -28,7 +28,7 @@ namespace System.Management.HyperV
 
                 inputParameters["SourceSystem"] = targetVM.Path.Path;
 
-                var snapshotSystemData = this.InvokeMethod(method, inputParameters).Job
+                var snapshotSystemData = this.InvokeMethod(method, inputParameters, waitForCompleted: true).Job
                     .RawJob
                     .GetRelated("Msvm_VirtualSystemsettingData")
                     .OfType<ManagementObject>()
@@ -165,7 +165,7 @@ namespace System.Management.HyperV
             using (var mpath = this.ManagementServiceInstance.GetMethodParameters(methodName))
             {
                 mpath["ImportDirectory"] = importDirectory;
-                return new ImportSettingData(this.InvokeMethod(methodName, mpath).Job.RawJob.Properties["ImportSettingData"]);
+                return new ImportSettingData(this.InvokeMethod(methodName, mpath, waitForCompleted: true).OutParameters["ImportSettingData"]);
             }
         }
 
