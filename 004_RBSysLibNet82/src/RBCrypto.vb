@@ -1,4 +1,4 @@
-Module RBCrypto
+Public Module RBCrypto
     ''' <summary>
     ''' No member is 0, so an unset value matches no method.
     ''' </summary>
