@@ -121,7 +121,7 @@ namespace VssLibrary
                         }
                         else
                         {
-                            throw (new Exception("Integrity check could not start. Error: Cannot determine EseUtil path location. Solution: Please create a registry key(EseutilPath) in the registry: Software\\FennoVik, Inc.\\Remote Backup\\Plugins\\Exchange Server branch with the path of the EseUtil path"));
+                            throw (new Exception("Integrity check could not start. Error: Cannot determine EseUtil path location. Solution: Please create a registry key(EseutilPath) in the registry: Software\\FennoVik, Inc.\\Remote Backup\\Plugins\\Exchange Server(VSS) branch with the path of the EseUtil path"));
                         }
                     }
                 }
@@ -247,7 +247,8 @@ namespace VssLibrary
                             intStart = Int32.Parse(item.LogStartSN.Replace("0x", ""), System.Globalization.NumberStyles.HexNumber);
                             intEnd = Int32.Parse(item.LogEndSN.Replace("0x", ""), System.Globalization.NumberStyles.HexNumber);
                             bResult = CheckLogExistence(intStart, intEnd, item.LogPrefix, strBackupPath);
-                            
+                            if (!bResult)
+                                break;
                         }
                     }
                     else
@@ -492,6 +493,8 @@ namespace VssLibrary
                 {
                     bHasErrors = true;
                     sErrorMessages = "\r\nIntegrity Check failed for log file " + item + " Error:" + exp.Message;
+                    bResult = false;
+                    break;
                 }
             }
             return bResult;
@@ -528,12 +531,15 @@ namespace VssLibrary
                     {
                         bHasErrors = true;
                         sErrorMessages = "\r\nIntegrity Check failed for database " + item;
+                        break;
                     }
                 }
                 catch (Exception exp)
                 {
                     bHasErrors = true;
                     sErrorMessages = "\r\nIntegrity Check failed for database " + item + " Error:" + exp.Message;
+                    bResult = false;
+                    break;
                 }
             }
             return bResult;
