@@ -320,7 +320,7 @@ namespace _4BitConsole
                RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Microsoft\\Windows NT\\CurrentVersion\\AppCompatFlags\\Layers", true );
                if(regKey == null)
                {
-                   RegistryKey appcompatKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Microsoft\\Windows NT\\CurrentVersion\\AppCompatFlags", true);
+                   RegistryKey appcompatKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\\Microsoft\\Windows NT\\CurrentVersion\\AppCompatFlags");
 
                    regKey = appcompatKey.CreateSubKey("Layers");
                }
@@ -354,10 +354,11 @@ namespace _4BitConsole
             {
                 RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Microsoft\\Windows NT\\CurrentVersion\\AppCompatFlags\\Layers", true);
 
-                regKey.DeleteValue(sBasepath + "rbclient.exe");
-                regKey.DeleteValue(sBasepath + "rbackup.exe");
-                regKey.DeleteValue(sBasepath + "daldelio.exe");
-                regKey.DeleteValue(sBasepath + "rbSchedule.exe");
+                regKey.DeleteValue(sBasepath + "rbclient.exe", false);
+                regKey.DeleteValue(sBasepath + "rbackup.exe", false);
+                regKey.DeleteValue(sBasepath + "daldelio.exe", false);
+                regKey.DeleteValue(sBasepath + "RemoteBackup.exe", false);
+                regKey.DeleteValue(sBasepath + "rbSchedule.exe", false);
 
                 bRetVal = true;
             }
