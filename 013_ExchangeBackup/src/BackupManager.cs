@@ -5,7 +5,7 @@ using System.Web;
 using CDO;
 using Exchange2000.MAPI;
 using ADODB;
-using ICSharpCode.SharpZipLib.Checksums;
+using ICSharpCode.SharpZipLib.Checksum;
 using ICSharpCode.SharpZipLib.Tar;
 using ICSharpCode.SharpZipLib.Zip;
 using Xceed.FileSystem;

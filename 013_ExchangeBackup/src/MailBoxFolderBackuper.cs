@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using Stream = System.IO.Stream;
 using ADODB;
 using CDO;
 using System.Runtime.InteropServices;

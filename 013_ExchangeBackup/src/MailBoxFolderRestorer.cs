@@ -109,7 +109,7 @@ namespace ExchangeBackup
 						CDO.IDataSource objDataSource = null;
 						string mailBoxItem = _folderPath + "/" + fileName;
 						
-						if((int) RestoreMode.Overwrite == mode)
+						if(RestoreMode.Overwrite == mode)
 						{//Skip the item if it already exists
 							CDO.IItem objItem = null; // CDO Item
 							try

@@ -12,7 +12,7 @@ namespace ExchangeBackup
 	public class MailBoxRestorer : IRestorer
 	{
 		private Session _session;
-		private Metadata.Metadata _metadata;
+		private Metadata _metadata;
 		private string _BackupPath;
 
 		public event RestorerItemFailedEventHandler RestoreItemFailed; 
@@ -25,7 +25,7 @@ namespace ExchangeBackup
 		{
 		}
 
-		public void Init(string backupPath, Metadata.Metadata metadata, Session session)
+		public void Init(string backupPath, Metadata metadata, Session session)
 		{
 			_session = session;
 			_metadata = metadata;
@@ -151,7 +151,7 @@ namespace ExchangeBackup
 			}
 		}
 
-		public Metadata.Metadata Metadata
+		public Metadata Metadata
 		{
 			get
 			{

@@ -1,12 +1,13 @@
 using System;
 using System.Collections;
 using System.IO;
+using Stream = System.IO.Stream;
 using System.DirectoryServices;
 using System.Runtime.InteropServices;
 using Microsoft.Win32;
 using CDO;
 using ADODB;
-using Metadata;
+using static ExchangeBackup.Metadata;
 
 namespace ExchangeBackup
 {

@@ -95,7 +95,7 @@ namespace ExchangeBackup
 						CDO.IDataSource objDataSource = null;
 						string urlPublicItem = strUrl +"/"+ fileName;
 					
-						if((int) RestoreMode.Overwrite == mode)
+						if(RestoreMode.Overwrite == mode)
 						{//Skip the item if it already exists
 							CDO.IItem objItem = null;
 							try
