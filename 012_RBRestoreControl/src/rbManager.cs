@@ -11,12 +11,8 @@ namespace RBRestoreControl
     using System.Security.Principal;
     using System.Windows.Forms;
     using ADODB;
-    using Microsoft.Experimental.IO;
     using Microsoft.Win32;
     using Restore.UIControls;
-    using RBRestore.RemoteWin;
-    using Department.Global;
-    using RBRestore.UIControls;
     using RBSysLibNet82;
     using SQLBackupAgent;
     using Xceed.FileSystem;
@@ -32,7 +28,6 @@ namespace RBRestoreControl
         private const string RBS_DB_ONHOST = "backup!mdb";
         private string _sDestpath = null;
         string sUnZipFile = null;
-        frmServer frmMyServer = new frmServer();
         public static string strOverrideRoot = "";
 
         private static bool bProcessCancelled = false;
@@ -358,6 +353,18 @@ namespace RBRestoreControl
         {
             get { return (sDevLog); }
             set { sDevLog = value; }
+        }
+
+        // A message without a level is a development-log message: written at the standard level when
+        // the development log (DevLog) is on, else only at the trace level.
+        public static void WriteLog(string strMessage)
+        {
+            WriteLog(strMessage, DevLogOn ? (int)Log_Level.Log_Standard : (int)Log_Level.Log_Trace);
+        }
+
+        protected static bool DevLogOn
+        {
+            get { return sDevLog != null && sDevLog.ToUpper() == "TRUE"; }
         }
 
         public static void WriteLog(string strMessage, int iLevel)

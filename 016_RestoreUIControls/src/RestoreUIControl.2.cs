@@ -3,15 +3,9 @@ using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
 using System.Windows.Forms;
-using RBUser;
-using RBSec;
-using RBDialog;
-using RBCommon;
-using RBBackup;
 using GlacialComponents.Controls;
 using System.Runtime.InteropServices;
 using System.IO;
-using RBSqlBackup;
 using Microsoft.Win32;
 
 using dalriRo;

@@ -3,7 +3,6 @@ using System.Collections;
 using System.Windows.Forms;
 using Microsoft.VisualBasic;
 using System.Threading;
-using rbs;
 using GlacialComponents.Controls;
 namespace Restore.UIControls
 {
@@ -51,7 +50,7 @@ public partial class RestoreUIControl : UserControl
                             cRestItem = cRestoreList.getNextFile();
                             if (cRestItem != null)
                             {
-                                fArgs = new rbs.FileEventArgs(cRestItem);
+                                fArgs = new FileEventArgs(cRestItem);
                                 OnFileInfoRequested(fArgs);
                             }
                             if (bLoadCustom)
@@ -240,7 +239,7 @@ public partial class RestoreUIControl : UserControl
                             cRestItem = cRestoreList.getNextFile();
                             if (cRestItem != null)
                             {
-                                fArgs = new rbs.FileEventArgs(cRestItem);
+                                fArgs = new FileEventArgs(cRestItem);
                                 OnFileInfoRequested(fArgs);
                             }
                             if (!cRestoreList.FTPConnected())
@@ -383,7 +382,7 @@ public partial class RestoreUIControl : UserControl
                                 cRestItem = cRestoreList.getNextFile();
                                 if (cRestItem != null)
                                 {
-                                    fArgs = new rbs.FileEventArgs(cRestItem);
+                                    fArgs = new FileEventArgs(cRestItem);
                                     OnFileInfoRequested(fArgs);
                                 }
                                 if (!cRestoreList.FTPConnected())
@@ -498,7 +497,7 @@ public partial class RestoreUIControl : UserControl
                                 cRestItem = cRestoreList.getNextFile();
                                 if (cRestItem != null)
                                 {
-                                    fArgs = new rbs.FileEventArgs(cRestItem);
+                                    fArgs = new FileEventArgs(cRestItem);
                                     OnFileInfoRequested(fArgs);
                                 }
                                 
@@ -686,7 +685,7 @@ public partial class RestoreUIControl : UserControl
          }
     }
     
-    private void UpdateProgressItem(rbs.cRestore cRest)
+    private void UpdateProgressItem(cRestore cRest)
     {
         if (!bSilentInterface)
         {

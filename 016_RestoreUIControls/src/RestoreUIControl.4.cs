@@ -6,9 +6,7 @@ using System.Threading;
 using System.Windows.Forms;
 using Microsoft.Win32;
 
-using Tools;
 using GlacialComponents.Controls;
-using Manager1;
 
 namespace Restore.UIControls
 {
@@ -271,7 +269,6 @@ namespace Restore.UIControls
 
 			bool bCS = false;
 			string sCSPath = "";
-			bLocalTransfer = GetLocalBackupPath(ref  sLocalTransferPath, "LocalTransfer");
 			bCS = GetLocalBackupPath(ref  sCSPath, "CS");
                    
 			cRestoreList.LocalBackup = bLocalTransfer;
@@ -474,6 +471,7 @@ namespace Restore.UIControls
 			btnList.Enabled = false;
 			btnSearch.Enabled = false;
 			btnRestore.Enabled = false;
+			fLoading.SearchBegun();
 		}
 		/// <summary>
 		/// Start the restore process
@@ -582,7 +580,14 @@ namespace Restore.UIControls
 		}
 		private void StartSearch()
 		{
-			onSearchStarted(cSelect);
+			try
+			{
+				onSearchStarted(cSelect);
+			}
+			finally
+			{
+				SearchFinishedDelegate();
+			}
 		}
 
 		private void StartRestore()

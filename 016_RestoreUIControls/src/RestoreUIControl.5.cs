@@ -5,21 +5,11 @@ using System.Drawing;
 using System.Threading;
 using System.Windows.Forms;
 using System.Collections;
-using RBEncryption;
 using Microsoft.Win32;
 using VssLibrary;
 
-using Features;
 using RBSysLibNet82;
 
-using RBSLogger;
-using Sharepoint;
-using RBDataLibrary;
-using RBSettingsLibrary;
-using RbSLogger;
-using SettingsDLL;
-using RBBMR;
-using diCrSysAPINet10;
 
 namespace Restore.UIControls 
 {

@@ -2,15 +2,11 @@ using System;
 using System.Windows.Forms;
 using System.Data;
 using System.Collections;
-using PowerTCP.FTP;
 using System.IO;
 using System.Threading;
-using DART.PowerTCP.Ftp;
-using Restore.RestoreHost;
 using Microsoft.Win32;
 using System.Management;
 using System.ServiceProcess;
-using SQLBackupAgentLib;
 using System.Security.Principal;
 using Exchange = ExchangeBackup;
 namespace Restore.UIControls

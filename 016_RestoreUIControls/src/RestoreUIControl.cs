@@ -15,7 +15,6 @@ using GlacialComponents.Controls;
 
 using RBExch2010;
 using RBSysLibNet82;
-using RBS_ExchangeBackup;
 
 using System.Data.SqlClient;
 using System.Data.OleDb;
@@ -212,7 +211,7 @@ namespace Restore.UIControls
             Microsoft.Win32.RegistryKey reg = null;
             
 
-            if (IntPtr.Size == 8)
+            if (Uses64BitKey)
             {
                 regWOW64 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings", false);
                 Manager.sDEVLOG = regWOW64.GetValue("DLog", "False").ToString();
@@ -392,7 +391,7 @@ namespace Restore.UIControls
             Microsoft.Win32.RegistryKey reg = null;
             
 
-            if (IntPtr.Size == 8)
+            if (Uses64BitKey)
             {
                 regWOW64 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings", false);
                 Manager.sDEVLOG = regWOW64.GetValue("DLog", "False").ToString();

@@ -9,4 +9,10 @@ namespace Restore.UIControls
     public delegate void RestoreEventHandler(object sender, System.EventArgs e);
     public delegate void SearchEventHandler(object sender, SelectInfoEventArgs e);
 
+    public delegate void UpdateStatus(string strStatus);
+    public delegate void IdleDelegate();
+    public delegate void AddItemDelegate(string strRootNode, string strNode, cRestore cRest);
+    public delegate void UpdateFileInfo(cRestore cRest);
+    public delegate void FileFinishRestore(long lngFileID);
+
 }

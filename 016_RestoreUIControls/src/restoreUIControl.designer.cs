@@ -45,6 +45,7 @@ namespace Restore.UIControls
             this.lblDBytesSelected2 = new Label();
             this.lblBytesSelected2 = new Label();
             this.btnRestore = new Button();
+            this.btnCancel = new Button();
             this.lblDFilesSelected = new Label();
             this.lblFilesSelected = new Label();
             this.btnList = new Button();
@@ -489,6 +490,7 @@ namespace Restore.UIControls
             this.tableLayoutRightBottom.Controls.Add(this.btnList, 2, 0);
             this.tableLayoutRightBottom.Controls.Add(this.lblDBytesSelected, 0, 1);
             this.tableLayoutRightBottom.Controls.Add(this.lblBytesSelected, 1, 1);
+            this.tableLayoutRightBottom.Controls.Add(this.btnCancel, 2, 1);
             this.tableLayoutRightBottom.Dock = System.Windows.Forms.DockStyle.Fill;
             this.tableLayoutRightBottom.Location = new System.Drawing.Point(3, 266);
             this.tableLayoutRightBottom.Name = "tableLayoutRightBottom";
@@ -531,6 +533,17 @@ namespace Restore.UIControls
             this.toolTip1.SetToolTip(this.btnRestore, "Click to start restoring files.");
             this.btnRestore.UseVisualStyleBackColor = false;
             this.btnRestore.Click += new System.EventHandler(this.btnRestore_Click);
+            // 
+            // btnCancel
+            // 
+            this.btnCancel.BackColor = System.Drawing.SystemColors.Menu;
+            this.btnCancel.FlatStyle = System.Windows.Forms.FlatStyle.System;
+            this.btnCancel.Name = "btnCancel";
+            this.btnCancel.Size = new System.Drawing.Size(124, 21);
+            this.btnCancel.TabIndex = 30;
+            this.btnCancel.Text = "Cancel";
+            this.toolTip1.SetToolTip(this.btnCancel, "Click to cancel the restore.");
+            this.btnCancel.Click += new System.EventHandler(this.btnCancel_Click);
             // 
             // lblDFilesSelected
             // 
@@ -604,7 +617,8 @@ namespace Restore.UIControls
             // 
             // imlList
             // 
-            this.imlList.ImageStream = ((System.Windows.Forms.ImageListStreamer)(resources.GetObject("imlList.ImageStream")));
+            for (int i = 0; i < 15; i++)
+                this.imlList.Images.Add((System.Drawing.Image)(resources.GetObject("imlList.Image" + i)));
             this.imlList.TransparentColor = System.Drawing.Color.Transparent;
             this.imlList.Images.SetKeyName(0, "");
             this.imlList.Images.SetKeyName(1, "");

@@ -1,0 +1,247 @@
+using System;
+using System.IO;
+using Dart.PowerTCP.Ftp;
+
+namespace Restore.UIControls
+{
+    /// <summary>
+    /// The transfer side of the selection, as the restore timer calls it: the queue order, where a
+    /// file's stored copy comes from (the server, a local mirror, a cloud folder, a Have-a-Disk
+    /// folder), and the server connection. The transfers themselves (RestoreFTP, RestoreBaseFTP)
+    /// and Manager.ProcessRestore belong to the restore engine, which is not written yet: until it
+    /// is, a transfer ends the file as an error with that reason, and no file counts as restored.
+    /// </summary>
+    public partial class colRestore
+    {
+        private Ftp ftp;
+        private string sFtpError = "";
+        private cRestore cRestoreClass;
+
+        public string FTPUser { get; set; }
+        public string FTPPass { get; set; }
+        public string FTPAccount { get; set; }
+        public string RefPath { get; set; }
+        public string PatchRefPath { get; set; }
+        /// <summary>The local mirror (LocalTransfer) is on, and where it is.</summary>
+        public bool LocalBackup { get; set; }
+        public string LocalBackupDir { get; set; }
+        public int DownloadRetryCount { get; set; }
+        public bool DownloadinProgress { get; set; }
+
+        /// <summary>The file being transferred.</summary>
+        public cRestore RestoreClass
+        {
+            get { return cRestoreClass; }
+            set { cRestoreClass = value; }
+        }
+
+        /// <summary>The current file comes from the local mirror / the cloud folder, not the server.</summary>
+        public bool bLocal { get; set; }
+        public bool bCloud { get; set; }
+        /// <summary>Override.ini says to restore from the mirror or cloud without asking the server.</summary>
+        public bool bSkipServerAuth { get; set; }
+
+        private bool bOverrideLocal;
+        private bool bOverrideCloud;
+        private string sOverrideLocalPath = "";
+        private string sOverrideCloudPath = "";
+
+        public string FtpError
+        {
+            get { return sFtpError ?? ""; }
+        }
+
+        #region queue
+        /// <summary>The next marked file the host has not yet given its full information for.</summary>
+        public cRestore getNextFile()
+        {
+            lock (mCol)
+            {
+                foreach (cRestore c in mCol)
+                    if (c.HasFullInformation == 0 && c.Status == RestoreStatus.Idle)
+                        return c;
+            }
+            return null;
+        }
+
+        /// <summary>Patched files whose base copy must be fetched as well.</summary>
+        public int BaseCount
+        {
+            get
+            {
+                int n = 0;
+                lock (mCol)
+                {
+                    foreach (cRestore c in mCol)
+                        if (!string.IsNullOrEmpty(c.bStoreName))
+                            n++;
+                }
+                return n;
+            }
+        }
+
+        public cRestore getNextBaseDownload()
+        {
+            lock (mCol)
+            {
+                foreach (cRestore c in mCol)
+                    if (!string.IsNullOrEmpty(c.bStoreName) && c.bDownloadCompleted == 0 && c.Status == RestoreStatus.Idle)
+                        return c;
+            }
+            return null;
+        }
+
+        public cRestore getNextDownload()
+        {
+            lock (mCol)
+            {
+                foreach (cRestore c in mCol)
+                    if (c.Status == RestoreStatus.Idle)
+                        return c;
+            }
+            return null;
+        }
+
+        public cRestore getNextExtract()
+        {
+            lock (mCol)
+            {
+                foreach (cRestore c in mCol)
+                    if (c.Status == RestoreStatus.DownloadPatchFinish && !c.ExtractinProgress)
+                        return c;
+            }
+            return null;
+        }
+        #endregion
+
+        #region sources
+        /// <summary>Reads [Restore] Local/LocalPath and Cloud/CloudPath from the override file in the given folder.</summary>
+        public void GetOverrideVaues(string sFolder, string sIniFile)
+        {
+            string sFile = Path.Combine(sFolder ?? "", sIniFile);
+            bOverrideLocal = false;
+            bOverrideCloud = false;
+            sOverrideLocalPath = "";
+            sOverrideCloudPath = "";
+            if (File.Exists(sFile))
+            {
+                bOverrideLocal = string.Equals(Manager.ReadString("Restore", "Local", sFile), "True", StringComparison.OrdinalIgnoreCase);
+                sOverrideLocalPath = Manager.ReadString("Restore", "LocalPath", sFile) ?? "";
+                bOverrideCloud = string.Equals(Manager.ReadString("Restore", "Cloud", sFile), "True", StringComparison.OrdinalIgnoreCase);
+                sOverrideCloudPath = Manager.ReadString("Restore", "CloudPath", sFile) ?? "";
+            }
+            bSkipServerAuth = bOverrideLocal || bOverrideCloud;
+        }
+
+        /// <summary>Picks where the stored copy SubFolder\StoreName is read from for the current file.</summary>
+        public void UpdateLocations(string sSubFolder, string sStoreName)
+        {
+            bLocal = false;
+            bCloud = false;
+            string sLocalDir = !string.IsNullOrEmpty(Manager.strHaveDiskPath) ? Manager.strHaveDiskPath
+                : bOverrideLocal ? sOverrideLocalPath : LocalBackup ? LocalBackupDir : null;
+            string sCloudDir = bOverrideCloud ? sOverrideCloudPath : Manager.CSBackup ? Manager.CSBackupDir : null;
+            if (!string.IsNullOrEmpty(sLocalDir) && File.Exists(StorePath(sLocalDir, sSubFolder, sStoreName)))
+                bLocal = true;
+            else if (!string.IsNullOrEmpty(sCloudDir) && File.Exists(StorePath(sCloudDir, sSubFolder, sStoreName)))
+                bCloud = true;
+        }
+
+        private static string StorePath(string sRoot, string sSubFolder, string sStoreName)
+        {
+            return Manager.AppendBS(Manager.AppendBS(sRoot) + (sSubFolder ?? "")) + sStoreName;
+        }
+        #endregion
+
+        #region server connection
+        public void SetFtpProperties()
+        {
+            if (ftp == null)
+                ftp = new Ftp();
+            ftp.Username = FTPUser ?? "";
+            ftp.Password = FTPPass ?? "";
+            ftp.Account = FTPAccount ?? "";
+        }
+
+        /// <summary>Connects and logs in (USER, PASS, and ACCT when the server asks for it).</summary>
+        public bool ConnectToServer(string sServer, int iPort)
+        {
+            sFtpError = "";
+            try
+            {
+                SetFtpProperties();
+                Response greet = ftp.RawConnect(sServer, iPort);
+                if (greet.Code != 220)
+                    return Failed(greet.ToString());
+                string sReply = ftp.SendCommand("USER " + ftp.Username);
+                if (sReply.StartsWith("331"))
+                    sReply = ftp.SendCommand("PASS " + ftp.Password);
+                if (sReply.StartsWith("332"))
+                    sReply = ftp.SendCommand("ACCT " + ftp.Account);
+                if (!sReply.StartsWith("230") && !sReply.StartsWith("202"))
+                    return Failed(sReply);
+                return true;
+            }
+            catch (Exception ex)
+            {
+                return Failed("000 " + ex.Message);
+            }
+        }
+
+        private bool Failed(string sReply)
+        {
+            sFtpError = sReply;
+            Logout();
+            return false;
+        }
+
+        public bool FTPConnected()
+        {
+            return ftp != null && ftp.Connected;
+        }
+
+        public void Logout()
+        {
+            if (ftp != null)
+                ftp.Close();
+        }
+
+        public void ReleaseFTPComponent()
+        {
+            if (ftp != null)
+            {
+                ftp.Dispose();
+                ftp = null;
+            }
+        }
+        #endregion
+
+        #region transfers (restore engine)
+        public void RestoreFTP(object state)
+        {
+            NotRestored(cRestoreClass);
+            DownloadErrorCount++;
+            DownloadinProgress = false;
+        }
+
+        public void RestoreBaseFTP(object state)
+        {
+            NotRestored(cRestoreClass);
+            BaseDownloadErrorCount++;
+            DownloadErrorCount++;
+            DownloadinProgress = false;
+        }
+
+        /// <summary>Ends a file as not restored, for want of the restore engine.</summary>
+        internal void NotRestored(cRestore cRest)
+        {
+            if (cRest != null && cRest.Status != RestoreStatus.Error)
+            {
+                cRest.Status = RestoreStatus.Error;
+                cRest.SubStatus = "The restore engine is not present in this build";
+                RestoreErrorCount++;
+            }
+        }
+        #endregion
+    }
+}
