@@ -1,6 +1,7 @@
 // Stand-in for the Dart PowerTCP FTP component (Dart.PowerTCP.Ftp.Ftp), which is not served:
 // a plain FTP client (RFC 959) over a TcpClient, with the designer surface the restore control
 // uses and the calls the restore programs make (raw connect and commands, LIST/NLST listings, binary/ASCII downloads with restart, passive or active data connections).
+// The control connection and the listings are Latin-1; a listing entry's TimeStamp is the ls form the listing shows ("Jan 05 12:30", "Jan 05 2020").
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -39,7 +40,8 @@ namespace Dart.PowerTCP.Ftp
     {
         public string Name { get; set; }
         public EntryType Type { get; set; }
-        public DateTime TimeStamp { get; set; }
+        /// <summary>The time as the listing gives it, fields single-spaced: "MMM dd HH:mm" (recent) or "MMM dd yyyy"; empty when it has none.</summary>
+        public string TimeStamp { get; set; } = "";
     }
 
     public class Listing : IEnumerable
@@ -59,6 +61,7 @@ namespace Dart.PowerTCP.Ftp
 
     public class Ftp : Component
     {
+        private static readonly Encoding Latin1 = Encoding.GetEncoding(28591);
         private TcpClient control;
         private StreamReader reader;
         private Stream stream;
@@ -93,11 +96,9 @@ namespace Dart.PowerTCP.Ftp
             Close();
             Server = server;
             ServerPort = port;
-            control = new TcpClient();
-            control.Connect(server, port);
-            ApplyTimeout(control);
+            control = Open(server, port);
             stream = control.GetStream();
-            reader = new StreamReader(stream, Encoding.UTF8);
+            reader = new StreamReader(stream, Latin1);
             return ReadResponse();
         }
 
@@ -138,7 +139,7 @@ namespace Dart.PowerTCP.Ftp
             List<string> lines = new List<string>();
             Transfer((full ? "LIST" : "NLST") + (string.IsNullOrEmpty(spec) ? "" : " " + spec), 0, data =>
             {
-                StreamReader sr = new StreamReader(data, Encoding.UTF8);
+                StreamReader sr = new StreamReader(data, Latin1);
                 string line;
                 while ((line = sr.ReadLine()) != null)
                     if (line.Length > 0) lines.Add(line);
@@ -180,13 +181,14 @@ namespace Dart.PowerTCP.Ftp
         private Response Command(string line)
         {
             if (!Connected) throw new IOException("Not connected to an FTP server.");
+            ApplyTimeout(control);
             WriteLine(line);
             return ReadResponse();
         }
 
         private void WriteLine(string line)
         {
-            byte[] b = Encoding.UTF8.GetBytes(line + "\r\n");
+            byte[] b = Latin1.GetBytes(line + "\r\n");
             stream.Write(b, 0, b.Length);
             stream.Flush();
         }
@@ -212,6 +214,34 @@ namespace Dart.PowerTCP.Ftp
             return new Response(code, text.ToString());
         }
 
+        /// <summary>Connects a socket, waiting at most Timeout milliseconds when one is set.</summary>
+        private TcpClient Open(string host, int port)
+        {
+            TcpClient c = new TcpClient();
+            try
+            {
+                if (Timeout > 0)
+                {
+                    if (!c.ConnectAsync(host, port).Wait(Timeout))
+                        throw new IOException("Timed out connecting to " + host + ":" + port + ".");
+                }
+                else
+                    c.Connect(host, port);
+            }
+            catch (AggregateException ex)
+            {
+                c.Close();
+                throw ex.InnerException;
+            }
+            catch (Exception)
+            {
+                c.Close();
+                throw;
+            }
+            ApplyTimeout(c);
+            return c;
+        }
+
         private void ApplyTimeout(TcpClient c)
         {
             c.ReceiveTimeout = Timeout > 0 ? Timeout : 0;
@@ -233,8 +263,7 @@ namespace Dart.PowerTCP.Ftp
                     if (!m.Success) throw new IOException(pasv.ToString());
                     string host = string.Join(".", m.Groups[1].Value, m.Groups[2].Value, m.Groups[3].Value, m.Groups[4].Value);
                     int port = int.Parse(m.Groups[5].Value) * 256 + int.Parse(m.Groups[6].Value);
-                    data = new TcpClient();
-                    data.Connect(host, port);
+                    data = Open(host, port);
                 }
                 else
                 {
@@ -290,19 +319,7 @@ namespace Dart.PowerTCP.Ftp
                 string name = m.Groups["name"].Value;
                 if (e.Type == EntryType.Link && name.Contains(" -> ")) name = name.Substring(0, name.IndexOf(" -> "));
                 e.Name = name;
-                int month = DateTime.ParseExact(m.Groups["mon"].Value, "MMM", CultureInfo.InvariantCulture).Month;
-                int day = int.Parse(m.Groups["day"].Value);
-                string ty = m.Groups["timeyear"].Value;
-                if (ty.Contains(":"))
-                {
-                    DateTime now = DateTime.Now;
-                    string[] hm = ty.Split(':');
-                    DateTime t = new DateTime(now.Year, month, day, int.Parse(hm[0]), int.Parse(hm[1]), 0);
-                    if (t > now.AddDays(1)) t = t.AddYears(-1);
-                    e.TimeStamp = t;
-                }
-                else
-                    e.TimeStamp = new DateTime(int.Parse(ty), month, day);
+                e.TimeStamp = m.Groups["mon"].Value + " " + m.Groups["day"].Value + " " + m.Groups["timeyear"].Value;
                 return e;
             }
             m = DosLine.Match(line);
@@ -314,7 +331,7 @@ namespace Dart.PowerTCP.Ftp
                 DateTime ts;
                 string[] formats = { "MM-dd-yy h:mmtt", "MM-dd-yyyy h:mmtt" };
                 if (DateTime.TryParseExact(m.Groups["date"].Value + " " + m.Groups["time"].Value, formats, CultureInfo.InvariantCulture, DateTimeStyles.None, out ts))
-                    e.TimeStamp = ts;
+                    e.TimeStamp = ts.ToString(ts > DateTime.Now.AddMonths(-6) ? "MMM dd HH:mm" : "MMM dd yyyy", CultureInfo.InvariantCulture);
                 return e;
             }
             return null;
