@@ -118,17 +118,17 @@ namespace ExchangeBackup
                                 }
                                 catch (Exception exc)
                                 {
-                                    File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Internal Exception - MailBoxFolder.backup" + exc.ToString());
+                                    Configuration.AppendItemLog("\r\n Error in First Internal Exception - MailBoxFolder.backup" + exc.ToString());
                                     // delete file, since it may be in failed state
-                                    if (File.Exists(path))
-                                        File.Delete(path);
+                                    if (File.Exists(path + ".rbexag"))
+                                        File.Delete(path + ".rbexag");
 
                                     //do not re-throw an error as we already notify the whole folder as skipped. This reduces double notification
 
                                     // fire file item error event
                                     BackuperItemFailedEventArgs arg1 = new BackuperItemFailedEventArgs("File Exception123 " + href, exc);
                                     OnItemFailed(arg1);
-                                    File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Internal Exception - MailBoxFolder.backup - Done");
+                                    Configuration.AppendItemLog("\r\n Error in First Internal Exception - MailBoxFolder.backup - Done");
 
 
                                 }
@@ -151,20 +151,20 @@ namespace ExchangeBackup
                 catch (System.OutOfMemoryException OutOfMemExc)
                 {
 
-                    File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n OutofMemoryError in Mailboxfolderbackuper");
+                    Configuration.AppendItemLog("\r\n OutofMemoryError in Mailboxfolderbackuper");
                     backupItem.Session.hasBackupWarning = true;
                     String msg = "System.Memory.OutofMemoryException in backing up " + backupItem.Path;
                     msg = msg + "retrying backup with minimized objects.";
                     backupItem.Session.BackupWarningMessage = msg;
                     SecBackup(backupItem, mode, connection, failedContent, contentPass, conCount, di);
-                    File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n OutofMemoryError in Mailboxfolderbackuper - done");
+                    Configuration.AppendItemLog("\r\n OutofMemoryError in Mailboxfolderbackuper - done");
                     curConCount = 0;
                     contentPass = contentPass + 1;
 
                 }
                 catch (Exception exc)
                 {
-                    File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in external Exception - MailBoxFolderBackuper " + exc.ToString());
+                    Configuration.AppendItemLog("\r\n Error in external Exception - MailBoxFolderBackuper " + exc.ToString());
                     BackuperItemFailedEventArgs arg2 = new BackuperItemFailedEventArgs(backupItem.Path, exc);
                     OnItemFailed(arg2);
                     throw new BackupException("Failed to backup " + backupItem.Path, exc);
@@ -252,15 +252,15 @@ namespace ExchangeBackup
                         }
                         catch (Exception exc)
                         {
-                            File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Internal Exception - MailBoxFolder.Secbackup" + exc.ToString());
+                            Configuration.AppendItemLog("\r\n Error in First Internal Exception - MailBoxFolder.Secbackup" + exc.ToString());
                             // delete file, since it may be in failed state
-                            if (File.Exists(path))
-                                File.Delete(path);
+                            if (File.Exists(path + ".rbexag"))
+                                File.Delete(path + ".rbexag");
 
                             // fire file item error event
                             BackuperItemFailedEventArgs arg1 = new BackuperItemFailedEventArgs(href, exc);
                             OnItemFailed(arg1);
-                            File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Internal Exception - MailBoxFolder.Secbackup - Done" + exc.ToString());
+                            Configuration.AppendItemLog("\r\n Error in First Internal Exception - MailBoxFolder.Secbackup - Done" + exc.ToString());
                         }
                         finally
                         {
@@ -276,7 +276,7 @@ namespace ExchangeBackup
                 }
                 catch (Exception exc)
                 {
-                    File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First External Exception - MailBoxFolder.Secbackup" + exc.ToString());
+                    Configuration.AppendItemLog("\r\n Error in First External Exception - MailBoxFolder.Secbackup" + exc.ToString());
                     BackuperItemFailedEventArgs arg2 = new BackuperItemFailedEventArgs(backupItem.Path, exc);
                     OnItemFailed(arg2);
                     throw new BackupException("Failed to backup " + backupItem.Path, exc);

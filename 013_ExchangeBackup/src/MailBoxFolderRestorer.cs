@@ -101,7 +101,7 @@ namespace ExchangeBackup
 
 				foreach(string sFilename in backupFiles)
 				{
-					string fileName = sFilename.Substring(sFilename.LastIndexOf("\\")+1);
+					string fileName = Path.GetFileName(sFilename);
 					fileName = fileName.Substring(0, fileName.Length - 12);
 					//Check if a metadata file
 					if(string.Compare(Configuration.MetaDataFileName, fileName, true) != 0)

@@ -151,16 +151,16 @@ namespace ExchangeBackup
 							}							
 							catch (Exception err)
 							{
-								File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Internal Exception - PublicFolderFolder.backup" + err.ToString());
+								Configuration.AppendItemLog("\r\n Error in First Internal Exception - PublicFolderFolder.backup" + err.ToString());
 								// delete exported file
-								if (File.Exists(externalFileName))
+								if (File.Exists(externalFileName + ".rbexag"))
 								{
-									File.Delete(externalFileName);
+									File.Delete(externalFileName + ".rbexag");
 								}
 								// fire item failed event
 								BackuperItemFailedEventArgs ea = new BackuperItemFailedEventArgs(href, err);
 								OnItemFailed(ea);
-								File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Internal Exception - PublicFolderFolder.backup - Done");
+								Configuration.AppendItemLog("\r\n Error in First Internal Exception - PublicFolderFolder.backup - Done");
 							}
 							finally
 							{
@@ -177,7 +177,7 @@ namespace ExchangeBackup
 			}
 			catch(System.OutOfMemoryException)
 			{
-				File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n OPutofmemoryexception - PublicFolderFolder.backup");				
+				Configuration.AppendItemLog("\r\n OPutofmemoryexception - PublicFolderFolder.backup");				
 				backupItem.Session.hasBackupWarning = true;
 				string hwarnmsg = "System.Memory.OutofMemoryException in backing up " + backupItem.Path;
 				hwarnmsg += "retrying backup with minimized objects.";
@@ -185,11 +185,11 @@ namespace ExchangeBackup
 				SecBackup(backupItem, mode, connection, contentClass, curConCount, conCount, di);
 				counter = 0;
 				curConCount++;
-				File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n OPutofmemoryexception - PublicFolderFolder.backup - done");
+				Configuration.AppendItemLog("\r\n OPutofmemoryexception - PublicFolderFolder.backup - done");
 			}
 			catch (Exception err)
 			{
-				File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Enternal Exception - PublicFolderFolder.backup" + err.ToString());
+				Configuration.AppendItemLog("\r\n Error in First Enternal Exception - PublicFolderFolder.backup" + err.ToString());
 				BackuperItemFailedEventArgs ea = new BackuperItemFailedEventArgs(backupItem.Path, err);
 				OnItemFailed(ea);
 				throw new BackupException("Failed to backup " + backupItem.Path, err);
@@ -294,16 +294,16 @@ namespace ExchangeBackup
 						}							
 						catch (Exception err)
 						{
-							File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Internal Exception - PublicFolderFolder.secbackup" + err.ToString());
+							Configuration.AppendItemLog("\r\n Error in First Internal Exception - PublicFolderFolder.secbackup" + err.ToString());
 							// delete exported file
-							if (File.Exists(externalFileName))
+							if (File.Exists(externalFileName + ".rbexag"))
 							{
-								File.Delete(externalFileName);
+								File.Delete(externalFileName + ".rbexag");
 							}
 							// fire item failed event
 							BackuperItemFailedEventArgs ea = new BackuperItemFailedEventArgs(href, err);
 							OnItemFailed(ea);
-							File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First Internal Exception - PublicFolderFolder.secbackup - Done");
+							Configuration.AppendItemLog("\r\n Error in First Internal Exception - PublicFolderFolder.secbackup - Done");
 						}
 						finally
 						{
@@ -317,11 +317,11 @@ namespace ExchangeBackup
 			}			 
 			catch (Exception err)
 			{
-				File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First External Exception - PublicFolderFolder.secbackup" + err.ToString());
+				Configuration.AppendItemLog("\r\n Error in First External Exception - PublicFolderFolder.secbackup" + err.ToString());
 				// fire item failed event
 				BackuperItemFailedEventArgs ea = new BackuperItemFailedEventArgs(backupItem.Path, err);
 				OnItemFailed(ea);
-				File.AppendAllText("C:\\Program Files\\PelteRex\\exch.log", "\r\n Error in First External Exception - PublicFolderFolder.secbackup - Done");
+				Configuration.AppendItemLog("\r\n Error in First External Exception - PublicFolderFolder.secbackup - Done");
 			}
 			finally
 			{

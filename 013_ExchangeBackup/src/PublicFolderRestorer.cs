@@ -87,7 +87,7 @@ namespace ExchangeBackup
 				//Foreach file in backup directory copy to public folder
 				foreach(string sFilename in Directory.GetFiles(_backupPath, "*.item.rbexag"))
 				{
-					string fileName = sFilename.Substring(sFilename.LastIndexOf("\\")+1);
+					string fileName = Path.GetFileName(sFilename);
 					fileName = fileName.Substring(0, fileName.Length - 12);
 					//Check if a metadata file
 					if(string.Compare(Configuration.MetaDataFileName, fileName, true) != 0)

@@ -29,11 +29,11 @@ namespace ExchangeBackup
                     	    string uriPath;
                             if (UriPath.IndexOf("/MBX/") > 0)
                             {
-                                uriPath = "http://localhost/exchange/" + UriPath.Substring(UriPath.IndexOf("/MBX/") + 5);
+                                uriPath = "http://" + Configuration.WebDavHost + "/exchange/" + UriPath.Substring(UriPath.IndexOf("/MBX/") + 5);
                             }
                             else if (UriPath.IndexOf("/public folders/") > 0)
                             {
-                                uriPath = "http://localhost/public/" + UriPath.Substring(UriPath.IndexOf("/public folders/") + 16);
+                                uriPath = "http://" + Configuration.WebDavHost + "/public/" + UriPath.Substring(UriPath.IndexOf("/public folders/") + 16);
                             }
                             else
                             {
@@ -145,11 +145,11 @@ namespace ExchangeBackup
             string uriPath;
             if (UriPath.ToUpper().IndexOf("/MBX/") > 0)
             {
-                uriPath = "http://localhost/exchange/" + UriPath.Substring(UriPath.ToUpper().IndexOf("/MBX/") + 5);
+                uriPath = "http://" + Configuration.WebDavHost + "/exchange/" + UriPath.Substring(UriPath.ToUpper().IndexOf("/MBX/") + 5);
             }
             else if (UriPath.ToLower().IndexOf("/public folders/") > 0)
             {
-                uriPath = "http://localhost/public/" + UriPath.Substring(UriPath.ToLower().IndexOf("/public folders/") + 16);
+                uriPath = "http://" + Configuration.WebDavHost + "/public/" + UriPath.Substring(UriPath.ToLower().IndexOf("/public folders/") + 16);
             }
             else
             {

@@ -33,6 +33,8 @@ namespace ExchangeBackup
             try
             {
                 unpackZip(restorePath);
+                foreach (string folder in Directory.GetDirectories(restorePath, "*", SearchOption.AllDirectories))
+                    unpackZip(folder);
             }
             catch (RestoreOperationException rex)
             {

@@ -102,8 +102,8 @@ namespace ADODB.ExOLEDB
             bag.Save(PropsFile(loc));
         }
 
-        /// <summary>The properties ExOLEDB shows: the computed DAV: ones, then the kept ones.</summary>
-        public static PropertyBag ReadAll(StoreLocation loc)
+        /// <summary>The properties ExOLEDB shows (and, withWebDavOnly, those WebDAV alone shows): the computed DAV: ones, then the kept ones.</summary>
+        public static PropertyBag ReadAll(StoreLocation loc, bool withWebDavOnly = false)
         {
             PropertyBag stored = ReadStored(loc);
             PropertyBag all = new PropertyBag();
@@ -137,7 +137,7 @@ namespace ADODB.ExOLEDB
                 all.Set("DAV:getlastmodified", fi.LastWriteTimeUtc);
             }
             foreach (KeyValuePair<string, object> kv in stored)
-                if (!string.Equals(kv.Key, DlMembers, StringComparison.OrdinalIgnoreCase))
+                if (withWebDavOnly || !string.Equals(kv.Key, DlMembers, StringComparison.OrdinalIgnoreCase))
                     all.Set(kv.Key, kv.Value);
             return all;
         }

@@ -176,15 +176,15 @@ namespace ADODB.ExOLEDB
             }
         }
 
-        /// <summary>Runs the query; each row carries the store location it came from.</summary>
-        public List<KeyValuePair<StoreLocation, object[]>> Run()
+        /// <summary>Runs the query; each row carries the store location it came from. withWebDavOnly: as WebDAV answers it.</summary>
+        public List<KeyValuePair<StoreLocation, object[]>> Run(bool withWebDavOnly = false)
         {
             StoreLocation folder = FolderStore.Locate(From);
             if (!folder.IsFolder) throw FolderStore.NotFound(From);
             List<KeyValuePair<StoreLocation, PropertyBag>> hits = new List<KeyValuePair<StoreLocation, PropertyBag>>();
             foreach (StoreLocation child in FolderStore.Children(folder))
             {
-                PropertyBag props = FolderStore.ReadAll(child);
+                PropertyBag props = FolderStore.ReadAll(child, withWebDavOnly);
                 if (_where.TrueForAll(c => Matches(props.Get(c.Property), c.Operator, c.Value)))
                     hits.Add(new KeyValuePair<StoreLocation, PropertyBag>(child, props));
             }
