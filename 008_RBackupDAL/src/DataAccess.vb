@@ -573,7 +573,7 @@ Public Class DataAccess
                           setServerTime & "',[Window]=" & setWindow & ",StoreMethod=" & setStoreMethod & ",[Permanent]=" & setPermanent & ",PurgeDays=" & setPurgeDays & _
                           ",SizeLimit=" & setSessionQuota & ",SetsOnServer=" & setSetsOnServer & ",CompLevel=" & setCompLevel & ",EncryptMethod=" & setEncryptMethod & _
                           ",PatchNumber=" & lngPatchNumber & ",PatchThreshold=" & lngPatchThreshold & ",UseTaskScheduler=" & bTaskSch & ",WindowsUserName=" & AddParameter(cmd, strUser) & _
-                          ",WindowsPassword=" & AddParameter(cmd, strPass) & ",SchedulerFlags=" & AddParameter(cmd, strFlags) & ",FileSelection=" & intSelection & ",PurgeDeleted=" & intPurgeIfDeleted & _
+                          ",WindowsPassword=" & AddParameter(cmd, strPass) & ",SchedulerFlags=" & AddParameter(cmd, strFlags) & ",FileSelection=" & intSelection & ",PurgeDeleted=" & intPurgeIfDeleted & ",PatchMode=" & lngpatchmode & _
                           ",[Shutdown]=" & lngShutdown & ",NETReady=" & AddParameter(cmd, sNETReady) & " Where SetNameId = " & buSetID
             cmd.CommandText = strSql
             cmd.CommandType = CommandType.Text
@@ -1043,7 +1043,7 @@ Public Class DataAccess
                         ' under a root, "C:\Data" gives FilePath "C:" with no trailing backslash,
                         ' which is the form the ancestor walk looks up.
                         strFilePath = strfl.Substring(0, strfl.IndexOf(strFileName.ToString) - 1)
-                        strDirName = di.Parent.ToString
+                        strDirName = di.Parent.Name
                         strParentpath = di.Parent.FullName.ToString
                         strOSDrive = di.Root.ToString
                     End If
@@ -1574,7 +1574,7 @@ Public Class DataAccess
         Return True
     End Function
 
-    Private Shared Sub GenericExceptionHandler(ByVal ex As Exception, ByVal ProcName As String, ByVal strVersion As String)
+    Private Sub GenericExceptionHandler(ByVal ex As Exception, ByVal ProcName As String, ByVal strVersion As String)
         ' Provider exceptions are unpacked so each entry in their Errors collection is logged. Any
         ' other exception logs its Message only.
         If TypeOf ex Is SqlClient.SqlException Then
@@ -1584,10 +1584,10 @@ Public Class DataAccess
         ElseIf TypeOf ex Is Odbc.OdbcException Then
             ODBCExceptionHandler(CType(ex, Odbc.OdbcException), ProcName, strVersion)
         Else
-            WriteLog(Date.Now.ToString, strVersion, "[Failure] in Procedure: " & ProcName.ToString & " : " & ex.Message.ToString)
+            WriteLog(Date.Now.ToString, strVersion, "[Failure] in Procedure: " & ProcName.ToString & " : " & ex.Message.ToString, ErrorLogPath)
         End If
     End Sub
-    Private Shared Sub SQLExceptionHandler(ByVal ex As SqlClient.SqlException, ByVal ProcName As String, ByVal strversion As String)
+    Private Sub SQLExceptionHandler(ByVal ex As SqlClient.SqlException, ByVal ProcName As String, ByVal strversion As String)
         Dim err As SqlClient.SqlError
         Dim sb As New System.Text.StringBuilder
         ' Each error gets its own block followed by a dashed separator with no line break, so the
@@ -1598,28 +1598,28 @@ Public Class DataAccess
             sb.AppendFormat("Source: {0}{1}", err.Source, System.Environment.NewLine)
             sb.Append("-----------------------------------------------")
         Next
-        WriteLog(Date.Now.ToString, strversion, "[Failure] in Procedure: " & ProcName.ToString & " : " & sb.ToString)
+        WriteLog(Date.Now.ToString, strversion, "[Failure] in Procedure: " & ProcName.ToString & " : " & sb.ToString, ErrorLogPath)
     End Sub
 
-    Private Shared Sub OLEDBExceptionHandler(ByVal ex As System.Data.OleDb.OleDbException, ByVal ProcName As String, ByVal strversion As String)
+    Private Sub OLEDBExceptionHandler(ByVal ex As System.Data.OleDb.OleDbException, ByVal ProcName As String, ByVal strversion As String)
         Dim sb As New System.Text.StringBuilder
         For Each err As System.Data.OleDb.OleDbError In ex.Errors()
             sb.AppendFormat("Error: {0}{1}", err.Message, System.Environment.NewLine)
             sb.AppendFormat("Source: {0}{1}", err.Source, System.Environment.NewLine)
             sb.Append("-----------------------------------------------")
         Next
-        WriteLog(Date.Now.ToString, strversion, "[Failure] in Procedure: " & ProcName.ToString & " : " & sb.ToString)
+        WriteLog(Date.Now.ToString, strversion, "[Failure] in Procedure: " & ProcName.ToString & " : " & sb.ToString, ErrorLogPath)
     End Sub
 
 
-    Private Shared Sub ODBCExceptionHandler(ByVal ex As System.Data.Odbc.OdbcException, ByVal ProcName As String, ByVal strversion As String)
+    Private Sub ODBCExceptionHandler(ByVal ex As System.Data.Odbc.OdbcException, ByVal ProcName As String, ByVal strversion As String)
         Dim sb As New System.Text.StringBuilder
         For Each err As System.Data.Odbc.OdbcError In ex.Errors()
             sb.AppendFormat("Error: {0}{1}", err.Message, System.Environment.NewLine)
             sb.AppendFormat("Source: {0}{1}", err.Source, System.Environment.NewLine)
             sb.Append("-----------------------------------------------")
         Next
-        WriteLog(Date.Now.ToString, strversion, "[Failure] in Procedure: " & ProcName.ToString & " : " & sb.ToString)
+        WriteLog(Date.Now.ToString, strversion, "[Failure] in Procedure: " & ProcName.ToString & " : " & sb.ToString, ErrorLogPath)
     End Sub
 
     Private Shared Sub WriteLog(ByVal dtLogCreated As String, ByVal clientVersion As String, ByVal logDescription As String, ByVal ErrorLogPath As String)

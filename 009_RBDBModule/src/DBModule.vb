@@ -26,10 +26,9 @@ Public Class DBModule
         Try
 
             If strUserName <> "" Then
-                ' Both branches ask for integrated security=SSPI. With persist security
-                ' info=false, SqlClient drops the password from ConnectionString once the
-                ' connection is open.
-                gConnectionString = "Initial Catalog=" & strDBName & ";Data Source=" & strSerName & ";uid=" & strUserName & ";password=" & strPassword & ";integrated security=SSPI;persist security info=false;"
+                ' With persist security info=false, SqlClient drops the password from
+                ' ConnectionString once the connection is open.
+                gConnectionString = "Initial Catalog=" & strDBName & ";Data Source=" & strSerName & ";uid=" & strUserName & ";password=" & strPassword & ";persist security info=false;"
             Else
                 gConnectionString = "Initial Catalog=" & strDBName & ";Data Source=" & strSerName & ";integrated security=SSPI;persist security info=false;"
             End If
