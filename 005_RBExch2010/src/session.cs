@@ -7,7 +7,6 @@ namespace RBExch2010
     using System.Timers;
     using Exchange.Mailbox.Backup;
     using Microsoft.VisualBasic;
-    using RBCore;
     using Microsoft.Win32;
 
     public class session
@@ -82,7 +81,7 @@ namespace RBExch2010
             }
             catch (Exception ex)
             {
-                this.AddDebugMessage(TraceType.Error, "Error in LoadExcludeList, " + ex.Message);
+                this.AddDebugMessage(TraceType.ERROR, "Error in LoadExcludeList, " + ex.Message);
                 bExcludeListAvailable = false;
             }
         }
@@ -96,9 +95,9 @@ namespace RBExch2010
                 tempString = "";
                 foreach (string item in listitems)
                 {
-                    tempString = tempString + "," + item;
+                    tempString = tempString + ",\"" + item + "\"";
                 }
-                query = "\"" + tempString + "\"";
+                query = tempString.TrimStart(',');
                 return query;
             }
             catch
@@ -114,7 +113,7 @@ namespace RBExch2010
             {
                 query = null;
                 m_RExec = new RemoteExec(this.ServerName, this.Username, this.Password);
-                this.AddDebugMessage(TraceType.Debug, "Getting Exchange Server");
+                this.AddDebugMessage(TraceType.DEBUG, "Getting Exchange Server");
                 foreach (string item in m_RExec.GetExchangeServers())
                 {
                     query = item;
@@ -125,7 +124,7 @@ namespace RBExch2010
             }
             catch (Exception exception)
             {
-                this.AddDebugMessage(TraceType.Error, exception.Message);
+                this.AddDebugMessage(TraceType.ERROR, exception.Message);
                 return "";
             }
         }
@@ -136,27 +135,27 @@ namespace RBExch2010
             try
             {
                 getTemp = "";
-                getTemp = DBModule.GetTempPath();
+                getTemp = string.IsNullOrEmpty(ExchTempPath) ? DBModule.GetTempPath() : ExchTempPath;
                 DeleteShare("ExchTemp");
                 ExchTempPath = getTemp;
                 bShareAvailable = shareutil.CreateNetworkShare(this.ServerName, session.UnAppendBS(ExchTempPath), "ExchTemp", "Exchange Temp");
                 TempPathShare = "\\\\" + this.ServerName + "\\ExchTemp";
                 if (!bShareAvailable)
                 {
-                    this.AddDebugMessage(TraceType.Error, "Exchange Temp Share path not available");
+                    this.AddDebugMessage(TraceType.ERROR, "Exchange Temp Share path not available");
                 }
                 return bShareAvailable;
             }
             catch (Exception)
             {
                 getTemp = "";
-                getTemp = DBModule.GetTempPath();
+                getTemp = string.IsNullOrEmpty(ExchTempPath) ? DBModule.GetTempPath() : ExchTempPath;
                 this.ExchTempPath = getTemp;
                 bShareAvailable = shareutil.CreateNetworkShare(ServerName, session.UnAppendBS(ExchTempPath), "ExchTemp", "Exchange Temp");
                 TempPathShare = "\\\\" + this.ServerName + "\\ExchTemp";
                 if (!bShareAvailable)
                 {
-                    this.AddDebugMessage(TraceType.Error, "Exchange Temp Share path not available..");
+                    this.AddDebugMessage(TraceType.ERROR, "Exchange Temp Share path not available..");
                 }
                 return bShareAvailable;
             }
@@ -191,7 +190,7 @@ namespace RBExch2010
                 if (strObj == "MailBoxes" && ((strExchPath == null) || (strExchPath == "")))
                 {
                     count = 0;
-                    this.AddDebugMessage(TraceType.Debug, "Getting Exchange mailboxes");
+                    this.AddDebugMessage(TraceType.DEBUG, "Getting Exchange mailboxes");
                     this.bIsProcessing = true;
                     str = new string[ExchMailBoxes.Count - 1];
                     foreach (Mailbox mailbox in ExchMailBoxes)
@@ -213,7 +212,7 @@ namespace RBExch2010
                     
                     count2 = 0;
                     trueMailboxname = null;
-                    this.AddDebugMessage(TraceType.Debug, "Getting Exchange Folders for " + strExchPath);
+                    this.AddDebugMessage(TraceType.DEBUG, "Getting Exchange Folders for " + strExchPath);
                     bIsProcessing = true;
                     foreach (Mailbox mailbox3 in ExchMailBoxes)
                     {
@@ -241,7 +240,7 @@ namespace RBExch2010
             }
             catch (Exception exception)
             {
-                this.AddDebugMessage(TraceType.Error, exception.Message);
+                this.AddDebugMessage(TraceType.ERROR, exception.Message);
                 this.bIsProcessing = false;
                 return null;
             }
@@ -256,8 +255,8 @@ namespace RBExch2010
 
             try
             {
-                this.AddDebugMessage(TraceType.Debug, "Starting backup of Mailbox Item: " + Item);
-                this.AddDebugMessage(TraceType.Debug, "BackupFilename: " + BackupFilename);                
+                this.AddDebugMessage(TraceType.DEBUG, "Starting backup of Mailbox Item: " + Item);
+                this.AddDebugMessage(TraceType.DEBUG, "BackupFilename: " + BackupFilename);                
                 bBackupHasErrors = false;
                 bBackupInProgress = true;
                 strSessionError = "";
@@ -291,7 +290,7 @@ namespace RBExch2010
             }
             catch (Exception exception)
             {
-                this.AddDebugMessage(TraceType.Error, exception.Message);
+                this.AddDebugMessage(TraceType.ERROR, exception.Message);
                 this.strSessionError= exception.Message;
                 bBackupHasErrors = true;
                 bBackupInProgress = false;
@@ -334,7 +333,7 @@ namespace RBExch2010
                 bRestoreInProgress = false;
                 bRestoreSucessful = false;
                 bRestoreHasErrors =true;
-                AddDebugMessage(TraceType.Error, "Error in StartRestore(), " + ex.Message);
+                AddDebugMessage(TraceType.ERROR, "Error in StartRestore(), " + ex.Message);
                 this.strSessionError = ex.Message;
             }
         }
@@ -359,19 +358,19 @@ namespace RBExch2010
                     {
                         backupfilepath = "\"" + tempPathShareFile + @"\" + exchFilename+ "\"";
                     }
-                    this.AddDebugMessage(TraceType.Verbose, "Backup FilePath: " + backupfilepath);
+                    this.AddDebugMessage(TraceType.VERBOSE, "Backup FilePath: " + backupfilepath);
                     while (true)
                     {
                         try
                         {
                             if (this.bMailboxLevel)
                             {
-                                this.AddDebugMessage(TraceType.Debug, "Starting restore of Mailbox Item: " + sItem);
+                                this.AddDebugMessage(TraceType.DEBUG, "Starting restore of Mailbox Item: " + sItem);
                                 lstRestoreRequest = this.m_RExec.CreateImportBackupRequest(sItem, backupfilepath, ref strCMD);
                             }
                             else
                             {
-                                this.AddDebugMessage(TraceType.Debug, "Starting restore of Mailbox Item: " + sItem + @"\" + IncludeFolder);
+                                this.AddDebugMessage(TraceType.DEBUG, "Starting restore of Mailbox Item: " + sItem + @"\" + IncludeFolder);
                                 lstRestoreRequest = m_RExec.CreateImportBackupRequest(sItem, backupfilepath, ref strCMD);
                             }
 
@@ -381,14 +380,14 @@ namespace RBExch2010
                                 this.StatusCheckTimer = new System.Timers.Timer(3000);
                                 this.StatusCheckTimer.Elapsed += new System.Timers.ElapsedEventHandler(this.OnRestoreStatusCheck);
                                 this.StatusCheckTimer.Start();
-                                this.AddDebugMessage(TraceType.Verbose, "RequestID: " + this.RequestID);
+                                this.AddDebugMessage(TraceType.VERBOSE, "RequestID: " + this.RequestID);
                             }
                             else
                             {
                                 bRestoreHasErrors = true;
                                 bRestoreInProgress = false;
                                 this.strSessionError = "Restore could not start for Mailbox: " + sItem;
-                                this.AddDebugMessage(TraceType.Verbose, "CommandExecuted: " + strCMD);
+                                this.AddDebugMessage(TraceType.VERBOSE, "CommandExecuted: " + strCMD);
                             }
                             break;
                         }
@@ -400,17 +399,17 @@ namespace RBExch2010
                                 {
                                     iCount += 1;
                                     System.Threading.Thread.Sleep(2000);
-                                    this.AddDebugMessage(TraceType.Verbose, "Retrying...restore attempt: " + iCount.ToString());
+                                    this.AddDebugMessage(TraceType.VERBOSE, "Retrying...restore attempt: " + iCount.ToString());
                                     continue;
                                 }
-                                this.AddDebugMessage(TraceType.Error, "Error in RunRestore(), Message: " + exException1.Message);
+                                this.AddDebugMessage(TraceType.ERROR, "Error in RunRestore(), Message: " + exException1.Message);
                                 bRestoreHasErrors = true;
                                 bRestoreInProgress = false;
                                 this.strSessionError = exException1.Message;
                             }
                             else
                             {
-                                AddDebugMessage(TraceType.Error, "Error in RunRestore(), Message: " + exException1.Message);
+                                AddDebugMessage(TraceType.ERROR, "Error in RunRestore(), Message: " + exException1.Message);
                                 strSessionError = exException1.Message;
                                 bRestoreHasErrors = true;
                                 bRestoreInProgress = false;
@@ -421,7 +420,7 @@ namespace RBExch2010
                 }
                 else
                 {
-                    this.AddDebugMessage(TraceType.Error, "Temp file location not available. Path: " + tempPathShareFile);
+                    this.AddDebugMessage(TraceType.ERROR, "Temp file location not available. Path: " + tempPathShareFile);
                     this.strSessionError = "Temp file location not available. Path: " + tempPathShareFile;
                     bRestoreHasErrors = true;
                     bRestoreInProgress = false;
@@ -429,7 +428,7 @@ namespace RBExch2010
             }
             catch (Exception exception1)
             {
-                this.AddDebugMessage(TraceType.Error, "Error in RunRestore(), Message: " + exception1.Message);
+                this.AddDebugMessage(TraceType.ERROR, "Error in RunRestore(), Message: " + exception1.Message);
                 this.strSessionError = exception1.Message;
                 bRestoreHasErrors = true;
                 bRestoreInProgress = false;
@@ -456,29 +455,29 @@ namespace RBExch2010
                 {
                     backupFilePath = "\"" + MailboxBackupPath + @"\" + this.IncludeFolder + GetDateTimeString() + ".rbexag" + "\"";                    
                 }
-                this.AddDebugMessage(TraceType.Verbose, "Backup Path: " + backupFilePath);
+                this.AddDebugMessage(TraceType.VERBOSE, "Backup Path: " + backupFilePath);
                 if (Full)
                 {
                     if (this.bMailboxLevel)
                     {
                         if (!this.bExcludeListAvailable)
                         {
-                            this.AddDebugMessage(TraceType.Debug, "Starting backup of Mailbox Item: " + Item + ". BType: Full");
+                            this.AddDebugMessage(TraceType.DEBUG, "Starting backup of Mailbox Item: " + Item + ". BType: Full");
                             lstBackupRequest = this.m_RExec.CreateFullBackupRequest(Mailboxname, backupFilePath, ref strCMD);
-                            this.AddDebugMessage(TraceType.Verbose, "Command: " + strCMD);
+                            this.AddDebugMessage(TraceType.VERBOSE, "Command: " + strCMD);
                         }
                         else
                         {
-                            this.AddDebugMessage(TraceType.Debug, "Starting backup of Mailbox Item: " + Item + ". BType: Full with Exclude Filter");
+                            this.AddDebugMessage(TraceType.DEBUG, "Starting backup of Mailbox Item: " + Item + ". BType: Full with Exclude Filter");
                             lstBackupRequest = m_RExec.CreateFullBackupRequestWithExcludeFilter(Mailboxname, strExcludeList, backupFilePath, ref strCMD);
-                            AddDebugMessage(TraceType.Verbose, "Command: " + strCMD);
+                            AddDebugMessage(TraceType.VERBOSE, "Command: " + strCMD);
                         }
                     }
                     else
                     {
-                        this.AddDebugMessage(TraceType.Debug, "Starting backup of Mailbox\\Folder Item: " + Item + ". BType: Full with Include Filter");
-                        lstBackupRequest = m_RExec.CreateFullBackupRequestWithIncludeFilter(Mailboxname, this.IncludeFolder, backupFilePath, ref strCMD);
-                        AddDebugMessage(TraceType.Verbose, "Command: " + strCMD);
+                        this.AddDebugMessage(TraceType.DEBUG, "Starting backup of Mailbox\\Folder Item: " + Item + ". BType: Full with Include Filter");
+                        lstBackupRequest = m_RExec.CreateFullBackupRequestWithIncludeFilter(Mailboxname, "\"" + this.IncludeFolder + "\"", backupFilePath, ref strCMD);
+                        AddDebugMessage(TraceType.VERBOSE, "Command: " + strCMD);
                     }
                 }
                 else
@@ -487,22 +486,22 @@ namespace RBExch2010
                     {
                         if (!this.bExcludeListAvailable)
                         {
-                            this.AddDebugMessage(TraceType.Debug, "Starting backup of Mailbox Item: " + Item + ". BType: Incremental(email/items after " + LastTime.ToString() + ")");
+                            this.AddDebugMessage(TraceType.DEBUG, "Starting backup of Mailbox Item: " + Item + ". BType: Incremental(email/items after " + LastTime.ToString() + ")");
                             lstBackupRequest = m_RExec.CreateIncrementalBackupRequest(Mailboxname, backupFilePath, LastTime, DateTime.Now.AddDays(1), ref strCMD);
-                            AddDebugMessage(TraceType.Verbose, "Command: " + strCMD);
+                            AddDebugMessage(TraceType.VERBOSE, "Command: " + strCMD);
                         }
                         else
                         {
-                            this.AddDebugMessage(TraceType.Debug, "Starting backup of Mailbox Item: " + Item + ". BType: Incremental(email/items after " + LastTime.ToString() + ",with Exclude Filter)");
+                            this.AddDebugMessage(TraceType.DEBUG, "Starting backup of Mailbox Item: " + Item + ". BType: Incremental(email/items after " + LastTime.ToString() + ",with Exclude Filter)");
                             lstBackupRequest = m_RExec.CreateIncrementalBackupRequestWithExcludeFilter(Mailboxname, strExcludeList, backupFilePath, LastTime, DateTime.Now.AddDays(1), ref strCMD);
-                            AddDebugMessage(TraceType.Verbose, "Command: " + strCMD);
+                            AddDebugMessage(TraceType.VERBOSE, "Command: " + strCMD);
                         }
                     }
                     else
                     {
-                        this.AddDebugMessage(TraceType.Debug, "Starting backup of Mailbox\\Folder Item: " + Item + ". BType: Incremental(email/items after " + LastTime.ToString() + ",with Include Filter)");
-                        lstBackupRequest = m_RExec.CreateIncrementalBackupRequestIncludeWithFilter(Mailboxname, this.IncludeFolder, backupFilePath, LastTime, DateTime.Now.AddDays(1), ref strCMD);
-                        AddDebugMessage(TraceType.Verbose, "Command: " + strCMD);
+                        this.AddDebugMessage(TraceType.DEBUG, "Starting backup of Mailbox\\Folder Item: " + Item + ". BType: Incremental(email/items after " + LastTime.ToString() + ",with Include Filter)");
+                        lstBackupRequest = m_RExec.CreateIncrementalBackupRequestIncludeWithFilter(Mailboxname, "\"" + this.IncludeFolder + "\"", backupFilePath, LastTime, DateTime.Now.AddDays(1), ref strCMD);
+                        AddDebugMessage(TraceType.VERBOSE, "Command: " + strCMD);
                     }
                 }
                 if (lstBackupRequest.Count > 0)
@@ -511,19 +510,19 @@ namespace RBExch2010
                     StatusCheckTimer = new System.Timers.Timer(1000);
                     this.StatusCheckTimer.Elapsed += new System.Timers.ElapsedEventHandler(this.OnStatusCheck);
                     this.StatusCheckTimer.Start();
-                    AddDebugMessage(TraceType.Verbose, "RequestID: " + this.RequestID);
+                    AddDebugMessage(TraceType.VERBOSE, "RequestID: " + this.RequestID);
                 }
                 else
                 {
                     this.strSessionError = "Backup could not start for Mailbox: " + Mailboxname;
                     bBackupHasErrors = true;
                     bBackupInProgress = false;
-                    AddDebugMessage(TraceType.Verbose, "CommandExecuted: " + strCMD);
+                    AddDebugMessage(TraceType.VERBOSE, "CommandExecuted: " + strCMD);
                 }
             }
             catch (Exception exception1)
             {
-                AddDebugMessage(TraceType.Error, exception1.Message);
+                AddDebugMessage(TraceType.ERROR, exception1.Message);
                 this.strSessionError = exception1.Message;
                 bBackupHasErrors = true;
                 bBackupInProgress = false;
@@ -550,14 +549,14 @@ namespace RBExch2010
                         if ((GetAllRestoreRequest.Status == "InProgress") || (GetAllRestoreRequest.Status == "Queued"))
                         {
                             bRestoreInProgress = true;
-                            this.AddDebugMessage(TraceType.Verbose, "Mailbox Restore is in progress");
+                            this.AddDebugMessage(TraceType.VERBOSE, "Mailbox Restore is in progress");
                         }
                         else if (GetAllRestoreRequest.Status == "Completed")
                         {
                             bRestoreInProgress = false;
                             bRestoreSucessful = true;
                             this.StatusCheckTimer.Enabled = false;
-                            this.AddDebugMessage(TraceType.Debug, "Mailbox Restore Completed");
+                            this.AddDebugMessage(TraceType.DEBUG, "Mailbox Restore Completed");
                             this.RemoveRestoreRequest(this.RequestID);
                         }
                         else if (GetAllRestoreRequest.Status == "Failed")
@@ -566,7 +565,7 @@ namespace RBExch2010
                             bRestoreSucessful = false;
                             this.bRestoreHasErrors =true;
                             this.StatusCheckTimer.Enabled = false;
-                            this.AddDebugMessage(TraceType.Debug, "Mailbox Restore Failed");
+                            this.AddDebugMessage(TraceType.DEBUG, "Mailbox Restore Failed");
                             this.RemoveRestoreRequest(this.RequestID);
                         }
                         break;
@@ -575,7 +574,7 @@ namespace RBExch2010
             }
             catch (Exception exception1)
             {
-                this.AddDebugMessage(TraceType.Error, "Error in Restore Status Check: " + exception1.Message);
+                this.AddDebugMessage(TraceType.ERROR, "Error in Restore Status Check: " + exception1.Message);
             }
         }
 
@@ -590,14 +589,14 @@ namespace RBExch2010
                         if ((GetAllBackupRequest.Status == "InProgress") || (GetAllBackupRequest.Status == "Queued"))
                         {
                             this.bBackupInProgress = true;
-                            this.AddDebugMessage(TraceType.Verbose, "Mailbox Backup is in progress");
+                            this.AddDebugMessage(TraceType.VERBOSE, "Mailbox Backup is in progress");
                         }
                         else if (GetAllBackupRequest.Status == "Completed")
                         {
                             this.bBackupInProgress = false;
                             this.bBackupSuccessful = true;
                             this.StatusCheckTimer.Enabled = false;
-                            this.AddDebugMessage(TraceType.Debug, "Mailbox Backup Completed");
+                            this.AddDebugMessage(TraceType.DEBUG, "Mailbox Backup Completed");
                             this.RemoveBackupRequest(this.RequestID);
                         }
                         else if (GetAllBackupRequest.Status == "Failed")
@@ -607,7 +606,7 @@ namespace RBExch2010
                             this.bBackupInProgress = false;
                             this.bBackupSuccessful = false;
                             this.StatusCheckTimer.Enabled = false;
-                            this.AddDebugMessage(TraceType.Debug, "Mailbox Backup Failed");
+                            this.AddDebugMessage(TraceType.DEBUG, "Mailbox Backup Failed");
                             this.RemoveBackupRequest(this.RequestID);
                         }
                         break;
@@ -618,7 +617,7 @@ namespace RBExch2010
             {
                 if (!exception1.Message.StartsWith("The state of the current PowerShell instance is not valid for this operation"))
                 {
-                      this.AddDebugMessage(TraceType.Error, "Error in Backup Status Check: " + exception1.Message);
+                      this.AddDebugMessage(TraceType.ERROR, "Error in Backup Status Check: " + exception1.Message);
                 }
             }
         }
@@ -637,7 +636,7 @@ namespace RBExch2010
             }
             catch (Exception exception1)
             {
-                this.AddDebugMessage(TraceType.Error, "Error in ClearAllBackupRequests: " + exception1.Message);
+                this.AddDebugMessage(TraceType.ERROR, "Error in ClearAllBackupRequests: " + exception1.Message);
             }
         }
         
@@ -649,7 +648,7 @@ namespace RBExch2010
             }
             catch (Exception exception)
             {
-                this.AddDebugMessage(TraceType.Error, "Error in RemoveBackupRequest: " + exception.Message);
+                this.AddDebugMessage(TraceType.ERROR, "Error in RemoveBackupRequest: " + exception.Message);
             }
         }
         
@@ -661,7 +660,7 @@ namespace RBExch2010
             }
             catch (Exception exception)
             {
-                this.AddDebugMessage(TraceType.Error, "Error in RemoveRestoreRequest: " + exception.Message);
+                this.AddDebugMessage(TraceType.ERROR, "Error in RemoveRestoreRequest: " + exception.Message);
             }
         }
 
@@ -698,7 +697,7 @@ namespace RBExch2010
                         if (strPathitems[1] != "")
                         {
                             IncludeFolder = strPathitems[1];
-                            this.AddDebugMessage(TraceType.Verbose, "Include Folder: " + IncludeFolder);
+                            this.AddDebugMessage(TraceType.VERBOSE, "Include Folder: " + IncludeFolder);
                             this.bMailboxLevel = false;
                         }
                         else
@@ -723,7 +722,7 @@ namespace RBExch2010
                         if (strPathitems[1] != "")
                         {
                             IncludeFolder = strPathitems[1];
-                            this.AddDebugMessage(TraceType.Verbose, "Include Folder: " + IncludeFolder);
+                            this.AddDebugMessage(TraceType.VERBOSE, "Include Folder: " + IncludeFolder);
                             bMailboxLevel = false;
                         }
                         else
@@ -745,7 +744,7 @@ namespace RBExch2010
                     if (strPathitems[1] != "")
                     {
                         IncludeFolder = strPathitems[1];
-                        AddDebugMessage(TraceType.Verbose, "Include Folder: " +IncludeFolder);
+                        AddDebugMessage(TraceType.VERBOSE, "Include Folder: " +IncludeFolder);
                         bMailboxLevel = false;
                     }
                     else
@@ -771,7 +770,7 @@ namespace RBExch2010
                         }
                     }
                 }
-                AddDebugMessage(TraceType.Verbose, "Mailboxname:" + trueMailboxname);
+                AddDebugMessage(TraceType.VERBOSE, "Mailboxname:" + trueMailboxname);
                 
                 return trueMailboxname;
             }
@@ -818,7 +817,7 @@ namespace RBExch2010
             }
             catch (Exception exception)
             {
-                this.AddDebugMessage(TraceType.Error, exception.Message);
+                this.AddDebugMessage(TraceType.ERROR, exception.Message);
                 bMailboxesAvailable = false;
                 return null;
             }
@@ -873,7 +872,7 @@ namespace RBExch2010
 
             switch (traceType)
             {
-                case TraceType.Error:
+                case TraceType.ERROR:
                     if (!bRestore)
                     {
                         clsLog.WriteLog("[Error] " + message, 0, 1);
@@ -884,7 +883,7 @@ namespace RBExch2010
                     }
                     break;
 
-                case TraceType.Verbose:
+                case TraceType.VERBOSE:
                     if (!bRestore)
                     {
                         clsLog.WriteLog("[DEBUG] " + message, 3, 1);
@@ -895,7 +894,7 @@ namespace RBExch2010
                     }
                     break;
 
-                case TraceType.Debug:
+                case TraceType.DEBUG:
                     if (!bRestore)
                     {
                         clsLog.WriteLog(message, 0, 1);
@@ -1067,6 +1066,8 @@ namespace RBExch2010
             set
             {
                 this.ExcludeFolderList = value;
+                this.strExcludeList = value == null ? "" : this.GetExcludeString(value);
+                this.bExcludeListAvailable = this.strExcludeList != "";
             }
         }
 

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 
 namespace Exchange.Mailbox.Backup
 {
-    public enum TraceType{INFO = 0, ERROR, DEBUG}
+    public enum TraceType{INFO = 0, ERROR, DEBUG, VERBOSE}
     
     public class DebugMessage
     {
@@ -15,7 +15,8 @@ namespace Exchange.Mailbox.Backup
         {
            {TraceType.INFO, "Information"},
            {TraceType.ERROR, "Error"},
-           {TraceType.DEBUG, "Debug"}
+           {TraceType.DEBUG, "Debug"},
+           {TraceType.VERBOSE, "Verbose"}
 
         };
 

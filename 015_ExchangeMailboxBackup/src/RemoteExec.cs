@@ -650,12 +650,9 @@ namespace Exchange.Mailbox.Backup{
                 result = this.m_ExchangePS.Invoke();
                 if (this.m_ExchangePS.Streams.Error.Count > 0)
                 {
-                    StringBuilder stderr = new StringBuilder();
-                    foreach (ErrorRecord err in this.m_ExchangePS.Streams.Error)
-                    {
-                        stderr.Append(err.Exception.Message);
-                    }
-                    throw new Exception(stderr.ToString());
+                    ExchangePSException stderr = new ExchangePSException(this.m_ExchangePS.Streams.Error);
+                    this.m_ExchangePS.Streams.Error.Clear();
+                    throw stderr;
                 }
                 return result;
             }
