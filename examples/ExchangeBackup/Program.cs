@@ -7,6 +7,7 @@ using System.IO;
 using System.Threading;
 using ADODB.ExOLEDB;
 using ExchangeBackup;
+using ICSharpCode.SharpZipLib.Zip;
 using WebDav;
 
 namespace ExchangeBackupExample
@@ -16,9 +17,11 @@ namespace ExchangeBackupExample
         public static int Main(string[] args)
         {
             string work = Path.GetFullPath(args.Length > 0 ? args[0] : Path.Combine(Path.GetTempPath(), "exchange-backup-example"));
+            if (Directory.Exists(work)) Directory.Delete(work, true);
             SampleStore.Create(Path.Combine(work, "store"));
             string temp = work + "\\backup\\";
             string catalog = Path.Combine(work, "backup.mdb");
+            DataStandIn.Catalog.CreateFile(catalog);
             using (WebDavAnswerer webDav = new WebDavAnswerer(SampleStore.Domain))
             {
                 Environment.SetEnvironmentVariable(Configuration.WebDavHostVariable, webDav.Host);
@@ -47,7 +50,12 @@ namespace ExchangeBackupExample
                     Console.WriteLine("Backup " + node[0] + "\\" + node[1] + ": success " + session.isBackupSuccess
                         + (session.hasBackupErrors ? ", error " + session.BackupErrorMessage : ""));
                     foreach (string file in Directory.GetFiles(target.Replace('\\', '/'), "*.rbexag", SearchOption.AllDirectories))
+                    {
                         Console.WriteLine("  archive " + file.Substring(work.Length + 1).Replace('\\', '/'));
+                        using (ZipFile zip = new ZipFile(file))
+                            foreach (ZipEntry entry in zip)
+                                Console.WriteLine("    " + entry.Name);
+                    }
                 }
 
                 Console.WriteLine("Changing the store: Inbox/Welcome.EML and Projects/Kickoff.EML deleted");

@@ -1,27 +1,38 @@
-// Part of the ADODB stand-in: the seam to the backup catalog database (Access/Jet "backup.mdb" or
-// SQL Server), for connections whose provider is not ExOLEDB. Opener turns (provider, connection
-// string, user, password) into an open ADO.NET connection; the catalog database stand-in fills it.
-// While it is empty, opening such a connection fails as ADO does for a provider that is not installed.
+// Part of the ADODB stand-in: connections whose provider is not ExOLEDB reach the backup catalog
+// database (Access/Jet "backup.mdb", or SQL Server through SQLOLEDB), through the catalog database
+// stand-in's core (stubs/Data/DataStandIn: the database as a SQLite file, the given SQL turned into
+// SQLite's). Its errors come back as COM errors, as ADO raises them.
 using System;
-using System.Data;
 using System.Runtime.InteropServices;
+using DataStandIn;
 
 namespace ADODB
 {
-    public static class CatalogBackend
+    internal static class CatalogBackend
     {
-        /// <summary>provider, connection string, user, password -> ADO.NET connection (opened here if it is not).</summary>
-        public static Func<string, string, string, string, IDbConnection> Opener;
-
-        internal static IDbConnection Open(string provider, string connectionString, string user, string password, int timeout)
+        internal static Database Open(string provider, string connectionString)
         {
-            Func<string, string, string, string, IDbConnection> opener = Opener;
-            if (opener == null)
-                throw new COMException("Provider cannot be found. It may not be properly installed. (" + provider + ")", unchecked((int)0x800A0E7A));
-            IDbConnection c = opener(provider, connectionString, user, password);
-            if (c.State != ConnectionState.Open)
-                c.Open();
-            return c;
+            bool sqlServer = provider != null && provider.StartsWith("SQL", StringComparison.OrdinalIgnoreCase);
+            try
+            {
+                return Database.Open(connectionString, sqlServer);
+            }
+            catch (Exception ex)
+            {
+                throw new COMException(ex.Message, unchecked((int)0x80004005));
+            }
+        }
+
+        internal static StandInDataReader Query(Database db, string sql)
+        {
+            try
+            {
+                return db.Query(sql);
+            }
+            catch (Exception ex)
+            {
+                throw new COMException(ex.Message, unchecked((int)0x80040E14));
+            }
         }
     }
 }

@@ -2,11 +2,11 @@
 // The provider picks the backend: "ExOLEDB.DataSource" (or a file://./backofficestorage/ URL as the
 // connection string) opens the Exchange store kept in folders (ExOLEDB/FolderStore.cs); any other
 // provider (Microsoft.Jet.OLEDB.4.0, SQLOLEDB, ...) is the backup catalog database, opened through
-// CatalogBackend (CatalogBackend.cs).
+// the catalog database stand-in (CatalogBackend.cs).
 using System;
-using System.Data;
 using System.Runtime.InteropServices;
 using ADODB.ExOLEDB;
+using DataStandIn;
 
 namespace ADODB
 {
@@ -27,7 +27,7 @@ namespace ADODB
         /// <summary>The store URL this connection is bound to, when it is an ExOLEDB one.</summary>
         internal string StoreUrl { get; private set; }
         /// <summary>The catalog database connection, when it is not an ExOLEDB one.</summary>
-        internal IDbConnection Catalog { get; private set; }
+        internal Database Catalog { get; private set; }
 
         internal static COMException Closed()
         {
@@ -64,7 +64,7 @@ namespace ADODB
             }
             else
             {
-                Catalog = CatalogBackend.Open(provider, cs, UserID, Password, CommandTimeout);
+                Catalog = CatalogBackend.Open(provider, cs);
             }
             this.ConnectionString = cs;
             State = (int)ObjectStateEnum.adStateOpen;

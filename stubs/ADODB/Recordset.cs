@@ -45,22 +45,17 @@ namespace ADODB
             }
             else
             {
-                using (IDbCommand cmd = conn.Catalog.CreateCommand())
+                using (IDataReader reader = CatalogBackend.Query(conn.Catalog, sql))
                 {
-                    cmd.CommandText = sql;
-                    cmd.CommandTimeout = conn.CommandTimeout;
-                    using (IDataReader reader = cmd.ExecuteReader())
+                    string[] names = new string[reader.FieldCount];
+                    for (int i = 0; i < names.Length; i++) names[i] = reader.GetName(i);
+                    _names = names;
+                    while (reader.Read())
                     {
-                        string[] names = new string[reader.FieldCount];
-                        for (int i = 0; i < names.Length; i++) names[i] = reader.GetName(i);
-                        _names = names;
-                        while (reader.Read())
-                        {
-                            object[] values = new object[names.Length];
-                            reader.GetValues(values);
-                            _rows.Add(values);
-                            _locations.Add(null);
-                        }
+                        object[] values = new object[names.Length];
+                        reader.GetValues(values);
+                        _rows.Add(values);
+                        _locations.Add(null);
                     }
                 }
             }
