@@ -8,7 +8,6 @@ using Microsoft.Win32;
 using System.Management;
 using System.ServiceProcess;
 using System.Security.Principal;
-using Exchange = ExchangeBackup;
 namespace Restore.UIControls
 {
     public partial class RestoreUIControl : System.Windows.Forms.UserControl
@@ -29,7 +28,7 @@ namespace Restore.UIControls
             bool psBlocked = false;
             bool bUpdateFailure = false;
             bool bIs64Bit = false;
-            Exchange.Session rbexch = new Exchange.Session();
+            ExchangeBackup.Session rbexch = new ExchangeBackup.Session();
 
             delList.Add(" ");
             if (cRestoreList.ExchRestoreCount() > 0)
@@ -377,7 +376,7 @@ namespace Restore.UIControls
            
             bExchRestoreinProgress = false;
         }
-        private void RestoreExchange(Exchange.Session exchBackup)
+        private void RestoreExchange(ExchangeBackup.Session exchBackup)
         {
             ArrayList list;
             ArrayList delList = new ArrayList();

@@ -1,0 +1,169 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Windows.Forms;
+using Restore.UIControls;
+using Xunit;
+
+namespace RestoreUIControls.Tests
+{
+    public class RestoreUIControlTests : IClassFixture<Catalog>
+    {
+        private readonly Catalog catalog;
+
+        public RestoreUIControlTests(Catalog catalog) { this.catalog = catalog; }
+
+        private HostForm OpenHost()
+        {
+            return Ui.Run(() =>
+            {
+                var host = new HostForm(catalog);
+                host.Show();
+                Application.DoEvents();
+                return host;
+            });
+        }
+
+        // Fills the search as the user does and presses Search; returns when the Loading dialog has closed.
+        private static void Search(HostForm host, string mask, string set, int dateChoice, DateTime from, DateTime to)
+        {
+            Ui.Run(() =>
+            {
+                host.Part<TextBox>("txtSearchString").Text = mask;
+                host.Part<ComboBox>("cmbBackupset").Text = set;
+                host.Part<ComboBox>("cmbDate").SelectedIndex = dateChoice;
+                host.Part<DateTimePicker>("dtpFrom").Value = from;
+                host.Part<DateTimePicker>("dtpTo").Value = to;
+                host.Part<Button>("btnSearch").PerformClick();
+            });
+        }
+
+        private static List<string> Files(HostForm host)
+        {
+            return Ui.Run(() =>
+            {
+                var files = new List<string>();
+                Walk(host.Part<TreeView>("tvwSelection").Nodes, files);
+                files.Sort();
+                return files;
+            });
+        }
+
+        private static void Walk(TreeNodeCollection nodes, List<string> files)
+        {
+            foreach (TreeNode n in nodes)
+            {
+                if (n.Nodes.Count == 0) files.Add(n.FullPath);
+                Walk(n.Nodes, files);
+            }
+        }
+
+        private static TreeNode Node(HostForm host, string fullPath)
+        {
+            var all = new List<TreeNode>();
+            Action<TreeNodeCollection> walk = null;
+            walk = nodes => { foreach (TreeNode n in nodes) { all.Add(n); walk(n.Nodes); } };
+            walk(host.Part<TreeView>("tvwSelection").Nodes);
+            return all.First(n => n.FullPath == fullPath);
+        }
+
+        [Fact]
+        public void Search_by_mask_set_and_dates_fills_the_tree_with_the_matching_files()
+        {
+            HostForm host = OpenHost();
+            try
+            {
+                Search(host, ".doc", "Documents", 4, Catalog.Day1, Catalog.Day1);
+
+                Assert.Equal(".doc", host.LastSearch.SearchString);
+                Assert.Equal("Documents", host.LastSearch.BackupSet);
+                Assert.False(host.LastSearch.AllDate);
+                Assert.Equal(Catalog.Day1.Date, host.LastSearch.DateFrom);
+                Assert.Equal(Catalog.Day1.Date, host.LastSearch.DateTo);
+                Assert.Equal(new[] { @"C:\Users\ann\docs\letter.doc", @"C:\Users\ann\docs\report.doc" }, Files(host));
+                Assert.True(Ui.Run(() => host.Part<Button>("btnSearch").Enabled));
+            }
+            finally { Ui.Run(() => host.Close()); }
+        }
+
+        [Fact]
+        public void Marking_a_folder_marks_its_files_raises_Checked_for_each_and_counts_them()
+        {
+            HostForm host = OpenHost();
+            try
+            {
+                Search(host, "", "All", 0, Catalog.Day1, Catalog.Day2);
+                Assert.Equal(6, Files(host).Count);
+
+                Ui.Run(() => Node(host, @"C:\Users\ann\docs").Checked = true);
+
+                Assert.Equal(new long[] { 1, 2, 3, 4 }, host.Marked.OrderBy(i => i));
+                Assert.True(Ui.Run(() => Node(host, @"C:\Users\ann\docs\old\memo.doc").Checked));
+                Assert.False(Ui.Run(() => Node(host, @"C:\Users\ann\pics\beach.jpg").Checked));
+                Assert.Equal("4", Ui.Run(() => host.Part<Label>("lblFilesSelected").Text));
+                Assert.Equal(Manager.FileSize(7500), Ui.Run(() => host.Part<Label>("lblBytesSelected").Text));
+
+                Ui.Run(() => Node(host, @"C:\Users\ann\docs").Checked = false);
+
+                Assert.Equal(new long[] { 1, 2, 3, 4 }, host.Unmarked.OrderBy(i => i));
+                Assert.Equal("0", Ui.Run(() => host.Part<Label>("lblFilesSelected").Text));
+            }
+            finally { Ui.Run(() => host.Close()); }
+        }
+
+        [Fact]
+        public void Clearing_the_search_empties_the_tree_and_the_selection()
+        {
+            HostForm host = OpenHost();
+            try
+            {
+                Search(host, "report", "All", 0, Catalog.Day1, Catalog.Day2);
+                Ui.Run(() => Node(host, @"C:\Users\ann\pics\report.doc").Checked = true);
+                Assert.Equal(2, Files(host).Count);
+
+                Ui.Run(() => host.Part<Button>("btnAdd").PerformClick());
+
+                Assert.Empty(Files(host));
+                Assert.Equal("", Ui.Run(() => host.Part<Label>("lblFilesSelected").Text));
+                Assert.Equal(0, Ui.Run(() => host.Part<colRestore>("cRestoreList").Count));
+            }
+            finally { Ui.Run(() => host.Close()); }
+        }
+
+        [Fact]
+        public void A_failed_host_search_closes_the_Loading_dialog()
+        {
+            HostForm host = OpenHost();
+            try
+            {
+                host.FailSearch = true;
+                IAsyncResult click = Ui.Post(() => host.Part<Button>("btnSearch").PerformClick());
+                bool closed = click.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(20));
+                if (!closed)
+                    Ui.Post(() => host.Part<frmLoading>("fLoading").Hide());
+
+                Assert.True(closed, "the Loading dialog stayed open");
+                Assert.True(Ui.Run(() => host.Part<Button>("btnSearch").Enabled));
+            }
+            finally { Ui.Run(() => host.Close()); }
+        }
+
+        [Fact]
+        public void FTPParameters_keeps_the_local_mirror_the_host_passes()
+        {
+            HostForm host = OpenHost();
+            try
+            {
+                colRestore list = Ui.Run(() =>
+                {
+                    host.UI.FTPParameters("user", "pass", "127.0.0.1", "21", "", "/tmp/ref", "/tmp/patch", true, "/mirror");
+                    return host.Part<colRestore>("cRestoreList");
+                });
+
+                Assert.True(list.LocalBackup);
+                Assert.Equal("/mirror", list.LocalBackupDir);
+            }
+            finally { Ui.Run(() => host.Close()); }
+        }
+    }
+}
