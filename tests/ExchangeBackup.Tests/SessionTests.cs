@@ -144,6 +144,18 @@ namespace ExchangeBackup.Tests
         }
 
         [Fact]
+        public void ItemThatFailsIsReportedAndLeavesNoPartialArchive()
+        {
+            Environment.SetEnvironmentVariable(Configuration.WebDavHostVariable, "127.0.0.1:1");   // no WebDAV answer for the list
+
+            string target = Backup("MailBoxes", "jdoe@example.com");
+
+            Assert.True(_session.hasBackupErrors);
+            Assert.Contains("Team.EML", _session.BackupErrorMessage);
+            Assert.Equal("Jane Roe.EML.item.rbexag,directory.metadata.rbexag", string.Join(",", Entries(Archive(Path.Combine(target, "Contacts")))));
+        }
+
+        [Fact]
         public void MissingObjectsReportThroughTheSessionErrors()
         {
             Backup("MailBoxes", "jdoe@example.com\\Drafts");
