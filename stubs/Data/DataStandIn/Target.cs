@@ -89,7 +89,7 @@ namespace DataStandIn
         /// <summary>The ODBC connection string that opens the SQLite file.</summary>
         public string OdbcConnectionString
         {
-            get { return "Driver=SQLite3;Database=" + Path + ";Timeout=30000;NoCreat=1"; }
+            get { return "Driver=SQLite3;Database=" + Path + ";Timeout=10000;NoCreat=1"; }
         }
 
         private static string Get(DbConnectionStringBuilder b, string key)
