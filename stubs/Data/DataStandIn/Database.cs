@@ -84,7 +84,7 @@ namespace DataStandIn
         /// <summary>A reader over the rows (its typed getters convert what SQLite keeps to the type asked for).</summary>
         public StandInDataReader Query(string sql, params object[] values)
         {
-            return new StandInDataReader(Reader(Command(sql, values), CommandBehavior.Default, null));
+            return new StandInDataReader(Reader(Command(sql, values), CommandBehavior.Default, null, e => e));
         }
 
         /// <summary>The rows in a table.</summary>
@@ -149,12 +149,12 @@ namespace DataStandIn
             return cmd;
         }
 
-        internal ReaderSource Reader(OdbcCommand cmd, CommandBehavior behavior, Action closeConnection)
+        internal ReaderSource Reader(OdbcCommand cmd, CommandBehavior behavior, Action closeConnection, Func<StandInException, Exception> error)
         {
             try
             {
                 OdbcDataReader inner = Run(() => cmd.ExecuteReader());
-                return new ReaderSource(inner, cmd, (behavior & CommandBehavior.CloseConnection) != 0 ? closeConnection : null);
+                return new ReaderSource(inner, cmd, (behavior & CommandBehavior.CloseConnection) != 0 ? closeConnection : null, error);
             }
             catch
             {
@@ -202,12 +202,14 @@ namespace DataStandIn
     /// <summary>What a shim's data reader reads from (opaque to callers).</summary>
     public sealed class ReaderSource
     {
-        internal ReaderSource(OdbcDataReader reader, OdbcCommand command, Action closeConnection)
+        internal ReaderSource(OdbcDataReader reader, OdbcCommand command, Action closeConnection, Func<StandInException, Exception> error)
         {
-            Reader = reader; Command = command; CloseConnection = closeConnection;
+            Reader = reader; Command = command; CloseConnection = closeConnection; Error = error;
         }
         internal OdbcDataReader Reader { get; private set; }
         internal OdbcCommand Command { get; private set; }
         internal Action CloseConnection { get; private set; }
+        /// <summary>The shim's exception for an error met while reading.</summary>
+        internal Func<StandInException, Exception> Error { get; private set; }
     }
 }

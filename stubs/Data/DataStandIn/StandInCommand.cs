@@ -71,7 +71,7 @@ namespace DataStandIn
         {
             OdbcCommand cmd = Build();
             StandInConnection connection = _connection;
-            return CreateReader(Guard(() => connection.Db.Reader(cmd, behavior, connection.Close)));
+            return CreateReader(Guard(() => connection.Db.Reader(cmd, behavior, connection.Close, connection.CreateException)));
         }
 
         private T Guard<T>(Func<T> action)

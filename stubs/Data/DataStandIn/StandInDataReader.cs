@@ -20,9 +20,9 @@ namespace DataStandIn
 
         private IDataReader Inner { get { return _source.Reader; } }
 
-        public override bool Read() { return Database.Run(() => Inner.Read()); }
+        public override bool Read() { return Guard(() => Inner.Read()); }
         public override bool NextResult() { return false; }
-        public override bool HasRows { get { return Database.Run(() => _source.Reader.HasRows); } }
+        public override bool HasRows { get { return Guard(() => _source.Reader.HasRows); } }
         public override int Depth { get { return 0; } }
         public override bool IsClosed { get { return _closed; } }
         public override int RecordsAffected { get { return Inner.RecordsAffected; } }
@@ -104,6 +104,12 @@ namespace DataStandIn
             int n = (int)Math.Max(0, Math.Min(length, data.Length - dataOffset));
             data.CopyTo((int)dataOffset, buffer, bufferOffset, n);
             return n;
+        }
+
+        private T Guard<T>(Func<T> action)
+        {
+            try { return Database.Run(action); }
+            catch (StandInException e) { throw _source.Error(e); }
         }
 
         public override void Close()
