@@ -226,7 +226,7 @@ namespace RemoteExchClient
             string strResult = strDefault;
             if (System.IO.File.Exists(strFile))
             {
-                string[] s = System.IO.File.ReadAllLines(AppDomain.CurrentDomain.BaseDirectory + "\\ExchangeService.ini");
+                string[] s = System.IO.File.ReadAllLines(strFile);
                 for (int i = 0; i < s.Length; i++)
                 {
                     if (s[i].Contains(strName))

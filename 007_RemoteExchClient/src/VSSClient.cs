@@ -35,7 +35,7 @@ namespace RemoteExchClient
         [DllImport("kernel32", EntryPoint = "GetPrivateProfileString")]
         private static extern int GetPrivateProfileString(int section, string key, string defaultValue, [MarshalAs(UnmanagedType.LPArray)] byte[] result, int size, string fileName);
         #endregion
-        private string sErrorMsg = "";
+        private string sErrorMsg = null;
         public VssClient()
         {
             CreateConn();
@@ -220,7 +220,7 @@ namespace RemoteExchClient
             if (File.Exists(strFile))
             {
 
-                string[] s = File.ReadAllLines(AppDomain.CurrentDomain.BaseDirectory + "\\ExchangeService.ini");
+                string[] s = File.ReadAllLines(strFile);
                 for (int i = 0; i < s.Length; i++)
                 {
                     if (s[i].Contains(strName))

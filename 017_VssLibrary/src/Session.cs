@@ -127,6 +127,8 @@ namespace VssLibrary
             strBackupStamp = sBackupStamp;
             bCancelBackup = false;
             _backupSucess = false;
+            bIntegrityFailed = false;
+            bDiffIntegrityFailed = false;
             backupThread = new Thread(StartBackup);
             backupThread.IsBackground = true;
             backupThread.Start();

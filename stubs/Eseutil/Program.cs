@@ -1,6 +1,7 @@
 // Stand-in for Exchange's Eseutil.exe (the modes VssLibrary runs), over the stand-in store's files: a database or
 // log file starts with the line "ESE-MD5 <md5 of the rest of the file in hex>"; a file whose rest does not match
 // (or without that line) has a bad checksum.
+// The file is the last argument.
 //   Eseutil /k /i <database>   checksum of a database: "<n> bad checksums"
 //   Eseutil /k <log>           checksum of a log file: "Integrity check passed/failed for log file: <file>"
 //   Eseutil /mh <database>     header dump; "Log Required: a-b (0xa-0xb)" from the log generations found beside the
@@ -17,8 +18,8 @@ namespace Eseutil
     {
         public static int Main(string[] args)
         {
-            string file = args.LastOrDefault(a => !a.StartsWith("/"));
-            string mode = string.Join(" ", args.Where(a => a.StartsWith("/"))).ToLowerInvariant();
+            string file = args.LastOrDefault();
+            string mode = string.Join(" ", args.Take(Math.Max(args.Length - 1, 0))).ToLowerInvariant();
             Console.WriteLine("Extensible Storage Engine Utilities (stand-in)");
             if (file == null || !File.Exists(file))
             {
