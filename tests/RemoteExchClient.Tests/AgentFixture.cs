@@ -50,8 +50,10 @@ namespace RemoteExchClient.Tests
             var info = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ExchangeBackupAgent.exe") + "\" \"" + ini + "\"");
             info.UseShellExecute = false;
             info.RedirectStandardOutput = true;
+            info.RedirectStandardError = true;
             info.WorkingDirectory = Root;
             _agent = Process.Start(info);
+            _agent.BeginErrorReadLine();
             string line = _agent.StandardOutput.ReadLine();
             if (line == null || !line.StartsWith("Exchange Backup Agent running"))
                 throw new InvalidOperationException("The agent did not start: " + line);
