@@ -35,7 +35,7 @@ namespace RBRestoreControl
 							strPath = args[2];
 							strIni = args[3];
 							if(File.Exists(strPath)){
-								rbRestoreControl batch = new rbRestoreControl(strPath, strEncryptionKey, strIni);
+								rbRestoreControl batch = new rbRestoreControl(false, strPath, Path.GetDirectoryName(Path.GetFullPath(strPath)));
 								batch.ShowDialog();
 							}
 						}

@@ -14,7 +14,6 @@ using System.IO.Compression;
 using Microsoft.Experimental.IO;
 
 using Dart.PowerTCP.Ftp;
-using DESUse;
 
 using Restore.UIControls;
 

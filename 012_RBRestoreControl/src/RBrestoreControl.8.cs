@@ -9,9 +9,7 @@ using System.IO;
 using Xceed.Zip;
 using Xceed.FileSystem;
 
-using RBClientServer;
 using RBSysLibNet82;
-using RBSysLibNetCom;
 using Restore.UIControls;
 using Microsoft.Experimental.IO;
 

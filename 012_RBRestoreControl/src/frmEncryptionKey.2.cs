@@ -273,7 +273,8 @@ namespace RBRestoreControl
 				}
 				if (File.Exists(strFile))
 				{
-					if(Restore.UIControls.Manager.sCommArg=="DR")
+					bool bHelper = File.Exists(Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "RBRecovery.exe"));
+					if(bHelper && Restore.UIControls.Manager.sCommArg=="DR")
 					{
 						if(Restore.UIControls.Manager.bsDRLog)
 						{
@@ -281,7 +282,7 @@ namespace RBRestoreControl
 						}
 						Process.Start("RBRecovery.exe", "\"" + strFile+"$$$"+Restore.UIControls.Manager.sCommArg + "\"");
 					}
-					else
+					else if (bHelper)
 					{
 						if(Restore.UIControls.Manager.bsDRLog)
 						{
@@ -293,7 +294,7 @@ namespace RBRestoreControl
 						}
 						catch (Exception pex)
 						{
-							if (pex.Message.ToString() == "The system cannot find the file specified")
+							if (pex is System.ComponentModel.Win32Exception)
 							{
 								string appPathExe = Path.GetDirectoryName(Application.ExecutablePath);						
 								appPathExe = rbManager.AppendBS(appPathExe) + @"RBRecovery.exe";
@@ -325,7 +326,7 @@ namespace RBRestoreControl
 						rbManager.WriteLog("Process.End().");
 					}
 					this.btnNext.Enabled = false;
-					System.Threading.Thread.Sleep(4000);
+					if (bHelper) System.Threading.Thread.Sleep(4000);
 					this.btnNext.Enabled = true;
 		
 					string appPath = Path.GetDirectoryName(Application.ExecutablePath);
@@ -340,7 +341,7 @@ namespace RBRestoreControl
 							rbManager.WriteLog("Recover.ini is exists.");
 						}
 					}
-					else
+					else if (bHelper)
 					{
 						if(Restore.UIControls.Manager.bsDRLog)
 						{
@@ -350,7 +351,7 @@ namespace RBRestoreControl
 						System.Threading.Thread.Sleep(3000);
 						this.btnNext.Enabled = true;
 					}
-					if (File.Exists(rbManager.AppendBS(appPath) + "Recover.ini"))
+					if (!bHelper || File.Exists(rbManager.AppendBS(appPath) + "Recover.ini"))
 					{	
 						appPath =  rbManager.AppendBS(appPath) + @"Recover.ini"; 
 						if(Restore.UIControls.Manager.bsDRLog)

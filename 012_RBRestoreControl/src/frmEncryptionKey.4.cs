@@ -6,14 +6,10 @@ namespace RBRestoreControl
 	using System.Windows.Forms;
 	using System.Data;
 	using System.Data.SqlClient;
-	using MSApp;
-	using MSAccount;
 	using Microsoft.Win32;
-	using RBRestoreLibrary;
 	using Restore.UIControls;
+	using static Restore.UIControls.RestoreUIControl;
 	using Xceed.FileSystem;
-	using Xceed.Compression;
-	using Xceed.Compression.Formats;
 	using Xceed.Zip;
 	using Dart.PowerTCP.Ftp;
     /// <summary>

@@ -6,13 +6,8 @@ using System.IO;
 
 using Xceed.FileSystem;
 using Xceed.Zip;
-using RBSql2KLib;
-using RBSqlLib;
-using RBDashboardManager;
 using System.Diagnostics;
-using RBRecoveryWindows;
 using Restore.UIControls;
-using WebServicesPackage;
 
 using Dart.PowerTCP.Ftp;
 

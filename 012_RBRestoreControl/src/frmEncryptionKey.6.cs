@@ -95,7 +95,7 @@ namespace RBRestoreControl
             {
                 do
                 {
-                    if (!ftpClient.Connected) DoLogin(false, out bNoConnectRetry);
+                    if (!ftpClient.Connected) DoLogin(false, ref bNoConnectRetry);
                     bStatus = DownloadFile(sDownload, sHostFile, sSubFolder);
                     if (!bStatus)
                     {
@@ -243,12 +243,12 @@ namespace RBRestoreControl
 
         private void frmEncryptionKey_Load(object sender, EventArgs e)
         {
-            string sPath = @"C:\RestoreAgent";
+            string sPath = LocalPath(@"C:\RestoreAgent");
             if (!Directory.Exists(sPath))
                 Directory.CreateDirectory(sPath);
 
             //Clear temp
-            string sdir = @"C:\Temp\DR\";
+            string sdir = LocalPath(@"C:\Temp\DR\");
             if (!Directory.Exists(sdir))
             {
                 Directory.CreateDirectory(sdir);
@@ -447,12 +447,12 @@ namespace RBRestoreControl
                 bool bCodeAlreadyFound = false;
                 if (rbManager.strOverrideRoot == null || rbManager.strOverrideRoot == "")
                 {
-                    sLatestFolder = GetLatestFolderSQL(sRootFolder, out sTempFolderName);
+                    sLatestFolder = GetLatestFolderSQL(sRootFolder, ref sTempFolderName);
                 }
                 else
                 {
                     string strTempLatestFolder = rbManager.strOverrideRoot;
-                    sLatestFolder = GetLatestFolderSQLNew(sRootFolder, out sTempFolderName, strTempLatestFolder);
+                    sLatestFolder = GetLatestFolderSQLNew(sRootFolder, ref sTempFolderName, strTempLatestFolder);
                 }
                 IncrementProgress(10);
                 if (sLatestFolder != null)

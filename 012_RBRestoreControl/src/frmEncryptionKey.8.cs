@@ -9,7 +9,7 @@ using System.Windows.Forms;
 using System.Timers;
 using System.Threading;
 using Microsoft.Experimental.IO;
-using RBRestore.UIControls;
+using Restore.UIControls;
 using RBSysLibNet82;
 
 namespace RBRestoreControl

@@ -5,7 +5,6 @@ using System.Security.Cryptography;
 using System.Net.NetworkInformation;
 using Microsoft.Win32;
 
-using RBBB;
 using Dart.PowerTCP.Ftp;
 
 using Restore.UIControls;

@@ -25,6 +25,8 @@ namespace RBRestoreControl {
 		}
 
 		private void btnOK_Click(object sender, EventArgs e) {
+			General.FTPURL = txtServerAddress.Text;
+			General.FTPPort = txtServerPort.Text;
 			if (cbOverrideDR.Checked) {
 				if (txtRoot.Text.Trim() != "") {
 					rbManager.strOverrideRoot = txtRoot.Text;

@@ -13,8 +13,6 @@ using Xceed.FileSystem;
 using Microsoft.Win32;
 
 using Restore.UIControls;
-using Restore.ZipAndSplit;
-using Restore.UIControls.Folder;
 using Microsoft.Experimental.IO;
 
 

@@ -7,8 +7,6 @@ using System.Data.OleDb;
 using System.IO;
 using System.Text;
 using System.Resources;
-using RBDNA1;
-using RBSysLib;
 using Restore.UIControls;
 using System.Linq;
 

@@ -49,7 +49,6 @@ namespace RBRestoreControl
         
 		private int intFleCNT = 0;
 
-        private RestoreUIControl RBrestoreUI;
 
         private System.ComponentModel.IContainer components = null;
 		#endregion
