@@ -182,6 +182,7 @@ Module modDecrypt
 			If RegOpenKey(HKEY_LOCAL_MACHINE, "Software\Microsoft\Windows\CurrentVersion\Uninstall\", hKey) = 0 Then
 				tmpKeyBuf = Space(255)
 				Do While RegEnumKeyEx(hKey, DavidCount, tmpKeyBuf, NameSize, 0, vbNullString, 0, 0) = DavidSAM
+					If Err.Number <> 0 Then Exit Do ' the call raised an error: Resume Next would go on here for ever
 					If InStr(StripNulls(VB.Left(tmpKeyBuf, NameSize)), "948CE7CB-9D25-11D4-9C95-000039A6B115") Then
 						prodid = LocalRegistry.GetLocalMachineRegSetting("Software\Microsoft\Windows\CurrentVersion\Uninstall\" & VB.Left(tmpKeyBuf, NameSize), "ProductID", "")
 						AltProductID = prodid
