@@ -41,8 +41,7 @@ namespace System.Management.Automation.StandIn
             m_Store = store;
             m_ComputerName = info.ComputerName;
             m_ExchangeShell = (info.ShellUri ?? "").EndsWith("Microsoft.Exchange", StringComparison.OrdinalIgnoreCase);
-            string domain = info.Credential.UserName.Split('\\')[0];
-            m_DomainDn = string.Join(",", domain.Split('.').Select(p => "DC=" + p));
+            m_DomainDn = MailboxStore.DomainDn(info.Credential.UserName);
             m_Cmdlets = new[]
             {
                 new Cmdlet("Get-ExchangeServer", true, "Identity", "", "", b => GetExchangeServer(b["Identity"])),
@@ -80,6 +79,7 @@ namespace System.Management.Automation.StandIn
             if (info.Credential == null || string.IsNullOrEmpty(user) || !user.Equals(info.Credential.UserName, StringComparison.OrdinalIgnoreCase)
                 || Plain(info.Credential.Password) != (password ?? ""))
                 throw new PSRemotingTransportException(failed + "Access is denied.");
+            DirectoryServer.EnsureStarted();
             return new ExchangeHost(store, info);
         }
 

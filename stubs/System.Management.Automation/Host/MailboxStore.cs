@@ -6,7 +6,8 @@
 //   .../<Alias>/<Folder>[/<Subfolder>...]/  its mail folders
 //   .../<Folder>/<message file>             a message; its Received time is the file's last write time
 //   <store>/directory.txt                   the directory: OrganizationalUnit=<name> and RoleAssignment=<name> lines
-// The server accepts one account: EXCHANGE_STANDIN_USER (domain\user) with EXCHANGE_STANDIN_PASSWORD.
+// The server accepts one account: EXCHANGE_STANDIN_USER (domain\user) with EXCHANGE_STANDIN_PASSWORD. Its domain's
+// directory answers LDAP where EXCHANGE_STANDIN_LDAP says (DirectoryServer.cs).
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -44,6 +45,12 @@ namespace System.Management.Automation.StandIn
         {
             string host = (name ?? "").Split('.')[0];
             return Servers.FirstOrDefault(d => d.Name.Equals(host, StringComparison.OrdinalIgnoreCase));
+        }
+
+        /// <summary>The distinguished name of the domain of an account (example.local\user: DC=example,DC=local).</summary>
+        internal static string DomainDn(string account)
+        {
+            return string.Join(",", (account ?? "").Split('\\')[0].Split('.').Select(p => "DC=" + p));
         }
 
         internal static IEnumerable<DirectoryInfo> Databases(DirectoryInfo server)
