@@ -1,6 +1,7 @@
 /* Stands in for Windows' netapi32.dll: NetShareAdd, the call 005 (AD_ShareUtil) makes to share its Exchange temp
  * folder, and the Exchange stand-in's WMI Win32_Share.Create. A share \\server\name is made reachable the way
  * Mono's MONO_IOMAP=all reads such a path: as /server/name, a symbolic link to the shared folder.
+ * Built by stubs/native/Native.targets as libNetapi32.so, the name Mono looks for [DllImport("Netapi32.dll")] by.
  * Levels 2 and 502 (same leading fields); the strings are UTF-16 as Windows passes them. */
 #include <errno.h>
 #include <limits.h>
