@@ -149,6 +149,28 @@ namespace RestoreUIControls.Tests
         }
 
         [Fact]
+        public void Another_culture_takes_the_texts_from_its_language_file()
+        {
+            string lang = System.IO.Path.Combine(catalog.Folder, "Culture", "Deutsch");
+            System.IO.Directory.CreateDirectory(lang);
+            System.IO.File.WriteAllText(System.IO.Path.Combine(lang, "Deutsch.ini"), "[restore]\r\nbtnRestore=Wiederherstellen\r\nlblSearch=Dateiname:\r\n");
+            Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings", true).SetValue("Culture", "Deutsch");
+            HostForm host = null;
+            try
+            {
+                host = OpenHost();
+                Assert.Equal("Wiederherstellen", Ui.Run(() => host.Part<Button>("btnRestore").Text));
+                Assert.Equal("Dateiname:", Ui.Run(() => host.Part<Label>("lblSearch").Text));
+                Assert.Equal("Backup Set:", Ui.Run(() => host.Part<Label>("lblbackupset").Text));
+            }
+            finally
+            {
+                Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings", true).SetValue("Culture", "English US");
+                if (host != null) Ui.Run(() => host.Close());
+            }
+        }
+
+        [Fact]
         public void FTPParameters_keeps_the_local_mirror_the_host_passes()
         {
             HostForm host = OpenHost();
