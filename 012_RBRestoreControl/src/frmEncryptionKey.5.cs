@@ -89,7 +89,7 @@ namespace RBRestoreControl
                         string sShowText = null;
                         sNewServer = CurrentServer(true);  //get the next server
 
-                        if (sFTPError.Substring(0, 3) == "530")//IF THE USER NAME AND PASSWORD IS INCORRECT
+                        if (sFTPError.Contains("Response: 530"))//IF THE USER NAME AND PASSWORD IS INCORRECT
                         {
                             if (bPrompt == true) System.Windows.Forms.MessageBox.Show(sFTPError, "Connection Failed"); else setDisplayText(sFTPError);
                             break;
@@ -993,7 +993,7 @@ namespace RBRestoreControl
                             rbManager.WriteLog("itPosKey : 5", 0);
                         }
                         #endregion EnableLogging
-                        Login(strURL, intPort, sUser, sPass);
+                        Login(strURL, intPort, sUser, sPass, this.sAccount, ref bOKToRun);
                     }
                 }
                 else
@@ -1017,7 +1017,7 @@ namespace RBRestoreControl
                         rbManager.WriteLog("itPosKey : 6", 0);
                     }
                     #endregion EnableLogging
-                    Login(strURL, intPort, sUser, sPass);
+                    Login(strURL, intPort, sUser, sPass, this.sAccount, ref bOKToRun);
                 }
                 this.sFTPDirectory = "/";
 

@@ -34,8 +34,9 @@ namespace RBRestoreControl
 		private string sAccount = null;
 		private string strFTPURL = null;
 		private string strFTPPort = null;
-		private string sFTPurl = null;
-		private string sFTPport = null;
+		// The key file's server address and port: the same fields the connection reads.
+		private string sFTPurl { get { return strFTPURL; } set { strFTPURL = value; } }
+		private string sFTPport { get { return strFTPPort; } set { strFTPPort = value; } }
 		private int intPort = 0;
 		private string sFTPDirectory = "/";
 		private string sFTPError = "";
