@@ -265,7 +265,7 @@ namespace RBRestoreControl
 		{
 			Manager.WriteLog("Loading RBrestoreUI_RestoreFinished() start...");
 			try {
-				oleDB.Close();
+				if (oleDB != null) oleDB.Close();
 				GetLongPaths256(Manager.strLPID, Manager.strLPBSID);
 				Manager.objds256 = dsLPaths256;
 				if (Manager.sDPathNew == "") {

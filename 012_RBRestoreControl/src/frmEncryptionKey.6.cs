@@ -443,7 +443,7 @@ namespace RBRestoreControl
             try
             {
                 sTempPath = sTemPath;
-                frmMyServer.cmbMethod.SelectedIndex = 0;
+                frmMyServer.cmbMethod.SelectedIndex = cmbMethodIndex;
                 bool bCodeAlreadyFound = false;
                 if (rbManager.strOverrideRoot == null || rbManager.strOverrideRoot == "")
                 {

@@ -38,7 +38,7 @@ namespace RBRestoreControl
             try
             {
                 sTempPath = sTemPath;
-                frmMyServer.cmbMethod.SelectedIndex = 0;
+                frmMyServer.cmbMethod.SelectedIndex = cmbMethodIndex;
 
                 bool bookstatus = false;
                 if ((rbManager.strOverrideRoot != null) && (rbManager.strOverrideRoot != ""))
@@ -280,7 +280,7 @@ namespace RBRestoreControl
             try
             {
                 sTempPath = sTemPath;
-                frmMyServer.cmbMethod.SelectedIndex = 0;
+                frmMyServer.cmbMethod.SelectedIndex = cmbMethodIndex;
                 rbManager.WriteLog("Calling DoDisaster_SQL()...", 0);
                 ftpClient = new Dart.PowerTCP.Ftp.Ftp();
                 this.strFTPURL = FTPUrl;

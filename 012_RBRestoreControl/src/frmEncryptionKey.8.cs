@@ -41,7 +41,7 @@ namespace RBRestoreControl
 			try
 			{
 			destination=sTemPath;
-			frmMyServer.cmbMethod.SelectedIndex=0;
+			frmMyServer.cmbMethod.SelectedIndex=cmbMethodIndex;
 			rbManager.WriteLog("Calling DoDisaster_Access()...", 0);
 			ftpClient = new Dart.PowerTCP.Ftp.Ftp();
 			strFTPURL = FTPUrl;
@@ -318,8 +318,8 @@ namespace RBRestoreControl
 			try
 			{
 				miFailsafeIX = 0;
-				if (gbForcePassive) ftpClient.Passive = true;
-				ftpClient.Timeout = gFTPTimeout;
+				if (bForcePassie) ftpClient.Passive = true;
+				ftpClient.Timeout = Convert.ToInt32(FTPTimeout);
 				rbManager.WriteLog("Connecting to server...",0);
 				strServer = CurrentServer(false);
 				while (!bConnected)
@@ -678,7 +678,7 @@ namespace RBRestoreControl
 			catch(Exception e_x)
 			{
 				rbManager.WriteLog("Error in DecompressFile() - " + e_x.Message.ToString(),0);
-				functionReturnValue = true;
+				functionReturnValue = false;
 			}
 			
 			return functionReturnValue;

@@ -646,7 +646,7 @@ namespace RBRestoreControl
 		{
 			try
 			{
-				Microsoft.Win32.RegistryKey key1 = node.OpenSubKey(nodepath, true);
+				Microsoft.Win32.RegistryKey key1 = node.CreateSubKey(nodepath);
 				key1.SetValue(keyname, nodevalue);
 			}
 			catch (Exception ex)

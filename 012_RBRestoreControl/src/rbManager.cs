@@ -881,6 +881,7 @@ namespace RBRestoreControl
 
                     objSQLUtil.ADO_SQLConnection = objConnection;
                     strPath = objSQLUtil.GetDbDefaultLocation(strSQLbakFile);
+                    if (sSQLdataFile != null && sSQLdataFile != "") strPath = sSQLdataFile;
 
                     if (Restore.UIControls.Manager.bsDRLog == true)
                     {
@@ -888,7 +889,7 @@ namespace RBRestoreControl
 
                     }
                     string strRedirectFullPath = null;
-                    if (strPath.Length > 3) strRedirectFullPath = strPath.Substring(0, 3);
+                    if (strPath.Length > 3) strRedirectFullPath = Path.GetPathRoot(strPath);
                     if ((strRedirectFullPath == null) || (!(Directory.Exists(strRedirectFullPath))))
                     {
                         isOK = false;
