@@ -33,7 +33,7 @@ namespace Restore.UIControls
 
                     if (!(String.IsNullOrEmpty(sRedirFolder)))
                     {
-                        sRedirFolder = sRedirFolder.Substring(0, 2) + "RestoreControloverride";
+                        sRedirFolder = sRedirFolder.Substring(0, 2) + "\\RestoreControloverride";
                         if (System.IO.Directory.Exists(sRedirFolder) == false)
                         {
                             sRedirFolder = "C:\\RestoreControloverride";
@@ -168,8 +168,8 @@ namespace Restore.UIControls
                         }
                         else
                         {
-                            Manager.BmrRestoreLocation = fldrRestore.SelectedPath;
-                            Manager.RestoreLocation = fldrRestore.SelectedPath;
+                            Manager.BmrRestoreLocation = strRedirect;
+                            Manager.RestoreLocation = strRedirect;
                             Manager.IsVhdRestore = true;
                         }
 
@@ -424,13 +424,15 @@ namespace Restore.UIControls
                                     Exch2010RedirectLocation = fldrRestore.SelectedPath;
 
                                 }
+                                else
+                                    Exch2010RedirectLocation = "";
 
                             }
                             else
                             {
                                 Exch2010RedirectLocation = strRedirect;
                             }
-                            if (Exch2010RedirectLocation != "" || Exch2010RedirectLocation != null)
+                            if (!string.IsNullOrEmpty(Exch2010RedirectLocation))
                             {
                                 Manager.WriteLog("Exchange Redirect Location: " + Exch2010RedirectLocation, 0);
                                 bExch2010Redirect = true;

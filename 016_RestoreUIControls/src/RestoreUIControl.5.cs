@@ -471,6 +471,10 @@ namespace Restore.UIControls
 			catch (Exception ex)
 			{
                 Manager.WriteLog("Error in Exchange Restore: " + ex.Message, 0);
+				cRestoreList.UpdateAllExchItems("Exchange Server Restore Failed, Reason: " + ex.Message, 5);
+				cRestoreList.RemoveAllExchangeItems();
+				hasExchangeRestoreErrors = true;
+				bExchRestoreinProgress = false;
 			}
 		}
 	}

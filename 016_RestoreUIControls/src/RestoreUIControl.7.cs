@@ -271,7 +271,9 @@ namespace Restore.UIControls
 			{
 				sSystemPath = GetSysRoot();
 				sClientTempPath = sSystemPath + "\\Temp";
-				sClientTempPath = sClientTempPath.Replace("\\Windows", "");
+				sClientTempPath = sClientTempPath.Replace("\\Windows", "") + "\\NTFS";
+				if (!String.IsNullOrEmpty(this.sClientTempPath))
+					sClientTempPath = this.sClientTempPath;
 
 				if (!sSystemPath.Contains("Windows"))
 					sSystemPath = sSystemPath + "\\Windows\\system32\\";
