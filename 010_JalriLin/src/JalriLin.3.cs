@@ -8,7 +8,7 @@ namespace JalriLin
     using System.Drawing;
     using System.IO;
     using System.Windows.Forms;
-    using Delete.UIControls;
+    using Restore.UIControls;
     using Microsoft.Win32;
 
     public partial class jalriLin : Form
@@ -907,9 +907,9 @@ namespace JalriLin
                             try
                             {
                                 command.Connection = oleDB;
+                                if (oleDB.State != ConnectionState.Open) oleDB.Open();
                                 command.CommandText = sQuery;
                                 command.ExecuteNonQuery();
-                                oleDB.Close();
                                 command = null;
                             }
                             catch(Exception exception)
@@ -925,9 +925,9 @@ namespace JalriLin
                             try
                             {
                                 command2.Connection = this.sqlConn;
+                                if (sqlConn.State != ConnectionState.Open) sqlConn.Open();
                                 command2.CommandText = sQuery;
                                 command2.ExecuteNonQuery();
-                                sqlConn.Close();
                                 command2 = null;
                             }
                             catch(Exception exception2)

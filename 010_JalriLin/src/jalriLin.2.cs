@@ -18,7 +18,7 @@ namespace JalriLin
     {
       long iCount = 0;
 
-      Delete.UIControls.cRestore itemR=null;
+      Restore.UIControls.cRestore itemR=null;
       string sFilename;
       string sExtension;
       string sDateStamp;
@@ -43,9 +43,9 @@ namespace JalriLin
       bool bPatchExists = false;
       string OrigStore = null;
 
-      Delete.UIControls.Manager.WriteLog("CALLING AddMarkedFilestoRestore()...");
+      Restore.UIControls.Manager.WriteLog("CALLING AddMarkedFilestoRestore()...");
 
-      if (Delete.UIControls.Manager.DBType == 0)
+      if (Restore.UIControls.Manager.DBType == 0)
       {
         try
         {
@@ -53,9 +53,10 @@ namespace JalriLin
           RBrestoreUI.setTempPathParams(this.getRefPath(), "");
 
           oCmd.Connection = this.oleDB;
+          if (this.oleDB.State != ConnectionState.Open) this.oleDB.Open();
           oCmd.CommandText = "SELECT * From [Catalog] Where [Delete]=-1 Order By [DateStamp] DESC";
 
-          Delete.UIControls.Manager.WriteLog("QUERY - " + oCmd.CommandText);
+          Restore.UIControls.Manager.WriteLog("QUERY - " + oCmd.CommandText);
       
           OleDbDataReader oReader = oCmd.ExecuteReader();
 
@@ -145,7 +146,7 @@ namespace JalriLin
               if ((sPatchStore != null) && (File.Exists(sPatchStore)))
                 bPatchExists = true;
               
-              itemR = new Delete.UIControls.cRestore(lID, sFilename, sExtension, 
+              itemR = new Restore.UIControls.cRestore(lID, sFilename, sExtension, 
                 sSubFolder, lSetName, dtDateStamp, sAttr, sFilename, iStore, sStoreName, 
                 iEncrypt, sPlugIn, oFileName, dOrigSize, dPrepSize, iPatch, "",
                 false, "");
@@ -171,10 +172,10 @@ namespace JalriLin
         }
         catch (Exception exc)
         {
-          Delete.UIControls.Manager.WriteLog("ERROR in AddMarkedFilestoRestore() - " + exc.Message);
+          Restore.UIControls.Manager.WriteLog("ERROR in AddMarkedFilestoRestore() - " + exc.Message);
         }
       }
-      else if (Delete.UIControls.Manager.DBType == 1)
+      else if (Restore.UIControls.Manager.DBType == 1)
       {
         try
         {
@@ -182,9 +183,10 @@ namespace JalriLin
           RBrestoreUI.setTempPathParams(this.getRefPath(), "");
 
           oCmd.Connection = this.sqlConn;
+          if (this.sqlConn.State != ConnectionState.Open) this.sqlConn.Open();
           oCmd.CommandText = "SELECT * From [Catalog] Where [Delete]=-1 Order By [DateStamp] DESC";
 
-          Delete.UIControls.Manager.WriteLog("QUERY - " + oCmd.CommandText);
+          Restore.UIControls.Manager.WriteLog("QUERY - " + oCmd.CommandText);
       
           SqlDataReader oReader = oCmd.ExecuteReader();
 
@@ -274,7 +276,7 @@ namespace JalriLin
               if ((sPatchStore != null) && (File.Exists(sPatchStore)))
                 bPatchExists = true;
               
-              itemR = new Delete.UIControls.cRestore(lID, sFilename, sExtension, 
+              itemR = new Restore.UIControls.cRestore(lID, sFilename, sExtension, 
                 sSubFolder, lSetName, dtDateStamp, sAttr, sFilename, iStore, sStoreName, 
                 iEncrypt, sPlugIn, oFileName, dOrigSize, dPrepSize, iPatch, "",
                 false, "");
@@ -300,7 +302,7 @@ namespace JalriLin
         }
         catch (Exception exc)
         {
-          Delete.UIControls.Manager.WriteLog("ERROR in AddMarkedFilestoRestore() - " + exc.Message);
+          Restore.UIControls.Manager.WriteLog("ERROR in AddMarkedFilestoRestore() - " + exc.Message);
         }
       }
 
@@ -308,18 +310,18 @@ namespace JalriLin
 
     private void GetLongPaths()
     {
-      Delete.UIControls.Manager.WriteLog("CALLING GetLongPaths()...");
+      Restore.UIControls.Manager.WriteLog("CALLING GetLongPaths()...");
 
       string sSelect = "";
 
       try
       {
         sSelect = "Select [PathID], [LongPath] from [LongPaths]";
-        Delete.UIControls.Manager.WriteLog("QUERY - " + sSelect);
+        Restore.UIControls.Manager.WriteLog("QUERY - " + sSelect);
 
-        DataTable oData = new DataTable();
+        DataTable oData = dsLongPaths = new DataTable();
 
-        if (Delete.UIControls.Manager.DBType == 0)
+        if (Restore.UIControls.Manager.DBType == 0)
         {
           try
           {
@@ -340,10 +342,10 @@ namespace JalriLin
           }
           catch(Exception exc)
           {
-            Delete.UIControls.Manager.WriteLog("ERROR in GetLongPaths() - " + exc.Message.ToString());
+            Restore.UIControls.Manager.WriteLog("ERROR in GetLongPaths() - " + exc.Message.ToString());
           }
         }
-        else if (Delete.UIControls.Manager.DBType == 1)
+        else if (Restore.UIControls.Manager.DBType == 1)
         {
           try
           {
@@ -364,13 +366,13 @@ namespace JalriLin
           }
           catch(Exception exc)
           {
-            Delete.UIControls.Manager.WriteLog("ERROR in GetLongPaths() - " + exc.Message.ToString());
+            Restore.UIControls.Manager.WriteLog("ERROR in GetLongPaths() - " + exc.Message.ToString());
           }
         }
       }
       catch (Exception exc1)
       {
-        Delete.UIControls.Manager.WriteLog("ERROR in GetLongPaths() - " + exc1.Message.ToString());
+        Restore.UIControls.Manager.WriteLog("ERROR in GetLongPaths() - " + exc1.Message.ToString());
       }
     }
   }

@@ -10,7 +10,7 @@ using System.Runtime.Remoting.Messaging;
 using System.Runtime.Remoting;
 
 using Dart.PowerTCP.Ftp;
-using Delete.UIControls;
+using Restore.UIControls;
 
 namespace JalriLin {
     public partial class jalriLin : System.Windows.Forms.Form {
@@ -48,7 +48,7 @@ namespace JalriLin {
                         }
                     }
                     catch (Exception ex) {
-                        oleDB.Close();
+                        sqlConn.Close();
                     }
                 }
             }
@@ -131,6 +131,7 @@ namespace JalriLin {
                     OleDbCommand cmd = new OleDbCommand();
                     try {
                         cmd.Connection = oleDB;
+                        if (oleDB.State != ConnectionState.Open) oleDB.Open();
                         cmd.CommandText = sQuery;
 
                         OleDbDataReader oleReader = cmd.ExecuteReader();
@@ -427,6 +428,7 @@ namespace JalriLin {
                     OleDbCommand cmd = new OleDbCommand();
                     try {
                         cmd.Connection = oleDB;
+                        if (oleDB.State != ConnectionState.Open) oleDB.Open();
                         cmd.CommandText = sQuery;
                         cmd.ExecuteNonQuery();
                         bResult = true;
@@ -441,6 +443,7 @@ namespace JalriLin {
                     SqlCommand cmd = new SqlCommand();
                     try {
                         cmd.Connection = sqlConn;
+                        if (sqlConn.State != ConnectionState.Open) sqlConn.Open();
                         cmd.CommandText = sQuery;
                         cmd.ExecuteNonQuery();
                         bResult = true;

@@ -15,7 +15,7 @@ using Dart.PowerTCP.Ftp;
 
 
 
-using Delete.UIControls;
+using Restore.UIControls;
 using Microsoft.Win32;
 
 namespace JalriLin

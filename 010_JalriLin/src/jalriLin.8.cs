@@ -4,7 +4,7 @@ using System.IO;
 using System.Windows.Forms;
 using System.Data.SqlClient;
 using System.Text;
-using Delete.UIControls;
+using Restore.UIControls;
 
 using Dart.PowerTCP.Ftp;
 using System.Security.Cryptography;

@@ -3,7 +3,7 @@ using System.IO;
 using System.Windows.Forms;
 using System.Data.OleDb;
 
-using Delete.UIControls;
+using Restore.UIControls;
 
 namespace JalriLin
 {
@@ -80,6 +80,7 @@ namespace JalriLin
 
                 OleDbCommand cmd = new OleDbCommand();
                 cmd.Connection = oleDB;  // SQL Connection
+                if (oleDB.State != System.Data.ConnectionState.Open) oleDB.Open();
 
                 // Load variables from FullCatalog record.
                 iCatalogID = cRestCopy.RcdID;

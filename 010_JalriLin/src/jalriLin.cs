@@ -9,7 +9,7 @@ using System.Data.OleDb;
 using System.Runtime.InteropServices;
 using System.Text.RegularExpressions;
 using Dart.PowerTCP.Ftp;
-using Delete.UIControls;
+using Restore.UIControls;
 
 namespace JalriLin
 {
@@ -53,7 +53,7 @@ namespace JalriLin
 
         private System.ComponentModel.IContainer components;
         private Dart.PowerTCP.Ftp.Ftp ftp1;
-        private RestoreUI RBrestoreUI;
+        private RestoreUIControl RBrestoreUI;
 
         // hook procedure 
         private static HookProc dlgHookProc;
@@ -179,6 +179,7 @@ namespace JalriLin
                 Manager.DBServer = sDBServer;
                 Manager.DBUser = sDBUser;
                 Manager.DBPass = sDBPass;
+                Manager.DBPath = _DBPath;
                 Manager.DevLog = "TRUE";
                 defBackupSet = Convert.ToString(hklmRemoteBackup.GetValue("BackupSet"));
 
@@ -283,6 +284,7 @@ namespace JalriLin
                     Manager.DBServer = sDBServer;
                     Manager.DBUser = sDBUser;
                     Manager.DBPass = sDBPass;
+                    Manager.DBPath = _DBPath;
                     Manager.DevLog = "TRUE";
                     defBackupSet = Convert.ToString(hklmRemoteBackup.GetValue("BackupSet"));
                 }

@@ -1,0 +1,153 @@
+using System;
+using System.Data;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Xunit;
+using Ui = Tests.Shared.WindowThread;
+
+namespace JalriLin.Tests
+{
+    public class JalriLinTests : IClassFixture<Catalog>
+    {
+        private readonly Catalog catalog;
+
+        public JalriLinTests(Catalog catalog)
+        {
+            this.catalog = catalog;
+            catalog.Settings("English US");
+            catalog.Mark();
+        }
+
+        // Opens the dialog as a calling program does, lets the user search for the mask, then closes it.
+        private static void Searched(string mask, Action<jalriLin> then)
+        {
+            jalriLin dialog = Ui.Run(() =>
+            {
+                var opened = new jalriLin();
+                opened.Show();
+                Application.DoEvents();
+                return opened;
+            });
+            try
+            {
+                Dialog.Search(dialog, mask);
+                then(dialog);
+            }
+            finally { Ui.Run(() => dialog.Close()); }
+        }
+
+        private static void Tick(jalriLin dialog, string file, bool on)
+        {
+            Ui.Run(() => Dialog.File(dialog, file).Checked = on);
+        }
+
+        private static string[] Names(jalriLin dialog)
+        {
+            return Ui.Run(() => Dialog.Files(dialog)).Select(f => Path.GetFileName(f.Substring(0, f.IndexOf(" - ")).Replace('\\', '/'))).OrderBy(n => n).ToArray();
+        }
+
+        [Fact]
+        public void A_search_lists_the_files_that_match()
+        {
+            Searched(".doc", dialog => Assert.Equal(new[] { "letter.doc", "report.doc" }, Names(dialog)));
+        }
+
+        // Each search closes the catalog connection; ticks after it (and after each other) still write.
+        [Fact]
+        public void Ticking_and_unticking_a_file_sets_and_clears_its_Delete_mark()
+        {
+            Searched("docs", dialog =>
+            {
+                Tick(dialog, "report.doc", true);
+                Assert.Equal(new long[] { 1 }, catalog.Marked());
+                Tick(dialog, "budget.xls", true);
+                Assert.Equal(new long[] { 1, 3 }, catalog.Marked());
+                Tick(dialog, "report.doc", false);
+                Assert.Equal(new long[] { 3 }, catalog.Marked());
+            });
+        }
+
+        // The SQL Server catalog (DBType 1): the same search and marks, through SqlClient.
+        [Fact]
+        public void With_the_SQL_Server_catalog_a_search_lists_the_files_and_a_tick_marks_one()
+        {
+            catalog.MakeSqlServerCatalog();
+            catalog.Settings("English US", 1);
+            catalog.Mark();
+            Searched("docs", dialog =>
+            {
+                Assert.Equal(new[] { "budget.xls", "letter.doc", "report.doc" }, Names(dialog));
+                Tick(dialog, "letter.doc", true);
+                Assert.Equal(new long[] { 2 }, catalog.Marked());
+            });
+        }
+
+        // A catalog older than the [Delete] column gets it at the first tick.
+        [Fact]
+        public void A_tick_on_a_catalog_without_the_Delete_column_adds_it_and_marks_the_file()
+        {
+            catalog.DropDeleteColumn();
+            try
+            {
+                Searched("beach", dialog =>
+                {
+                    Tick(dialog, "beach.jpg", true);
+                    Assert.Equal(new long[] { 4 }, catalog.Marked());
+                });
+            }
+            finally { catalog.RestoreFullCatalog(); }
+        }
+
+        // Opening with files marked asks whether to load them: the prompt's buttons read as the language file
+        // names them (user32's hook); Yes brings the marked files back, ticked; No clears the marks.
+        [Theory]
+        [InlineData("Oui")]
+        [InlineData("Non")]
+        public void On_opening_the_earlier_marks_are_resumed_or_cleared(string answer)
+        {
+            string lang = Path.Combine(catalog.Folder, "Culture", "Francais");
+            Directory.CreateDirectory(lang);
+            File.WriteAllText(Path.Combine(lang, "Francais.ini"),
+                "[delete]\nMsg4=Des fichiers sont marqués. Les charger ?\nMsg5=Reprendre\n[progress]\nbtnYes=Oui\nbtnNo=Non\n");
+            catalog.Settings("Francais");
+            catalog.Mark(2, 4);
+
+            jalriLin dialog = null;
+            IAsyncResult opening = Ui.Post(() => { dialog = new jalriLin(); dialog.Show(); });
+            try
+            {
+                Form prompt = Ui.WaitFor(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.Text == "Reprendre"
+                    && f.Controls.OfType<Button>().Any(b => b.Text == "Non")));
+                Ui.Run(() =>
+                {
+                    Assert.Equal(new[] { "Non", "Oui" }, prompt.Controls.OfType<Button>().Select(b => b.Text).OrderBy(t => t));
+                    prompt.Controls.OfType<Button>().First(b => b.Text == answer).PerformClick();
+                });
+                Assert.True(opening.AsyncWaitHandle.WaitOne(20000));
+
+                if (answer == "Oui")
+                {
+                    Assert.Equal(new[] { "beach.jpg", "letter.doc" }, Names(dialog));
+                    Assert.True(Ui.Run(() => Dialog.Leaves(Dialog.Part<TreeView>(dialog, "tvwSelection").Nodes).All(n => n.Checked)));
+                    Assert.Equal(new long[] { 2, 4 }, catalog.Marked());
+                }
+                else
+                {
+                    Assert.Empty(Names(dialog));
+                    Assert.Empty(catalog.Marked());
+                }
+            }
+            finally { Ui.Run(() => dialog?.Close()); }
+        }
+
+        // A caller without a window: the silent form reads the rows marked for delete.
+        [Fact]
+        public void The_silent_form_reads_the_marked_rows()
+        {
+            catalog.Mark(1, 3);
+            DataSet marked = Ui.Run(() => new jalriLin(true, "").DeleteQuery());
+            Assert.Equal(new long[] { 1, 3 }, marked.Tables[0].Rows.Cast<DataRow>().Select(r => Convert.ToInt64(r["ID"])).OrderBy(i => i));
+        }
+    }
+}
