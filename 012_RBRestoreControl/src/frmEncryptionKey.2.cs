@@ -131,7 +131,7 @@ namespace RBRestoreControl
 				if (Restore.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Restore.UIControls.Manager.DevLog.ToUpper() == "SREST")
 					Restore.UIControls.Manager.WriteLog("Error in DecompressFile() - " + e.Message.ToString(), 3);
 			}
-			return true;
+			return false;
 		}
 
 		private string File_Rename(string strSource, string strDest)

@@ -221,6 +221,8 @@ namespace RBRestoreControl
                 MessageBox.Show("Error: " + ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
                 ShowDisplay(true);
             }
+            if (strFinalPath != null)
+                HandOnKey(txtEncryptionKey.Text, chkText.Checked, txtRoot.Text);
             return strFinalPath;            
         }
 
@@ -484,6 +486,8 @@ namespace RBRestoreControl
             {
 			    Manager.WriteLog("Error in DoServerDisaster() - " + ex.Message.ToString(), 0);
             }
+            if (strFinalPath != null)
+                HandOnKey(txtKey.Text, chkAscii.Checked, null);
 
             return strFinalPath;
             

@@ -170,7 +170,7 @@ namespace RBRestoreControl
                     Manager.WriteLog("DBType - " + Manager.DBType.ToString());
                     if (Manager.DBType == 0)
                     {
-                        _DBPath = Manager.DBPath.ToString();
+                        if (_DBPath == null) _DBPath = Manager.DBPath.ToString();
                     }
                     else
                     {

@@ -64,6 +64,7 @@ namespace RBRestoreControl
                         Restore.UIControls.Manager.WriteLog("Error in GetLongPaths() - " + tErr.Message.ToString());
                     }
                 }
+                dsLongPaths = oDT;
 			}
 			catch (System.Exception err) 
 			{		

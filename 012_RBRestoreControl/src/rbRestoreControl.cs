@@ -65,6 +65,7 @@ namespace RBRestoreControl
                 string strPath = AppDomain.CurrentDomain.BaseDirectory;
 
                 _DBPath = Path.Combine(strPath, "backup.mdb");
+                UseGivenCatalog();
 
                 if (File.Exists(Path.Combine(strPath, "rbicon.ico")))
                 {
@@ -95,6 +96,8 @@ namespace RBRestoreControl
                 
                 _DBPath = strMDB;
                 _sTemp = strTemp;
+                _sRoot = Manager.UserRootFolder;
+                UseGivenCatalog();
 
                 if (File.Exists(Path.Combine(strPath, "rbicon.ico")))
                 {
@@ -124,6 +127,7 @@ namespace RBRestoreControl
                 _sRoot = strRootPath;
 
                 _sTemp = strTemp;
+                UseGivenCatalog();
 
                 if (File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "rbicon.ico")))
                 {

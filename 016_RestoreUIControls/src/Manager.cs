@@ -10,7 +10,7 @@ namespace Restore.UIControls
     /// code they have in common is the restore program's rbManager (012's rbManager.cs, compiled
     /// into this assembly): Manager is built on it, so both names reach one copy.
     /// </summary>
-    public class Manager : RBRestoreControl.rbManager
+    public partial class Manager : RBRestoreControl.rbManager
     {
         private const string SettingsKey = @"Software\FennoVik, Inc.\Remote Backup\Settings";
 
@@ -102,12 +102,6 @@ namespace Restore.UIControls
         #region the file being restored (see ProcessRestore)
         public colRestore cRestoreList { get; set; }
         public cRestore CRestoreClass { get; set; }
-
-        /// <summary>Decrypts, unpacks, patches and writes CRestoreClass: the restore engine's work, not written yet.</summary>
-        public void ProcessRestore(object state)
-        {
-            cRestoreList.NotRestored(CRestoreClass);
-        }
         #endregion
 
         #region helpers

@@ -17,7 +17,7 @@ public partial class RestoreUIControl : UserControl
         if (!bOperationinProgress)
         {
             bOperationinProgress = true;
-            if (!bLoginStatus)
+            if (!bLoginStatus && !cRestoreList.bSkipServerAuth)
             {
                 bLoginStatus = DoLogin(true);
             }
@@ -639,7 +639,7 @@ public partial class RestoreUIControl : UserControl
                    gi = gi_loopVariable;
                    cRestoreTemp = (cRestore) (gi.Tag);
                    UpdateProgressItem(cRestoreTemp, gi);
-                   if (cRestoreTemp.Status >= 4)
+                   if (cRestoreTemp.Status == RestoreStatus.ExtractPatchFinish)
                    {
                        MarkFileRestored(cRestoreTemp.RcdID);
                        ToDelete.Add(gi);

@@ -59,6 +59,7 @@ namespace Restore.UIControls
         public void RootParameters(string sRoot, string sRefpath, string sPatchRefPath)
         {
             FTPParameters("", "", "", "", "", sRefpath, sPatchRefPath, true, sRoot);
+            cRestoreList.bSkipServerAuth = true;
         }
 
         /// <summary>Preselects a backup set in the search.</summary>

@@ -7,9 +7,7 @@ namespace Restore.UIControls
     /// <summary>
     /// The transfer side of the selection, as the restore timer calls it: the queue order, where a
     /// file's stored copy comes from (the server, a local mirror, a cloud folder, a Have-a-Disk
-    /// folder), and the server connection. The transfers themselves (RestoreFTP, RestoreBaseFTP)
-    /// and Manager.ProcessRestore belong to the restore engine, which is not written yet: until it
-    /// is, a transfer ends the file as an error with that reason, and no file counts as restored.
+    /// folder), and the server connection. The transfers themselves are in colRestore.Transfer.cs.
     /// </summary>
     public partial class colRestore
     {
@@ -64,7 +62,7 @@ namespace Restore.UIControls
             return null;
         }
 
-        /// <summary>Patched files whose base copy must be fetched as well.</summary>
+        /// <summary>Patched files whose base copy must be fetched as well (the client's own copy of the base is not here).</summary>
         public int BaseCount
         {
             get
@@ -73,11 +71,16 @@ namespace Restore.UIControls
                 lock (mCol)
                 {
                     foreach (cRestore c in mCol)
-                        if (!string.IsNullOrEmpty(c.bStoreName))
+                        if (NeedsBase(c))
                             n++;
                 }
                 return n;
             }
+        }
+
+        private static bool NeedsBase(cRestore c)
+        {
+            return c.PatchType == 2 && !string.IsNullOrEmpty(c.bStoreName) && !c.bBaseExists;
         }
 
         public cRestore getNextBaseDownload()
@@ -85,7 +88,7 @@ namespace Restore.UIControls
             lock (mCol)
             {
                 foreach (cRestore c in mCol)
-                    if (!string.IsNullOrEmpty(c.bStoreName) && c.bDownloadCompleted == 0 && c.Status == RestoreStatus.Idle)
+                    if (NeedsBase(c) && !mBaseFetched.Contains(c) && c.Status == RestoreStatus.Idle)
                         return c;
             }
             return null;
@@ -138,13 +141,31 @@ namespace Restore.UIControls
         {
             bLocal = false;
             bCloud = false;
-            string sLocalDir = !string.IsNullOrEmpty(Manager.strHaveDiskPath) ? Manager.strHaveDiskPath
-                : bOverrideLocal ? sOverrideLocalPath : LocalBackup ? LocalBackupDir : null;
-            string sCloudDir = bOverrideCloud ? sOverrideCloudPath : Manager.CSBackup ? Manager.CSBackupDir : null;
-            if (!string.IsNullOrEmpty(sLocalDir) && File.Exists(StorePath(sLocalDir, sSubFolder, sStoreName)))
+            if (!string.IsNullOrEmpty(LocalDir) && File.Exists(Manager.SystemPath(StorePath(LocalDir, sSubFolder, sStoreName))))
                 bLocal = true;
-            else if (!string.IsNullOrEmpty(sCloudDir) && File.Exists(StorePath(sCloudDir, sSubFolder, sStoreName)))
+            else if (!string.IsNullOrEmpty(CloudDir) && File.Exists(Manager.SystemPath(StorePath(CloudDir, sSubFolder, sStoreName))))
                 bCloud = true;
+            else if (bSkipServerAuth)
+            {
+                // No server to ask: the copy is looked for where it should be, and its absence reported.
+                bLocal = !string.IsNullOrEmpty(LocalDir);
+                bCloud = !bLocal;
+            }
+        }
+
+        /// <summary>The local source: the Have-a-Disk folder, the override's local path, or the local mirror.</summary>
+        private string LocalDir
+        {
+            get
+            {
+                return !string.IsNullOrEmpty(Manager.strHaveDiskPath) ? Manager.strHaveDiskPath
+                    : bOverrideLocal ? sOverrideLocalPath : LocalBackup ? LocalBackupDir : null;
+            }
+        }
+
+        private string CloudDir
+        {
+            get { return bOverrideCloud ? sOverrideCloudPath : Manager.CSBackup ? Manager.CSBackupDir : null; }
         }
 
         private static string StorePath(string sRoot, string sSubFolder, string sStoreName)
@@ -212,34 +233,6 @@ namespace Restore.UIControls
             {
                 ftp.Dispose();
                 ftp = null;
-            }
-        }
-        #endregion
-
-        #region transfers (restore engine)
-        public void RestoreFTP(object state)
-        {
-            NotRestored(cRestoreClass);
-            DownloadErrorCount++;
-            DownloadinProgress = false;
-        }
-
-        public void RestoreBaseFTP(object state)
-        {
-            NotRestored(cRestoreClass);
-            BaseDownloadErrorCount++;
-            DownloadErrorCount++;
-            DownloadinProgress = false;
-        }
-
-        /// <summary>Ends a file as not restored, for want of the restore engine.</summary>
-        internal void NotRestored(cRestore cRest)
-        {
-            if (cRest != null && cRest.Status != RestoreStatus.Error)
-            {
-                cRest.Status = RestoreStatus.Error;
-                cRest.SubStatus = "The restore engine is not present in this build";
-                RestoreErrorCount++;
             }
         }
         #endregion

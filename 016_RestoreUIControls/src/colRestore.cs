@@ -53,6 +53,7 @@ namespace Restore.UIControls
             {
                 mCol.Clear();
                 mExchItems.Clear();
+                mBaseFetched.Clear();
                 intDownloadDoneCount = 0;
                 intDownloadErrorCount = 0;
                 intBaseDownloadDoneCount = 0;

@@ -11,7 +11,9 @@ namespace DataStandIn
     /// Given SQL stays as it is; only these forms change: <c>CREATE PROC x AS</c> to a view, <c>#date#</c> and date
     /// text in quotes to ISO text, <c>TOP n</c> to <c>LIMIT n</c>, one-argument <c>IsNull(x)</c> to <c>(x IS NULL)</c>,
     /// <c>IsNull(a,b)</c> to <c>ifnull(a,b)</c>, <c>First(x)</c> to <c>(x)</c>, <c>Mid(</c> to <c>substr(</c>, an
-    /// <c>AUTOINCREMENT</c> column to SQLite's integer key, and <c>@name</c> markers to <c>?</c>.
+    /// <c>AUTOINCREMENT</c> column to SQLite's integer key, <c>@name</c> markers to <c>?</c>, a table and column in
+    /// one bracket <c>[T.C]</c> to <c>[T].[C]</c>, and a number run into a following <c>AND</c>/<c>OR</c> (<c>= 1AND</c>)
+    /// to two words.
     /// </summary>
     public static class SqlDialect
     {
@@ -22,6 +24,8 @@ namespace DataStandIn
         private static readonly Regex SlashDate = new Regex(@"^\d{1,2}/\d{1,2}/\d{4}(\s+\d{1,2}:\d{2}(:\d{2})?(\s*[AaPp][Mm])?)?$");
         private static readonly Regex IsoDate = new Regex(@"^\d{4}-\d{2}-\d{2}([ T]\d{2}:\d{2}(:\d{2}(\.\d+)?)?)?$");
         private static readonly Regex TimeOnly = new Regex(@"^\d{1,2}:\d{2}:\d{2}(\s*[AaPp][Mm])?$");
+        private static readonly Regex TableColumn = new Regex(@"^\[(\w+)\.(\w+)\]$");
+        private static readonly Regex NumberAnd = new Regex(@"^(\d+)(AND|OR)$", RegexOptions.IgnoreCase);
 
         private enum Kind { Word, Text, Quoted, Bracket, Date, Named, Marker, Space, Comment, Punct }
 
@@ -68,7 +72,15 @@ namespace DataStandIn
                         string closer;
                         sb.Append(closers.TryGetValue(i, out closer) ? closer : t.Text);
                         continue;
+                    case Kind.Bracket:
+                        sb.Append(TableColumn.Replace(t.Text, "[$1].[$2]"));
+                        continue;
                     case Kind.Word:
+                        if (NumberAnd.IsMatch(t.Text))
+                        {
+                            sb.Append(NumberAnd.Replace(t.Text, "$1 $2"));
+                            continue;
+                        }
                         break;
                     default:
                         sb.Append(t.Text);
