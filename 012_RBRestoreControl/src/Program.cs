@@ -35,6 +35,7 @@ namespace RBRestoreControl
 							strPath = args[2];
 							strIni = args[3];
 							if(File.Exists(strPath)){
+								Restore.UIControls.Manager.EncryptionKey = strEncryptionKey;
 								rbRestoreControl batch = new rbRestoreControl(false, strPath, Path.GetDirectoryName(Path.GetFullPath(strPath)));
 								batch.ShowDialog();
 							}
