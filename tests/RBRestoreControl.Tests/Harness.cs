@@ -1,0 +1,102 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using Microsoft.Win32;
+using Tests.Shared;
+
+namespace RBRestoreControl.Tests
+{
+    // The tests' work folder and settings (a registry folder of their own); their windows live on the one window thread.
+    static class Ui
+    {
+        public static readonly string Work = Path.Combine(Path.GetTempPath(), "rbrc-" + Guid.NewGuid().ToString("N"));
+
+        static Ui()
+        {
+            Directory.CreateDirectory(Work);
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Work, "registry"));
+            // The client's settings, which the restore control reads (an Access catalog).
+            using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings"))
+            {
+                k.SetValue("DLog", "False");
+                k.SetValue("LogFolder", Work);
+                k.SetValue("LogLevel", "0");
+                k.SetValue("RestoreFolder", "");
+                k.SetValue("Culture", "English US");
+                k.SetValue("DBType", "0");
+                foreach (string name in new[] { "DBName", "DBServer", "DBUser", "DBPass" })
+                    k.SetValue(name, "");
+            }
+        }
+
+        public static T Run<T>(Func<T> work) { return WindowThread.Run(work); }
+        public static void Run(Action work) { WindowThread.Run(work); }
+
+        public static string Folder(string name)
+        {
+            string path = Path.Combine(Work, name + "-" + Guid.NewGuid().ToString("N").Substring(0, 8));
+            Directory.CreateDirectory(path);
+            return path;
+        }
+
+        // A private field of the program's windows (their controls), as the user reaches them.
+        public static T Part<T>(object window, string name)
+        {
+            return (T)window.GetType().GetField(name, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public).GetValue(window);
+        }
+
+        public static object Call(object window, string method, params object[] args)
+        {
+            return window.GetType().GetMethod(method, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public).Invoke(window, args);
+        }
+    }
+
+    // Answers the windows that open while a step runs on the window thread (a timer there ticks inside their
+    // modal loops): message boxes are noted ("caption: text") and closed; any other window goes to the handler once.
+    sealed class Dialogs : IDisposable
+    {
+        public readonly List<string> Messages = new List<string>();
+        public readonly List<Form> Opened = new List<Form>();
+        private readonly System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 100 };
+        private readonly Action<Form> handler;
+
+        public Dialogs(Action<Form> handler = null, params Form[] known)
+        {
+            this.handler = handler;
+            Opened.AddRange(known);
+            Opened.AddRange(Application.OpenForms.Cast<Form>());
+            timer.Tick += Tick;
+            timer.Start();
+        }
+
+        private void Tick(object sender, EventArgs e)
+        {
+            foreach (Form f in Application.OpenForms.Cast<Form>().ToArray())
+            {
+                if (!f.Visible || Opened.Contains(f))
+                    continue;
+                if (f.GetType().Name == "MessageBoxForm")
+                {
+                    Messages.Add(f.Text + ": " + f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f));
+                    f.Close();
+                }
+                else
+                {
+                    Opened.Add(f);
+                    if (handler != null)
+                        handler(f);
+                }
+            }
+        }
+
+        public void Dispose()
+        {
+            timer.Stop();
+            timer.Dispose();
+        }
+    }
+}
