@@ -181,22 +181,28 @@ namespace Restore.UIControls
                 ftp = new Ftp();
             ftp.Username = FTPUser ?? "";
             ftp.Password = FTPPass ?? "";
-            ftp.Account = FTPAccount ?? "";
+            ftp.Account = string.IsNullOrEmpty(FTPAccount) ? AllAccounts : FTPAccount;
         }
 
-        /// <summary>Connects and logs in (USER, PASS, and ACCT when the server asks for it).</summary>
+        /// <summary>Connects and logs in as the restore program does (REIN, USER name$V.version and PASS passed through
+        /// DxStringEncrypt with the greeting's key, ACCT when the server asks for it); FtpError gets the refusing reply.</summary>
         public bool ConnectToServer(string sServer, int iPort)
         {
             sFtpError = "";
+            sLastServer = sServer;
+            iLastPort = iPort;
             try
             {
                 SetFtpProperties();
                 Response greet = ftp.RawConnect(sServer, iPort);
                 if (greet.Code != 220)
                     return Failed(greet.ToString());
-                string sReply = ftp.SendCommand("USER " + ftp.Username);
+                string sKey = LoginKey(greet.Text);
+                string sReply = ftp.SendCommand("REIN");
+                if (sReply.StartsWith("220"))
+                    sReply = ftp.SendCommand("USER " + LoginText(ftp.Username + LoginVersion, sKey));
                 if (sReply.StartsWith("331"))
-                    sReply = ftp.SendCommand("PASS " + ftp.Password);
+                    sReply = ftp.SendCommand("PASS " + LoginText(ftp.Password, sKey));
                 if (sReply.StartsWith("332"))
                     sReply = ftp.SendCommand("ACCT " + ftp.Account);
                 if (!sReply.StartsWith("230") && !sReply.StartsWith("202"))

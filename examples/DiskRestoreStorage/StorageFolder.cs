@@ -62,8 +62,8 @@ namespace DiskRestoreStorage
 
         public static string Folder(DateTime stamp) { return stamp.ToString("yyyyMMdd"); }
 
-        /// <summary>Writes the storage folder under root; returns the files it holds.</summary>
-        public static List<Item> Make(string root)
+        /// <summary>Writes the storage folder under root; returns the files it holds. catalogRows, when given, adds to each catalog.</summary>
+        public static List<Item> Make(string root, Action<Database> catalogRows = null)
         {
             List<Item> items = Items();
             string newest = Folder(Day2);
@@ -79,9 +79,9 @@ namespace DiskRestoreStorage
                 File.WriteAllBytes(Path.Combine(root, item.SubFolder, item.StoreName), Encrypt(stored));
             }
 
-            byte[] baseCatalog = CatalogFile(items.FindAll(i => i.Stamp == Day1), root);
-            byte[] catalog = CatalogFile(items, root);
-            string baseName = Folder(Day1) + "\\backup!mdb(B)." + Folder(Day1);
+            byte[] baseCatalog = CatalogFile(items.FindAll(i => i.Stamp == Day1), root, catalogRows);
+            byte[] catalog = CatalogFile(items, root, catalogRows);
+            string baseName = Folder(Day1) + "/backup!mdb(B)." + Folder(Day1);
             string basePath = Path.Combine(root, Folder(Day1), "backup!mdb(B)." + Folder(Day1));
             File.WriteAllBytes(basePath, Encrypt(Zip("backup.mdb", "backup.mdb", baseCatalog)));
             File.SetLastWriteTime(basePath, Day1);
@@ -93,7 +93,7 @@ namespace DiskRestoreStorage
         }
 
         /// <summary>A catalog listing the files given, as the bytes of its file.</summary>
-        private static byte[] CatalogFile(List<Item> items, string root)
+        private static byte[] CatalogFile(List<Item> items, string root, Action<Database> catalogRows)
         {
             string plain = Path.Combine(Path.GetTempPath(), "catalog-" + Guid.NewGuid().ToString("N") + ".mdb");
             try
@@ -109,6 +109,8 @@ namespace DiskRestoreStorage
                             item.ID, item.Stamp, item.SetID, item.Path.Substring(item.Path.LastIndexOf('.') + 1), System.IO.Path.GetFileName(item.Path.Replace('\\', '/')),
                             item.Path, item.StoreName, (double)item.Content.Length, (double)new FileInfo(Path.Combine(root, item.SubFolder, item.StoreName)).Length,
                             item.Patch, item.SubFolder, Method, item.Stamp);
+                    if (catalogRows != null)
+                        catalogRows(db);
                 }
                 return File.ReadAllBytes(plain);
             }
