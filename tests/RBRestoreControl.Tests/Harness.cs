@@ -56,11 +56,13 @@ namespace RBRestoreControl.Tests
     }
 
     // Answers the windows that open while a step runs on the window thread (a timer there ticks inside their
-    // modal loops): message boxes are noted ("caption: text") and closed; any other window goes to the handler once.
+    // modal loops): message boxes are noted ("caption: text") and closed, or answered; any other window goes to the handler once.
     sealed class Dialogs : IDisposable
     {
         public readonly List<string> Messages = new List<string>();
         public readonly List<Form> Opened = new List<Form>();
+        /// <summary>The button to press on a message box ("caption: text"); the box is closed when it names none.</summary>
+        public Func<string, string> Answer;
         private readonly System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 100 };
         private readonly Action<Form> handler;
 
@@ -81,8 +83,13 @@ namespace RBRestoreControl.Tests
                     continue;
                 if (f.GetType().Name == "MessageBoxForm")
                 {
-                    Messages.Add(f.Text + ": " + f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f));
-                    f.Close();
+                    string message = f.Text + ": " + f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f);
+                    Messages.Add(message);
+                    Button press = Answer == null ? null : f.Controls.OfType<Button>().FirstOrDefault(b => b.Text == Answer(message));
+                    if (press != null)
+                        press.PerformClick();
+                    else
+                        f.Close();
                 }
                 else
                 {
