@@ -81,6 +81,11 @@ namespace DataStandIn
                             sb.Append(NumberAnd.Replace(t.Text, "$1 $2"));
                             continue;
                         }
+                        if (i > 0 && tokens[i - 1].Text == "." && char.IsLetter(t.Text[0]))
+                        {
+                            sb.Append('[').Append(t.Text).Append(']');   // Jet takes a keyword after a qualifier ([Catalog].Delete)
+                            continue;
+                        }
                         break;
                     default:
                         sb.Append(t.Text);
