@@ -41,8 +41,8 @@ namespace RemoteExchClient.Tests
         public void IncrementalDatesComeFromTheNewestTransferredArchiveOfTheSet()
         {
             string folder = _agent.Folder("incremental"), item = "Exchange Server\\Public Folders\\Projects\\Kickoff.EML";
-            DataStandIn.Catalog.CreateFile(Path.Combine(folder, "backup.mdb"));
-            using (var db = DataStandIn.Database.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + Path.Combine(folder, "backup.mdb")))
+            DataStandIn.Catalog.CreateFile(Path.Combine(folder, "Backup.mdb"));
+            using (var db = DataStandIn.Database.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + Path.Combine(folder, "Backup.mdb")))
             {
                 string insert = "INSERT INTO Catalog (File, Filename, TrfResult, SetNameID, DateStamp) VALUES (?, ?, ?, ?, ?)";
                 db.Execute(insert, item, "Kickoff@2024&#4501&#4502 10&#5800&#5800.rbexag", 0, 7, "2024-01-02 10:00:00");

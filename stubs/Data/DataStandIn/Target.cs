@@ -69,7 +69,7 @@ namespace DataStandIn
             string file = Get(b, "Dbq") ?? Get(b, "Database") ?? Get(b, "Data Source");
             if (string.IsNullOrEmpty(file))
                 throw new ArgumentException("The connection string names no database file.");
-            file = LocalPath(file);
+            file = AnyCase(LocalPath(file));
             return new Target { Kind = EngineKind.Jet, Name = System.IO.Path.GetFileName(file), Server = file, Path = file };
         }
 
@@ -84,6 +84,18 @@ namespace DataStandIn
             while (path.Contains("//"))
                 path = path.Replace("//", "/");
             return path;
+        }
+
+        // Windows finds a file whatever the case of its name (Backup.mdb is backup.mdb): the file that exists so named.
+        private static string AnyCase(string file)
+        {
+            string dir = System.IO.Path.GetDirectoryName(file);
+            if (File.Exists(file) || string.IsNullOrEmpty(dir) || !Directory.Exists(dir))
+                return file;
+            foreach (string f in Directory.GetFiles(dir))
+                if (string.Equals(System.IO.Path.GetFileName(f), System.IO.Path.GetFileName(file), StringComparison.OrdinalIgnoreCase))
+                    return f;
+            return file;
         }
 
         /// <summary>The ODBC connection string that opens the SQLite file.</summary>
