@@ -83,7 +83,6 @@ CREATE TABLE Catalog (
     Extension VARCHAR(255),
     File TEXT,
     Restore INTEGER DEFAULT 0,
-    [Delete] INTEGER DEFAULT 0,
     Status INTEGER,
     Attributes TEXT,
     Filename TEXT,
@@ -104,7 +103,8 @@ CREATE TABLE Catalog (
     DependentFolder VARCHAR(255),
     LPathID INTEGER,
     PartialPurge VARCHAR(1),
-    BackupLocation VARCHAR(255)
+    BackupLocation VARCHAR(255),
+    [Delete] INTEGER DEFAULT 0
 );
 
 CREATE TABLE LongPaths (
