@@ -53,6 +53,37 @@ namespace RBRestoreControl.Tests
         {
             return window.GetType().GetMethod(method, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public).Invoke(window, args);
         }
+
+        // The disk restore's second panel, reached as the user reaches it, with a root folder and a key typed in.
+        public static frmEncryptionKey DiskPanel(string root, string key)
+        {
+            var w = new frmEncryptionKey(0);
+            w.Show();
+            Part<RadioButton>(w, "rdManualBtn").Checked = true;
+            Part<Button>(w, "btnNext").PerformClick();
+            Part<TextBox>(w, "txtRoot").Text = root;
+            Part<RadioButton>(w, "rbAscii").Checked = true;
+            Part<TextBox>(w, "txtEncryptionKey").Text = key;
+            return w;
+        }
+
+        // A search in "Select Files to Restore" (the backup set chosen, the rest as it stands): the files it lists.
+        public static List<TreeNode> Search(Restore.UIControls.RestoreUIControl ui, string set)
+        {
+            Part<ComboBox>(ui, "cmbBackupset").Text = set;
+            Part<Button>(ui, "btnSearch").PerformClick();
+            var files = new List<TreeNode>();
+            var nodes = new Stack<TreeNode>(Part<TreeView>(ui, "tvwSelection").Nodes.Cast<TreeNode>());
+            while (nodes.Count > 0)
+            {
+                TreeNode n = nodes.Pop();
+                if (n.Nodes.Count == 0)
+                    files.Add(n);
+                foreach (TreeNode c in n.Nodes)
+                    nodes.Push(c);
+            }
+            return files;
+        }
     }
 
     // Answers the windows that open while a step runs on the window thread (a timer there ticks inside their

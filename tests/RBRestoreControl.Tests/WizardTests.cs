@@ -118,19 +118,6 @@ namespace RBRestoreControl.Tests
             Assert.Contains("Missing Input Parameters", Start(new[] { "KEY1", "true" }, w => w.Close()).Messages.Single());
         }
 
-        // The disk restore's second panel, reached as the user reaches it, with a root folder and a key typed in.
-        private static frmEncryptionKey DiskPanel(string root, string key)
-        {
-            var w = new frmEncryptionKey(0);
-            w.Show();
-            Ui.Part<RadioButton>(w, "rdManualBtn").Checked = true;
-            Click(w, "btnNext");
-            Ui.Part<TextBox>(w, "txtRoot").Text = root;
-            Ui.Part<RadioButton>(w, "rbAscii").Checked = true;
-            Ui.Part<TextBox>(w, "txtEncryptionKey").Text = key;
-            return w;
-        }
-
         [Fact]
         public void NextOnAMissingRootFolderOrAnEmptyKeyShowsTheMessageAndStays()
         {
@@ -143,7 +130,7 @@ namespace RBRestoreControl.Tests
             {
                 Ui.Run(() =>
                 {
-                    frmEncryptionKey w = DiskPanel(c.Root, c.Key);
+                    frmEncryptionKey w = Ui.DiskPanel(c.Root, c.Key);
                     using (var dialogs = new Dialogs(null, w))
                     {
                         Click(w, "btnNext");
@@ -193,7 +180,7 @@ namespace RBRestoreControl.Tests
                 string catalogShown = null;
                 Dialogs run = Ui.Run(() =>
                 {
-                    frmEncryptionKey w = DiskPanel(root, Key);
+                    frmEncryptionKey w = Ui.DiskPanel(root, Key);
                     using (var dialogs = new Dialogs(f =>
                     {
                         if (f is frmServer)
