@@ -171,6 +171,8 @@ namespace RBRestoreControl
 					strResult = DoDisaster_Access(strTemp, txtRoot.Text, txtKey.Text, chkAscii.Checked, intMethod, strTimeout, gbForcePassive,
 						strFTPURL, strFTPPort, sUsername, sPassword, sAccount);
 			}
+			if (strResult != "Error")
+				HandOnKey(bLocalRestore ? txtEncryptionKey.Text : txtKey.Text, bLocalRestore ? chkText.Checked : chkAscii.Checked, bLocalRestore ? txtRoot.Text : null);
 			return strResult == "Error" ? null : strResult;
 		}
 		#endregion
