@@ -189,7 +189,7 @@ namespace RBRestoreControl
                     Manager.WriteLog("Error in InitiateConnection() - " + ex.Message.ToString());
                 }
 
-                Manager.WriteLog("DBPath - " + Manager.DBPath.ToString());
+                Manager.WriteLog("DBPath - " + Manager.DBPath);
                 if (_ConnString == null)
                 {
                     if (_DBPath == null) _DBPath = @"C:\Program Files\Remote Backup\backup.mdb";

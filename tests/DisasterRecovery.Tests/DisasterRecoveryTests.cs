@@ -68,11 +68,11 @@ namespace DisasterRecovery.Tests
         }
 
         // The key file's choice, its fields filled as the key file fills them: the example's account on the server stand-in.
-        private static frmEncryptionKey FromServer(int port, string temp)
+        private static frmEncryptionKey FromServer(int port, string temp, bool sqlServer)
         {
             var w = new frmEncryptionKey(0, "DR");
             w.Show();
-            Recovery(w, temp, false);
+            Recovery(w, temp, sqlServer);
             Check(w, "rdBtn");
             Enter(w, "txtFTPUser", WebAccount.User);
             Enter(w, "txtFTPPassword", WebAccount.Password);
@@ -143,7 +143,7 @@ namespace DisasterRecovery.Tests
                 string[] files = null;
                 Dialogs run;
                 using (Server server = fromServer ? new Server(work, root) : null)
-                    run = Ui.Run(() => Next(fromServer ? FromServer(server.Port, temp) : FromFolder(root, StorageFolder.Key, temp, false), window =>
+                    run = Ui.Run(() => Next(fromServer ? FromServer(server.Port, temp, false) : FromFolder(root, StorageFolder.Key, temp, false), window =>
                     {
                         catalog = window.DBPath;
                         files = Files("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + catalog);
@@ -164,57 +164,67 @@ namespace DisasterRecovery.Tests
         [Fact]
         public void SqlServerRecoveryRestoresTheSetTheSettingsNameItAndTheWindowRestoresFromIt()
         {
-            string work = Ui.Folder("sql"), root = Storage(work), data = Path.Combine(work, "data");
-            rbRestoreControl window = null;
-            frmEncryptionKey wizard = null;
-            Dialogs run = Ui.Run(() =>
+            foreach (bool fromServer in new[] { false, true })
             {
-                wizard = FromFolder(root, StorageFolder.Key, Path.Combine(work, "temp"), true);
-                Enter(wizard, "txtSQLDataFilePath", data);
-                return new Dialogs(f => window = window ?? f as rbRestoreControl, wizard);
-            });
-            try
-            {
-                WindowThread.Post(() => Click(wizard, "btnNext"));
-                Until("the window opens", () => window != null || run.Messages.Count > 0);
-                Assert.Empty(run.Messages);
-                using (RegistryKey k = Registry.LocalMachine.OpenSubKey(SettingsKey))
+                string work = Ui.Folder("sql"), root = Directory.CreateDirectory(Path.Combine(work, "storage")).FullName;
+                // From the folder the data files go where the panel says; from the server to the SQL Server's default place.
+                string data = fromServer ? Path.Combine(work, "sqlserver") : Path.Combine(work, "data");
+                rbRestoreControl window = null;
+                frmEncryptionKey wizard = null;
+                using (Server server = fromServer ? new Server(work, root) : null)
                 {
-                    Assert.Equal("1", k.GetValue("DBType"));
-                    Assert.Equal("rbbackup", k.GetValue("DBName"));
-                    Assert.Equal(Disaster.getInstanceName(), k.GetValue("DBServer"));
+                    Storage(work, fromServer ? server.Port : 0);
+                    Dialogs run = Ui.Run(() =>
+                    {
+                        wizard = fromServer ? FromServer(server.Port, Path.Combine(work, "temp"), true) : FromFolder(root, StorageFolder.Key, Path.Combine(work, "temp"), true);
+                        if (!fromServer)
+                            Enter(wizard, "txtSQLDataFilePath", data);
+                        return new Dialogs(f => window = window ?? f as rbRestoreControl, wizard);
+                    });
+                    try
+                    {
+                        WindowThread.Post(() => Click(wizard, "btnNext"));
+                        Until("the window opens", () => window != null || run.Messages.Count > 0);
+                        Assert.Empty(run.Messages);
+                        using (RegistryKey k = Registry.LocalMachine.OpenSubKey(SettingsKey))
+                        {
+                            Assert.Equal("1", k.GetValue("DBType"));
+                            Assert.Equal("rbbackup", k.GetValue("DBName"));
+                            Assert.Equal(Disaster.getInstanceName(), k.GetValue("DBServer"));
+                        }
+                        // The patch (the first day's catalog without its Photos set) over its base: the database is the patch;
+                        // the window searches it (DBType 1) and restores from the folder or from the server the catalog names.
+                        List<StorageFolder.Item> kept = StorageFolder.Items().Where(i => i.SetID == 1 && i.Stamp == StorageFolder.Day1).ToList();
+                        Assert.True(File.Exists(Path.Combine(data, "rbbackup.db")));
+                        Assert.Equal(kept.Select(i => i.Path).ToArray(), Files("Server=(local);Database=rbbackup"));
+                        RestoreUIControl ui = Ui.Part<RestoreUIControl>(window, "RBrestoreUI");
+                        List<TreeNode> found = null;
+                        Ui.Run(() =>
+                        {
+                            Assert.Equal(1, Manager.DBType);
+                            found = Ui.Search(ui, "All");
+                            foreach (TreeNode n in found)
+                                n.Checked = true;
+                            Click(ui, "btnRestore");
+                        });
+                        Assert.Equal(kept.Select(i => i.Path).OrderBy(p => p), found.Select(n => ((cRestore)n.Tag).FileName).OrderBy(p => p));
+                        Until("the restore ends", () => Ui.Run(() => !Ui.Part<System.Windows.Forms.Timer>(ui, "tmrRestore").Enabled));
+                        foreach (StorageFolder.Item item in kept)
+                            Assert.Equal(item.Content, File.ReadAllBytes(Path.Combine(work, "restored", item.Path.Substring(3).Replace('\\', '/'))));
+                    }
+                    finally
+                    {
+                        Ui.Run(() =>
+                        {
+                            if (window != null)
+                                window.Close();
+                        });
+                        Until("the wizard closes", () => Ui.Run(() => wizard.IsDisposed));
+                        Ui.Run(() => run.Dispose());
+                    }
+                    Assert.Empty(run.Messages);
                 }
-                // The patch (the first day's catalog without its Photos set) over its base: the database is the patch, its
-                // file where the data-file path said; the window searches it (DBType 1) and restores from the folder.
-                List<StorageFolder.Item> kept = StorageFolder.Items().Where(i => i.SetID == 1 && i.Stamp == StorageFolder.Day1).ToList();
-                Assert.True(File.Exists(Path.Combine(data, "rbbackup.db")));
-                Assert.Equal(kept.Select(i => i.Path).ToArray(), Files("Server=(local);Database=rbbackup"));
-                RestoreUIControl ui = Ui.Part<RestoreUIControl>(window, "RBrestoreUI");
-                List<TreeNode> found = null;
-                Ui.Run(() =>
-                {
-                    Assert.Equal(1, Manager.DBType);
-                    found = Ui.Search(ui, "All");
-                    foreach (TreeNode n in found)
-                        n.Checked = true;
-                    Click(ui, "btnRestore");
-                });
-                Assert.Equal(kept.Select(i => i.Path).OrderBy(p => p), found.Select(n => ((cRestore)n.Tag).FileName).OrderBy(p => p));
-                Until("the restore ends", () => Ui.Run(() => !Ui.Part<System.Windows.Forms.Timer>(ui, "tmrRestore").Enabled));
-                foreach (StorageFolder.Item item in kept)
-                    Assert.Equal(item.Content, File.ReadAllBytes(Path.Combine(work, "restored", item.Path.Substring(3).Replace('\\', '/'))));
             }
-            finally
-            {
-                Ui.Run(() =>
-                {
-                    if (window != null)
-                        window.Close();
-                });
-                Until("the wizard closes", () => Ui.Run(() => wizard.IsDisposed));
-                Ui.Run(() => run.Dispose());
-            }
-            Assert.Empty(run.Messages);
         }
 
         [Fact]
