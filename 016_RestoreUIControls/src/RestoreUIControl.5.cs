@@ -597,7 +597,7 @@ namespace Restore.UIControls
 
 							foreach (string fExchFile in exchFiles)
 							{
-								rExch2010.StartRestore(exchItem, item, FileNameOnly(fExchFile));
+								rExch2010.StartRestore(exchItem, item, Path.GetFileName(fExchFile));
 								while (rExch2010.isRestoreRunning())
 								{
 									if (Manager.ProcessCancelled)
@@ -746,7 +746,7 @@ namespace Restore.UIControls
 								//copy files from the result of the backup.
 
 								//parse the parts of the Exchange item
-								string chkFile = FileNameOnly(fExchFile);
+								string chkFile = Path.GetFileName(fExchFile);
 								string[] parts = Microsoft.VisualBasic.Strings.Split(chkFile, ".", -1, Microsoft.VisualBasic.CompareMethod.Text);
 				
 								//construct a source and destination location for the restore

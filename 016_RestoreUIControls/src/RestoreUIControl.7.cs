@@ -409,7 +409,7 @@ namespace Restore.UIControls
 
 					Manager.WriteLog("CheckPermissionFileExist() - " + sPath, 3);
 
-					if (Directory.Exists(sPath))
+					if (Directory.Exists(Manager.SystemPath(sPath)))
 						bRet = true;
 					else
 						bRet = false;

@@ -142,12 +142,13 @@ namespace Restore.UIControls
             }
         }
 
-        /// <summary>A file restored: counted, and marked so that the window reports it restored.</summary>
+        /// <summary>A file restored: counted, and marked so that the window reports it restored (an Exchange entry, once
+        /// extracted, waits for the Exchange restore to give it its outcome).</summary>
         internal void FileRestored(cRestore cRest)
         {
             lock (mCol)
             {
-                cRest.Status = RestoreStatus.ExtractPatchFinish;
+                cRest.Status = cRest.ExchangeItem != null ? RestoreStatus.ExtractPatch : RestoreStatus.ExtractPatchFinish;
                 RestoreDoneCount++;
             }
         }
