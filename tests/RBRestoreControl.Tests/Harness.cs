@@ -5,7 +5,6 @@ using System.Linq;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
-using Microsoft.Win32;
 using Tests.Shared;
 
 namespace RBRestoreControl.Tests
@@ -18,19 +17,7 @@ namespace RBRestoreControl.Tests
         static Ui()
         {
             Directory.CreateDirectory(Work);
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Work, "registry"));
-            // The client's settings, which the restore control reads (an Access catalog).
-            using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings"))
-            {
-                k.SetValue("DLog", "False");
-                k.SetValue("LogFolder", Work);
-                k.SetValue("LogLevel", "0");
-                k.SetValue("RestoreFolder", "");
-                k.SetValue("Culture", "English US");
-                k.SetValue("DBType", "0");
-                foreach (string name in new[] { "DBName", "DBServer", "DBUser", "DBPass" })
-                    k.SetValue(name, "");
-            }
+            ClientSettings.Write(Work);
         }
 
         public static T Run<T>(Func<T> work) { return WindowThread.Run(work); }

@@ -2,42 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
-using System.Threading;
 using System.Windows.Forms;
 using DataStandIn;
-using Microsoft.Win32;
 using Restore.UIControls;
+using Tests.Shared;
 
 namespace RestoreUIControls.Tests
 {
-    // One window thread for all tests: the control lives on it, as in its hosts.
-    static class Ui
-    {
-        private static readonly Form Pump;
-
-        static Ui()
-        {
-            Form pump = null;
-            var ready = new ManualResetEvent(false);
-            var thread = new Thread(() =>
-            {
-                pump = new Form();
-                IntPtr handle = pump.Handle;
-                ready.Set();
-                Application.Run();
-            });
-            thread.SetApartmentState(ApartmentState.STA);
-            thread.IsBackground = true;
-            thread.Start();
-            ready.WaitOne();
-            Pump = pump;
-        }
-
-        public static T Run<T>(Func<T> work) { return (T)Pump.Invoke(work); }
-        public static void Run(Action work) { Pump.Invoke(work); }
-        public static IAsyncResult Post(Action work) { return Pump.BeginInvoke(work); }
-    }
-
     // The settings (registry under a folder of the test's own) and a catalog made from the schema script:
     // two backup sets, files on two dates.
     public sealed class Catalog : IDisposable
@@ -50,21 +21,7 @@ namespace RestoreUIControls.Tests
         public Catalog()
         {
             Directory.CreateDirectory(Folder);
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Folder, "registry"));
-            using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings"))
-            {
-                k.SetValue("DLog", "False");
-                k.SetValue("LogFolder", Folder);
-                k.SetValue("LogLevel", "0");
-                k.SetValue("RestoreFolder", "");
-                k.SetValue("Culture", "English US");
-                k.SetValue("DBType", "0");
-                k.SetValue("DBName", "");
-                k.SetValue("DBServer", "");
-                k.SetValue("DBUser", "");
-                k.SetValue("DBPass", "");
-                k.SetValue("ClientDB", Folder);
-            }
+            ClientSettings.Write(Folder, Folder);
             DataStandIn.Catalog.CreateFile(CatalogFile);
             using (Database db = Open())
             {

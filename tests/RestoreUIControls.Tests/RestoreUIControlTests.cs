@@ -4,6 +4,7 @@ using System.Linq;
 using System.Windows.Forms;
 using Restore.UIControls;
 using Xunit;
+using Ui = Tests.Shared.WindowThread;
 
 namespace RestoreUIControls.Tests
 {
