@@ -33,9 +33,8 @@ namespace DisasterRecoverySet
             Environment.SetEnvironmentVariable(Target.SqlServerFolderVariable, sqlServer);
             Database.Create("Server=(local);Database=master", true).Dispose();
 
-            string day1 = StorageFolder.Folder(StorageFolder.Day1);
             string catalog = Path.Combine(Directory.CreateDirectory(Path.Combine(work, "client")).FullName, "backup.mdb");
-            File.WriteAllBytes(catalog, SqlSets.Unpack(File.ReadAllBytes(Path.Combine(root, day1, "backup!mdb(B)." + day1))));
+            File.WriteAllBytes(catalog, SqlSets.FirstCatalog(root));
 
             string keyFile = Directory.CreateDirectory(Path.Combine(work, "keyfile")).FullName;
             KeyFile(keyFile, port);

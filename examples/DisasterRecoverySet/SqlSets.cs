@@ -23,7 +23,7 @@ namespace DisasterRecoverySet
         public static void Make(string root)
         {
             string day1 = StorageFolder.Folder(StorageFolder.Day1), day3 = StorageFolder.Folder(Day3);
-            byte[] catalog = Unpack(File.ReadAllBytes(Path.Combine(root, day1, "backup!mdb(B)." + day1)));
+            byte[] catalog = FirstCatalog(root);
             Write(root, day1, "(B)", catalog, StorageFolder.Day1);
             string plain = Path.Combine(Path.GetTempPath(), "catalog-" + Guid.NewGuid().ToString("N") + ".db");
             try
@@ -59,9 +59,11 @@ namespace DisasterRecoverySet
             File.SetLastWriteTime(file, stamp);
         }
 
-        /// <summary>A catalog of the storage folder (a whole one, not a patch), decrypted and unzipped: the catalog database.</summary>
-        public static byte[] Unpack(byte[] stored)
+        /// <summary>The first day's catalog of the storage folder (a whole one, not a patch), decrypted and unzipped: the catalog database.</summary>
+        public static byte[] FirstCatalog(string root)
         {
+            string day1 = StorageFolder.Folder(StorageFolder.Day1);
+            byte[] stored = File.ReadAllBytes(Path.Combine(root, day1, "backup!mdb(B)." + day1));
             byte[] data;
             using (ICryptoTransform t = Cipher().CreateDecryptor())
                 data = t.TransformFinalBlock(stored, 0, stored.Length);

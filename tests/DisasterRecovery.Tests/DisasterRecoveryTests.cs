@@ -267,9 +267,8 @@ namespace DisasterRecovery.Tests
                 Storage(work, server.Port);
                 // The client's catalog as the first day's backup left it (its Preferences name the server and login), and
                 // the key as the client gives it, in hex; the engine's key settings as a fresh start of the program has them.
-                string day1 = StorageFolder.Folder(StorageFolder.Day1);
                 string catalog = Path.Combine(Directory.CreateDirectory(Path.Combine(work, "client")).FullName, "backup.mdb");
-                File.WriteAllBytes(catalog, SqlSets.Unpack(File.ReadAllBytes(Path.Combine(root, day1, "backup!mdb(B)." + day1))));
+                File.WriteAllBytes(catalog, SqlSets.FirstCatalog(root));
                 string key = BitConverter.ToString(System.Text.Encoding.ASCII.GetBytes(StorageFolder.Key)).Replace("-", "");
                 Manager.TextKey = false;
                 Manager.UserRootFolder = null;
