@@ -6,7 +6,7 @@
 // Each stored copy is the file zipped (entry comment: its full path; password: the key) and encrypted with AES-128
 // (the restore program's method 5: AES-128-ECB, PKCS#7, bare ciphertext); the one without compression is encrypted
 // only. A catalog is zipped as the entry "backup.mdb" and encrypted the same way. A patch is in the patch engine
-// stand-in's format (stubs/PWCE2A/PWCE2A.c), made by MakePatch.
+// stand-in's format (stubs/native/PWCE2A/PWCE2A.c), made by MakePatch.
 using System;
 using System.Collections.Generic;
 using System.IO;
