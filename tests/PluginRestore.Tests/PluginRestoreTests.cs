@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
 using DataStandIn;
 using GlacialComponents.Controls;
@@ -58,6 +59,28 @@ namespace PluginRestore.Tests
                 Assert.Equal(items[2].Content, File.ReadAllBytes(Path.Combine(restored, "C.vhd")));
                 Assert.Equal(items[3].Content, File.ReadAllBytes(Path.Combine(restored, "web01.vmdk")));
                 Assert.Contains("System State Restore: The Machine has to be restarted for the System State Restore to take effect.", Lab.Messages);
+            }
+            finally { Lab.Close(ui); }
+        }
+
+        [Fact]
+        public void AFullImageRestoredToItsVolumeGivesBackTheVolumesFiles()
+        {
+            string work = Lab.Folder("volume"), restored = Path.Combine(work, "restored");
+            byte[] report = Bytes(3000, 5);
+            var image = new MemoryStream();
+            using (var zip = new ZipArchive(image, ZipArchiveMode.Create, true))
+            using (Stream entry = zip.CreateEntry("docs/report.doc").Open())
+                entry.Write(report, 0, report.Length);
+            var item = new Item { FileName = @"E:\Images\D_Data.vhd", File = @"D:\", PlugIn = "Full Image Backup", Root = "Full Image Backup",
+                Node = @"Full Image Backup\D_Data.vhd", Content = image.ToArray() };
+            var answers = new Dictionary<string, string>(ToTheStore) { ["Full Image Backup - Restore to VHD file?"] = "No", ["Format Confirmation"] = "Yes" };
+
+            RestoreUIControl ui = Lab.Restore(work, restored, new List<Item> { item }, answers);
+            try
+            {
+                Assert.Equal("Restore Complete.", Lab.Status(ui));
+                Assert.Equal(report, File.ReadAllBytes(Path.Combine(restored, "docs", "report.doc")));
             }
             finally { Lab.Close(ui); }
         }
