@@ -280,7 +280,7 @@ namespace Restore.UIControls
 				else
 					sSystemPath = sSystemPath + "\\system32\\";
 
-				DirectoryInfo diClientTemp = new DirectoryInfo(sClientTempPath);
+				DirectoryInfo diClientTemp = new DirectoryInfo(Manager.SystemPath(sClientTempPath));
 				FileInfo[] fis = diClientTemp.GetFiles("p@*.txt");
 				Manager.WriteLog("Checking NTFS Permissions Files...", 3);
 				foreach (FileInfo fi in fis)
@@ -342,21 +342,21 @@ namespace Restore.UIControls
                 if (!string.IsNullOrEmpty(sClientTempPath))
                 {
                     sClientTempPath = sClientTempPath.Replace("rbackup", "NTFS");
-                    if (!Directory.Exists(sClientTempPath))
-                        Directory.CreateDirectory(sClientTempPath);
+                    if (!Directory.Exists(Manager.SystemPath(sClientTempPath)))
+                        Directory.CreateDirectory(Manager.SystemPath(sClientTempPath));
                     sNTFSPath = sClientTempPath;
                 }
-                if (!Directory.Exists(sClientTempPath))
+                if (!Directory.Exists(Manager.SystemPath(sClientTempPath)))
 				{
 					sSysRoot = GetSysRoot();
 					sNTFSPath = sSysRoot + "\\Temp";
 					sNTFSPath = sNTFSPath.Replace("\\Windows", "");
 					sNTFSPath = sNTFSPath + "\\NTFS";
-					if (!Directory.Exists(sNTFSPath))
-						Directory.CreateDirectory(sNTFSPath);
+					if (!Directory.Exists(Manager.SystemPath(sNTFSPath)))
+						Directory.CreateDirectory(Manager.SystemPath(sNTFSPath));
 				}
 
-				DirectoryInfo diClientTemp = new DirectoryInfo(sNTFSPath);
+				DirectoryInfo diClientTemp = new DirectoryInfo(Manager.SystemPath(sNTFSPath));
 				FileInfo[] fis = diClientTemp.GetFiles("p@*.txt");
 				foreach (FileInfo fi in fis)
 				{

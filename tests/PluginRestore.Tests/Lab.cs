@@ -171,6 +171,13 @@ namespace PluginRestore.Tests
             return ui;
         }
 
+        /// <summary>The client's temp folder in its catalog's Preferences.</summary>
+        public static void TempPath(string folder)
+        {
+            using (Database db = Database.Open("Data Source=" + Site.CatalogPath))
+                db.Execute("UPDATE Preferences SET TempPath = ?", folder);
+        }
+
         public static string Status(RestoreUIControl ui)
         {
             return Ui.Run(() => Ui.Part<ToolStripStatusLabel>(ui, "lblStatus").Text);

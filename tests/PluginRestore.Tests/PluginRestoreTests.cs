@@ -129,22 +129,29 @@ namespace PluginRestore.Tests
             string work = Lab.Folder("ntfs");
             string folder = Path.Combine(work, "data", "folder");
             string acl = "folder\r\nD:PAI(A;OICI;FA;;;BA)\r\nfolder\\a.txt\r\nD:(A;;FR;;;WD)(A;;FA;;;SY)\r\n";
+            // The client's temp folder as the client writes it; the permission files are restored to its NTFS twin.
+            Lab.TempPath(Lab.Windows(Path.Combine(Lab.Root, "rbackup")));
             var items = new List<Item>
             {
                 new Item { FileName = Lab.Windows(Path.Combine(folder, "a.txt")), Root = @"C:\", Node = Lab.Windows(Path.Combine(folder, "a.txt")), Content = Bytes(100, 3) },
-                new Item { FileName = Lab.Windows(Path.Combine(Lab.Root, "temp", "p@C@" + Lab.Windows(folder).Substring(2).Replace('\\', '_') + ".txt")), Root = @"C:\",
+                new Item { FileName = Lab.Windows(Path.Combine(Lab.Root, "NTFS", "p@C@" + Lab.Windows(folder).Substring(2).Replace('\\', '_') + ".txt")), Root = @"C:\",
                     Node = "p@C@_data_folder.txt", Content = System.Text.Encoding.Unicode.GetBytes(acl) },
             };
 
-            RestoreUIControl ui = Lab.Restore(work, "", items, new Dictionary<string, string> { { "Restore NTFS Permissions", "OK" } }, true);
+            RestoreUIControl ui = null;
             try
             {
+                ui = Lab.Restore(work, "", items, new Dictionary<string, string> { { "Restore NTFS Permissions", "OK" } }, true);
                 Assert.Equal("Restore Complete.", Lab.Status(ui));
                 Assert.Equal(items[0].Content, File.ReadAllBytes(Path.Combine(folder, "a.txt")));
                 Lab.WaitFor(() => Mode(Path.Combine(folder, "a.txt")) == "744", 30);
                 Assert.Equal("700", Mode(folder));
             }
-            finally { Lab.Close(ui); }
+            finally
+            {
+                Lab.TempPath(Path.Combine(Lab.Root, "temp"));
+                if (ui != null) Lab.Close(ui);
+            }
         }
 
         private static string Mode(string path)
