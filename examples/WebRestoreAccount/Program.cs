@@ -21,7 +21,7 @@ namespace DiskRestoreStorage
             File.WriteAllText(settings, WebAccount.Settings(port, root));
             StorageFolder.WriteSettings(work, Path.Combine(work, "restored"));
             Console.WriteLine("Server:  /usr/bin/python3 stubs/RBSServer/rbs_server.py --config " + settings);
-            Console.WriteLine("Login:   " + WebAccount.User + " / " + WebAccount.Password + " (" + WebAccount.NotAuthorized + " is not authorized to restore)");
+            Console.WriteLine("Login:   " + WebAccount.User + " / " + WebAccount.Password);
             Console.WriteLine("Advanced: Server Address 127.0.0.1, Server Port " + port);
             Console.WriteLine("Encryption Key: " + StorageFolder.Key + " (ASCII)");
             Console.WriteLine("Restored files go to " + Path.Combine(work, "restored"));

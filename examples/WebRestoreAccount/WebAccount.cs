@@ -1,6 +1,6 @@
 // Makes a backup server account for the restore program's web restore: the storage folder (StorageFolder.cs) whose
 // catalog's Preferences hold the login and the server list the restore window connects to, and the settings of the
-// backup server stand-in (stubs/RBSServer/rbs_server.py) serving it to two logins: one that may run a restore, one not.
+// backup server stand-in (stubs/RBSServer/rbs_server.py) serving it to the account's login.
 using System;
 using System.Collections.Generic;
 using System.Security.Cryptography;
@@ -10,17 +10,12 @@ namespace DiskRestoreStorage
 {
     public static class WebAccount
     {
-        public const string User = "ann", Password = "pw-0ne", Group = "Group1", NotAuthorized = "bob";
+        public const string User = "ann", Password = "pw-0ne", Group = "Group1";
 
-        /// <summary>The server stand-in's settings: listening on 127.0.0.1:port (0: a free port), both logins on root.</summary>
+        /// <summary>The server stand-in's settings: listening on 127.0.0.1:port (0: a free port), the login on root.</summary>
         public static string Settings(int port, string root)
         {
-            return "[server]\nhost = 127.0.0.1\nport = " + port + "\n" + Account(User, root, "yes") + Account(NotAuthorized, root, "no");
-        }
-
-        private static string Account(string name, string root, string authorized)
-        {
-            return "\n[account:" + name + "]\npassword = " + Password + "\ngroup = " + Group + "\nroot = " + root + "\nrestore_authorized = " + authorized + "\n";
+            return "[server]\nhost = 127.0.0.1\nport = " + port + "\n\n[account:" + User + "]\npassword = " + Password + "\ngroup = " + Group + "\nroot = " + root + "\n";
         }
 
         /// <summary>Writes the storage folder under root; servers is the restore window's list ("host:port;host:port", or a host with port).</summary>

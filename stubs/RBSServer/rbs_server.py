@@ -12,7 +12,8 @@
 #   - PASS is answered 332 (an account group is needed); ACCT "<group>" (or "TryAllAccounts") checks
 #     name, password and group together: 230, or 530;
 #   - SYST answers "215 RBS-Server:<flags>", whose character 25 is '0' when the account may run a
-#     restore, '1' when not (setting restore_authorized);
+#     restore, '1' when not. That is the provider's licence of the server: the stand-in answers '1' for
+#     every account; only a test's own call (AUTHORIZED.add(login) before main()) sets an account authorized;
 #   - LIST takes a wildcard in its last part ("LIST *", "LIST /dir/backup!mdb*.dir") and lists the
 #     matching entries themselves; the control connection and listings are Latin-1.
 #
@@ -35,6 +36,8 @@ ENCODING = "latin-1"
 FLAG_INDEX = 25
 FLAG_COUNT = 32
 ALL_GROUPS = "TryAllAccounts"
+# The logins that may run a restore: none, unless a test's own call adds one before main().
+AUTHORIZED = set()
 
 
 def dxx(text, key):
@@ -50,7 +53,6 @@ class Account:
         self.password = section.get("password", "")
         self.group = section.get("group", "")
         self.root = os.path.abspath(os.path.expanduser(section.get("root", ".")))
-        self.authorized = section.getboolean("restore_authorized", True)
 
 
 class LatinFS(AbstractedFS):
@@ -131,7 +133,7 @@ class RBSHandler(FTPHandler):
 
     def ftp_SYST(self, line):
         flags = ["0"] * FLAG_COUNT
-        if self.account is None or not self.account.authorized:
+        if self.account is None or self.account.name not in AUTHORIZED:
             flags[FLAG_INDEX] = "1"
         self.respond("215 RBS-Server:" + "".join(flags))
 

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -101,31 +100,6 @@ namespace DisasterRecovery.Tests
             }
         }
 
-        // The backup server stand-in (stubs/RBSServer) serving the storage folder to the example's account, on a free port.
-        private sealed class Server : IDisposable
-        {
-            private readonly Process process;
-            public readonly int Port;
-
-            public Server(string work, string root)
-            {
-                string ini = Path.Combine(work, "rbs_server.ini");
-                File.WriteAllText(ini, WebAccount.Settings(0, root));
-                string script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/RBSServer/rbs_server.py"));
-                process = Process.Start(new ProcessStartInfo("/usr/bin/python3", "\"" + script + "\" --config \"" + ini + "\"")
-                    { UseShellExecute = false, RedirectStandardOutput = true });
-                string listening = process.StandardOutput.ReadLine();
-                Port = int.Parse(listening.Substring(listening.LastIndexOf(':') + 1));
-            }
-
-            public void Dispose()
-            {
-                process.Kill();
-                process.WaitForExit();
-                process.Dispose();
-            }
-        }
-
         private static string[] Files(string catalogConnection)
         {
             using (Database db = Database.Open(catalogConnection))
@@ -142,7 +116,7 @@ namespace DisasterRecovery.Tests
                 string catalog = null;
                 string[] files = null;
                 Dialogs run;
-                using (Server server = fromServer ? new Server(work, root) : null)
+                using (RBSServer server = fromServer ? new RBSServer(work, root, true) : null)
                     run = Ui.Run(() => Next(fromServer ? FromServer(server.Port, temp, false) : FromFolder(root, StorageFolder.Key, temp, false), window =>
                     {
                         catalog = window.DBPath;
@@ -171,7 +145,7 @@ namespace DisasterRecovery.Tests
                 string data = fromServer ? Path.Combine(work, "sqlserver") : Path.Combine(work, "data");
                 rbRestoreControl window = null;
                 frmEncryptionKey wizard = null;
-                using (Server server = fromServer ? new Server(work, root) : null)
+                using (RBSServer server = fromServer ? new RBSServer(work, root, true) : null)
                 {
                     Storage(work, fromServer ? server.Port : 0);
                     Dialogs run = Ui.Run(() =>
@@ -228,14 +202,16 @@ namespace DisasterRecovery.Tests
         }
 
         [Fact]
-        public void AWrongKeyOrAMissingSetEndsWithTheCodesMessage()
+        public void AWrongKeyAMissingSetOrTheServerAsShippedEndsWithTheCodesMessage()
         {
             var cases = new[]
             {
-                new { Key = "not-the-key-0000", Method = 0, Sql = false, Sets = true, Message = "Decryption: Error in decrypting catalog file, Please enter the correct Encryption Key and Method" },
+                new { Key = "not-the-key-0000", Method = 0, Sql = false, Sets = true, Server = false, Message = "Decryption: Error in decrypting catalog file, Please enter the correct Encryption Key and Method" },
                 // The right key with another method than the set's (AES 256-Bit): the method chosen is the one tried.
-                new { Key = StorageFolder.Key, Method = 7, Sql = false, Sets = true, Message = "Decryption: Error in decrypting catalog file, Please enter the correct Encryption Key and Method" },
-                new { Key = StorageFolder.Key, Method = 0, Sql = true, Sets = false, Message = "Error: Unable to get latest folder" },
+                new { Key = StorageFolder.Key, Method = 7, Sql = false, Sets = true, Server = false, Message = "Decryption: Error in decrypting catalog file, Please enter the correct Encryption Key and Method" },
+                new { Key = StorageFolder.Key, Method = 0, Sql = true, Sets = false, Server = false, Message = "Error: Unable to get latest folder" },
+                // The server stand-in as shipped: the provider's server is not authorized to run a restore, and the check stays.
+                new { Key = StorageFolder.Key, Method = 0, Sql = false, Sets = true, Server = true, Message = "Error: The server is not authrorized to run the Restore Agent, Please contact your provider." },
             };
             foreach (var c in cases)
             {
@@ -244,12 +220,14 @@ namespace DisasterRecovery.Tests
                     foreach (string set in Directory.GetFiles(root, "backup!mdf*", SearchOption.AllDirectories))
                         File.Delete(set);
                 bool opened = false;
-                Dialogs run = Ui.Run(() =>
-                {
-                    frmEncryptionKey w = FromFolder(root, c.Key, Path.Combine(work, "temp"), c.Sql);
-                    Ui.Part<frmServer>(w, "frmMyServer").cmbMethod.SelectedIndex = c.Method;
-                    return Next(w, window => opened = true);
-                });
+                Dialogs run;
+                using (RBSServer server = c.Server ? new RBSServer(work, root, false) : null)
+                    run = Ui.Run(() =>
+                    {
+                        frmEncryptionKey w = c.Server ? FromServer(server.Port, Path.Combine(work, "temp"), c.Sql) : FromFolder(root, c.Key, Path.Combine(work, "temp"), c.Sql);
+                        Ui.Part<frmServer>(w, "frmMyServer").cmbMethod.SelectedIndex = c.Method;
+                        return Next(w, window => opened = true);
+                    });
                 Assert.Equal(new[] { c.Message }, run.Messages);
                 Assert.False(opened);
                 using (RegistryKey k = Registry.LocalMachine.OpenSubKey(SettingsKey))
@@ -262,7 +240,7 @@ namespace DisasterRecovery.Tests
         {
             string work = Ui.Folder("batch"), root = Directory.CreateDirectory(Path.Combine(work, "storage")).FullName;
             StorageFolder.Item report = StorageFolder.Items().Single(i => i.ID == 1);
-            using (var server = new Server(work, root))
+            using (var server = new RBSServer(work, root, false))
             {
                 Storage(work, server.Port);
                 // The client's catalog as the first day's backup left it (its Preferences name the server and login), and

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -16,37 +15,20 @@ using Xunit;
 
 namespace WebRestore.Tests
 {
-    // The backup server stand-in (stubs/RBSServer), started as the README starts it, serving an account made as the
-    // example makes it (examples/WebRestoreAccount); the restore window's server list names first a port nothing serves.
+    // The backup server stand-in (stubs/RBSServer) serving an account made as the example makes it
+    // (examples/WebRestoreAccount): once as the README starts it, once with the account authorized by the test's own
+    // call; the restore window's server list names first a port nothing serves, then the authorized server.
     public sealed class Server : IDisposable
     {
         public readonly string Root = Ui.Folder("storage");
-        public readonly int Port;
+        public readonly RBSServer Authorized, AsShipped;
         public readonly List<StorageFolder.Item> Items;
-        private readonly Process process;
 
         public Server()
         {
-            string settings = Path.Combine(Ui.Folder("server"), "rbs_server.ini");
-            File.WriteAllText(settings, WebAccount.Settings(0, Root));
-            var info = new ProcessStartInfo("/usr/bin/python3", "\"" + Script() + "\" --config \"" + settings + "\"");
-            info.UseShellExecute = false;
-            info.RedirectStandardOutput = true;
-            process = Process.Start(info);
-            string listening = process.StandardOutput.ReadLine();
-            Port = int.Parse(listening.Substring(listening.LastIndexOf(':') + 1));
-            Items = WebAccount.Make(Root, "127.0.0.1:" + DownPort() + ";127.0.0.1:" + Port, Port);
-        }
-
-        private static string Script()
-        {
-            for (var dir = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory); dir != null; dir = dir.Parent)
-            {
-                string script = Path.Combine(dir.FullName, "stubs", "RBSServer", "rbs_server.py");
-                if (File.Exists(script))
-                    return script;
-            }
-            throw new FileNotFoundException("stubs/RBSServer/rbs_server.py");
+            Authorized = new RBSServer(Ui.Folder("server"), Root, true);
+            AsShipped = new RBSServer(Ui.Folder("server"), Root, false);
+            Items = WebAccount.Make(Root, "127.0.0.1:" + DownPort() + ";127.0.0.1:" + Authorized.Port, Authorized.Port);
         }
 
         private static int DownPort()
@@ -60,9 +42,8 @@ namespace WebRestore.Tests
 
         public void Dispose()
         {
-            if (!process.HasExited)
-                process.Kill();
-            process.Dispose();
+            Authorized.Dispose();
+            AsShipped.Dispose();
         }
     }
 
@@ -79,13 +60,13 @@ namespace WebRestore.Tests
         }
 
         // The wizard's web restore panel, filled in as the user does, the server and temp folder given in its Advanced dialog.
-        private frmEncryptionKey WebPanel(string user, string password, string temp)
+        private frmEncryptionKey WebPanel(string password, string temp, RBSServer rbs)
         {
             var w = new frmEncryptionKey(1);
             w.Show();
             Ui.Part<RadioButton>(w, "rdManualBtn").Checked = true;
             Click(w, "btnNext");
-            Ui.Part<TextBox>(w, "txtFTPUser").Text = user;
+            Ui.Part<TextBox>(w, "txtFTPUser").Text = WebAccount.User;
             Ui.Part<TextBox>(w, "txtFTPPassword").Text = password;
             Ui.Part<TextBox>(w, "txtFTPAccountGroup").Text = WebAccount.Group;
             Ui.Part<TextBox>(w, "txtKey").Text = StorageFolder.Key;
@@ -93,7 +74,7 @@ namespace WebRestore.Tests
             using (new Dialogs(f =>
             {
                 Ui.Part<TextBox>(f, "txtServerAddress").Text = "127.0.0.1";
-                Ui.Part<TextBox>(f, "txtServerPort").Text = server.Port.ToString();
+                Ui.Part<TextBox>(f, "txtServerPort").Text = rbs.Port.ToString();
                 Ui.Part<TextBox>(f, "txtTempLocation").Text = temp;
                 Click(f, "btnOK");
             }, w))
@@ -111,7 +92,7 @@ namespace WebRestore.Tests
             frmEncryptionKey wizard = null;
             Dialogs dialogs = Ui.Run(() =>
             {
-                wizard = WebPanel(WebAccount.User, WebAccount.Password, Path.Combine(work, "temp"));
+                wizard = WebPanel(WebAccount.Password, Path.Combine(work, "temp"), server.Authorized);
                 var d = new Dialogs(f => window = window ?? f as rbRestoreControl, wizard);
                 d.Answer = m => m.Contains("connect to the next configured server") ? "Yes" : null;
                 return d;
@@ -157,14 +138,15 @@ namespace WebRestore.Tests
         }
 
         [Fact]
-        public void AWrongPasswordOrAnAccountNotAuthorizedEndsAtTheCodesMessage()
+        public void AWrongPasswordOrTheServerAsShippedEndsAtTheCodesMessage()
         {
             var cases = new[]
             {
-                new { User = WebAccount.User, Password = "wrong", Messages = new[] {
+                new { Server = server.Authorized, Password = "wrong", Messages = new[] {
                     "Connection Failed: Please Check the Login, Password and Account Group. Response: 530 Login, password or account group incorrect.",
                     "No Connection: Connection to Server could not be Established, Please check the Server Address and Port by clicking on the Advanced button." } },
-                new { User = WebAccount.NotAuthorized, Password = WebAccount.Password, Messages = new[] {
+                // The stand-in as shipped: the provider's server is not authorized to run a restore, and the check stays.
+                new { Server = server.AsShipped, Password = WebAccount.Password, Messages = new[] {
                     "Not Authorized: The server is not authrorized to run the Restore Agent, Please contact your provider." } },
             };
             foreach (var c in cases)
@@ -172,7 +154,7 @@ namespace WebRestore.Tests
                 string work = Ui.Folder("refused");
                 Dialogs dialogs = Ui.Run(() =>
                 {
-                    frmEncryptionKey w = WebPanel(c.User, c.Password, Path.Combine(work, "temp"));
+                    frmEncryptionKey w = WebPanel(c.Password, Path.Combine(work, "temp"), c.Server);
                     using (var d = new Dialogs(f => f.Close(), w))
                     {
                         Click(w, "btnNext");
