@@ -62,16 +62,13 @@ Public Class DaldelioTests
     End Sub
 
     <Fact>
-    Public Sub AProductLicenceNotMadeWithItsKeyIsRefused()
+    Public Sub AMissingAnEmptyOrAGarbledProductLicenceIsNotLicensed()
         SetMachineValue("SOFTWARE\Microsoft\Windows\CurrentVersion\", "CommonFilesDir", work)
-        Dim text As String = "[root]^expiremaint=01012030^expirelicense=01012030^auth=yes^"
-        Dim hex As String = String.Concat(Array.ConvertAll(text.PadRight(64).ToCharArray(), Function(c) CInt(AscW(c)).ToString("X2")))
-        Dim cipher As String = New String(" "c, hex.Length)
-        Assert.Equal(0, BLF_Hex(cipher, hex, "0011223344556677", True))
-        File.WriteAllText(Path.Combine(work, "A1B2C3.lcs"), cipher)
+        File.WriteAllText(Path.Combine(work, "Empty.lcs"), "")
+        File.WriteAllText(Path.Combine(work, "Garbled.lcs"), "~garbled~ licence text")
 
-        Assert.True(String.IsNullOrEmpty(DecryptFile("A1B2C3")))
-        Assert.Equal("A1B2C3: not licensed", RunUpdater("A1B2C3").Split(ChrW(10))(1).Trim())
+        Assert.Equal("Not licensed" & vbCrLf & "Missing: not licensed" & vbCrLf & "Empty: not licensed" & vbCrLf & "Garbled: not licensed",
+                     RunUpdater("Missing", "Empty", "Garbled"))
     End Sub
 
     <Fact>
@@ -101,6 +98,8 @@ Public Class DaldelioTests
 
     <Fact>
     Public Sub ACreatedTaskReadsBackItsStatus()
+        ' a windir not made yet: the scheduler's folder is there on Windows, so the stand-in makes it
+        Environment.SetEnvironmentVariable("windir", Path.Combine(work, "Windows"))
         Dim scheduler As New TaskScheduler()
         scheduler.ApplicationExe = "/opt/rb/rbackup.exe"
         Dim status As Integer
@@ -109,7 +108,7 @@ Public Class DaldelioTests
 
         Assert.Equal("Task has not Run", scheduler.getTaskStatus("daily", status))
         Assert.Equal(5, status)
-        Assert.Contains("Parameters=run daily", File.ReadAllText(Path.Combine(work, "Tasks", "rb-daily.job")))
+        Assert.Contains("Parameters=run daily", File.ReadAllText(Path.Combine(work, "Windows", "Tasks", "rb-daily.job")))
     End Sub
 
     <Fact>

@@ -1,9 +1,10 @@
 /* Stands in for Schedule.dll, the product's wrapper of the Windows Task Scheduler, with the calls 006
  * daldelio's TaskScheduler declares (ANSI strings, 0 = done, 1 = failed). A plain task scheduler that keeps
  * the tasks it is given and never runs them: each task is a text file <name>.job in %windir%\Tasks (here
- * $windir/Tasks, or /tmp/Tasks where windir is not set) holding its program, parameters, schedule flags and
- * user. TaskStatus reads a task back: 1 when it is not there (error reading its status), 6 (not scheduled)
- * while it has no program, 8 (no valid triggers) while it has no schedule flags, else 5 (has not run). */
+ * $windir/Tasks, or /tmp/Tasks where windir is not set; made where missing, as on Windows it always exists)
+ * holding its program, parameters, schedule flags and user. TaskStatus reads a task back: 1 when it is not
+ * there (error reading its status), 6 (not scheduled) while it has no program, 8 (no valid triggers) while it
+ * has no schedule flags, else 5 (has not run). */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -20,6 +21,7 @@ static void job_path(const char *task, char *path, size_t size)
     const char *windir = getenv("windir");
     char dir[2048];
     snprintf(dir, sizeof dir, "%s/Tasks", windir && *windir ? windir : "/tmp");
+    for (char *p = dir + 1; *p; p++) if (*p == '/') { *p = 0; mkdir(dir, 0777); *p = '/'; }
     mkdir(dir, 0777);
     snprintf(path, size, "%s/%s.job", dir, task);
     for (char *p = path + strlen(dir) + 1; *p; p++) if (*p == '/' || *p == '\\') *p = '_';

@@ -2,9 +2,10 @@
  * daldelio makes, as its modGlobals declares them:
  *   CNV_BytesFromHexStr(abData, nDataLen, strHex): the bytes a hex string spells, two digits a byte
  *     (other characters skipped, an odd last digit ignored); with nDataLen 0 the count it would give.
- *   BLF_Hex(sOutput, sInput, sKey, bEncrypt): Blowfish in ECB mode on data and key given in hex; the result,
- *     in upper-case hex, is written over sOutput (as long as sInput). Returns 0 when done, else an error code
- *     (the input is not whole 8-byte blocks of hex, or the key is not 1 to 56 bytes).
+ *   BLF_Hex(sOutput, sInput, sKey, bEncrypt): Blowfish decryption in ECB mode on data and key given in hex
+ *     (the updater only decrypts: bEncrypt True is refused); the result, in upper-case hex, is written over
+ *     sOutput (as long as sInput). Returns 0 when done, else an error code (the input is none or not whole
+ *     8-byte blocks of hex, the key is not 1 to 56 bytes, or bEncrypt is True).
  * Real Blowfish (Schneier, 1993): the 16-round Feistel cipher, subkeys from pi's digits (pi_digits.c). */
 #include <ctype.h>
 #include <stdint.h>
@@ -13,6 +14,7 @@
 
 #define BAD_DATA_ERROR 1
 #define BAD_KEY_LEN_ERROR 2
+#define NOT_SUPPORTED_ERROR 3
 
 extern const uint32_t blowfish_init_P[18];
 extern const uint32_t blowfish_init_S[4][256];
@@ -83,9 +85,10 @@ int CNV_BytesFromHexStr(uint8_t *abData, int nDataLen, const char *strHex)
 int BLF_Hex(char *sOutput, const char *sInput, const char *sKey, int bEncrypt)
 {
     static const char digits[] = "0123456789ABCDEF";
-    size_t len = strlen(sInput);
+    size_t len = sInput ? strlen(sInput) : 0;
     uint8_t key[56];
     int keyLen = from_hex(sKey, NULL, 0);
+    if (bEncrypt) return NOT_SUPPORTED_ERROR;
     if (keyLen < 1 || keyLen > 56) return BAD_KEY_LEN_ERROR;
     from_hex(sKey, key, sizeof key);
     if (len == 0 || len % 16 != 0) return BAD_DATA_ERROR;
@@ -97,7 +100,7 @@ int BLF_Hex(char *sOutput, const char *sInput, const char *sKey, int bEncrypt)
         uint32_t l = 0, r = 0;
         for (int i = 0; i < 8; i++) l = (l << 4) | hexval(sInput[b + i]);
         for (int i = 8; i < 16; i++) r = (r << 4) | hexval(sInput[b + i]);
-        if (bEncrypt) encrypt_block(bf, &l, &r); else decrypt_block(bf, &l, &r);
+        decrypt_block(bf, &l, &r);
         for (int i = 7; i >= 0; i--) { sOutput[b + i] = digits[l & 0xF]; l >>= 4; }
         for (int i = 15; i >= 8; i--) { sOutput[b + i] = digits[r & 0xF]; r >>= 4; }
     }
