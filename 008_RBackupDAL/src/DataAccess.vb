@@ -1757,6 +1757,7 @@ Public Class DataAccess
                 cmd.CommandType = CommandType.Text
                 cmd.ExecuteNonQuery()
             Next
+            Return True
         Catch ex As Exception
             GenericExceptionHandler(ex, sProcName, Me.RBackupDALVersion)
         Finally

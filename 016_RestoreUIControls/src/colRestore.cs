@@ -131,9 +131,7 @@ namespace Restore.UIControls
         public int RestoreDoneCount { get { return intRestoreDoneCount; } set { intRestoreDoneCount = value; } }
         public int RestoreErrorCount { get { return intRestoreErrorCount; } set { intRestoreErrorCount = value; } }
 
-        /// <summary>Extractions started.</summary>
-        public int ExtractCount { get { return intExtractCount; } }
-
+        /// <summary>Counts an extraction started.</summary>
         public void IncrementExtractCount()
         {
             System.Threading.Interlocked.Increment(ref intExtractCount);

@@ -44,9 +44,9 @@ Module Program
         Console.WriteLine("Catalog: " & catalogFile)
         Print("Sets", SetNames.GetSetNames(), "ID", "Name", "BUType")
         Print("Schedules due today", Schedule.GetSchedule(), "SetNameID", "Frequency", "SetDate", "StartTime")
-        Dim ds As New DataSet()
-        dal.FillDataset("SELECT FilePath, FileName, Type, Status FROM BackupSet WHERE SetNameID=" & setId, ds)
-        Print("Selection of set " & setId & " (Type 2 folder, 3 file; Status 2 included, 1 excluded)", ds.Tables(0), "FilePath", "FileName", "Type", "Status")
+        Dim chosen As New DataTable()
+        chosen.Load(dal.ExecBackupSet(setId))
+        Print("Selection of set " & setId & " (Status 2 included, 1 excluded)", chosen, "FilePath", "FileName", "Status")
         Print("Preferences", Preferences.GetPreferences(), "FTPLogin", "ServerURL", "FTPPort", "Authentication")
     End Sub
 

@@ -23,7 +23,6 @@ namespace ADODB
         public int State { get; private set; }
         public Fields Fields { get; private set; }
         public bool EOF { get { return _pos >= _rows.Count; } }
-        public bool BOF { get { return _rows.Count == 0; } }
 
         public void Open(object Source, object ActiveConnection, CursorTypeEnum CursorType, LockTypeEnum LockType, int Options)
         {

@@ -55,7 +55,6 @@ namespace Dart.PowerTCP.Ftp
     /// <summary>The result of a transfer.</summary>
     public class FtpFile
     {
-        public string LocalFileName { get; set; }
         public long Count { get; set; }
     }
 
@@ -115,7 +114,7 @@ namespace Dart.PowerTCP.Ftp
             if (Restart && File.Exists(localFile))
                 offset = new FileInfo(localFile).Length;
             Command(FileType == FileType.Binary ? "TYPE I" : "TYPE A");
-            FtpFile result = new FtpFile { LocalFileName = localFile };
+            FtpFile result = new FtpFile();
             using (FileStream fs = new FileStream(localFile, offset > 0 ? FileMode.Append : FileMode.Create, FileAccess.Write))
             {
                 Transfer("RETR " + remoteFile, offset, data =>

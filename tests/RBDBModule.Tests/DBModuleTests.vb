@@ -20,9 +20,9 @@ Public Class DBModuleTests
         Directory.Delete(Folder, True)
     End Sub
 
-    Private Function Count(ByVal where As String) As String
+    Private Function Scalar(ByVal query As String) As String
         Db.DB_Open("", "Sales", "127.0.0.1", "", "")
-        Dim result As String = Db.DB_Execute_Query_Scalar("SELECT COUNT(*) FROM Items WHERE " & where, 0, "", Nothing)
+        Dim result As String = Db.DB_Execute_Query_Scalar(query, 0, "", Nothing)
         Db.DB_Close()
         Return result
     End Function
@@ -33,7 +33,9 @@ Public Class DBModuleTests
         Assert.Equal(1, Db.InsertRecordstoDB("INSERT INTO Items (Name, Qty) VALUES ('tape', 2)", "Sales", "127.0.0.1", "sa", "pw"))
         Assert.Equal(2, Db.UpdateRecordstoDB("UPDATE Items SET Qty = Qty + 10", "Sales", "127.0.0.1", "", ""))
         Assert.Equal(1, Db.DeleteRecordstoDB("DELETE FROM Items WHERE Name = 'disk'", "Sales", "127.0.0.1", "", ""))
-        Assert.Equal("1", Count("Name = 'tape' AND Qty = 12"))
+        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM Items"))
+        Assert.Equal("tape", Scalar("SELECT Name FROM Items"))
+        Assert.Equal("12", Scalar("SELECT Qty FROM Items"))
     End Sub
 
     <Fact>
@@ -48,6 +50,6 @@ Public Class DBModuleTests
     Public Sub FailedStatementGivesMinusOneAndAFailedOpenZero()
         Assert.Equal(-1, Db.InsertRecordstoDB("INSERT INTO NoSuchTable VALUES (1)", "Sales", "127.0.0.1", "", ""))
         Assert.Equal(0, Db.DeleteRecordstoDB("DELETE FROM Items", "NoSuchDatabase", "127.0.0.1", "", ""))
-        Assert.Equal("0", Count("1 = 1"))
+        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM Items"))
     End Sub
 End Class

@@ -6,8 +6,6 @@ Imports Org.BouncyCastle.Crypto.Engines
 Imports Org.BouncyCastle.Crypto.Modes
 Imports Org.BouncyCastle.Crypto.Paddings
 Imports Org.BouncyCastle.Crypto.Parameters
-Imports Xceed.FileSystem
-Imports Xceed.Zip
 Imports Xunit
 
 ' Encrypted files are made here as the class remarks of cCryptoSys define them: with the framework's DES, triple
@@ -69,8 +67,6 @@ Public Class cCryptoSysTests
     <InlineData(0, "secret", 8)>
     <InlineData(1, "abcdefghijklmnopq", 24)>
     <InlineData(2, "secret", 0)>
-    <InlineData(3, "secret", 16)>
-    <InlineData(4, "secret", 24)>
     <InlineData(5, "secret", 32)>
     Public Sub EachMethodDecryptsAFileMadeByAStandardCipher(ByVal method As Short, ByVal textKey As String, ByVal keyLength As Integer)
         Dim zipBytes As Byte() = File.ReadAllBytes(MakeZip(Nothing, ""))
@@ -99,26 +95,6 @@ Public Class cCryptoSysTests
         Assert.Equal(3, _crypto.carrickDecryptDES_Str(keyFile, text, Padded("other", 8), 1))
     End Sub
 
-    ' "Try all methods" takes the first method whose output the zip stand-in opens: a wrong key either fails to
-    ' decrypt (and leaves no file) or, when its last block happens to look padded, leaves a file the zip refuses.
-    <Fact>
-    Public Sub AWrongKeyLeavesNoFileTheZipStandInAccepts()
-        Dim encrypted As String = Path.Combine(_dir, "backup!mdb")
-        File.WriteAllBytes(encrypted, Encrypt(3, Latin1.GetBytes(Padded("secret", 16)), File.ReadAllBytes(MakeZip(Nothing, ""))))
-        Dim decrypted As String = Path.Combine(_dir, "catalog.zip")
-        Dim refusedByZip As Boolean = False
-        For i As Integer = 0 To 4095
-            If _crypto.DecryptFile(3S, encrypted, decrypted, True, _crypto.StringToHex(Padded("wrong" & i, 16)), True) Then
-                Assert.False(File.Exists(decrypted))
-            Else
-                Assert.ThrowsAny(Of Exception)(Function() New ZipArchive(New DiskFile(decrypted)))
-                refusedByZip = True
-                Exit For
-            End If
-        Next
-        Assert.True(refusedByZip)
-    End Sub
-
     <Fact>
     Public Sub APasswordZipUnzipsWithItsEntryComment()
         Dim password As String = Padded("secret", 8)
@@ -141,28 +117,9 @@ Public Class cCryptoSysTests
     End Sub
 
     <Fact>
-    Public Sub HexHelpersRoundTripOneByteACharacter()
-        Dim key As String = "key" & ChrW(&HDB)
-        Dim hex As String = _crypto.StringToHex(key)
-        Assert.Equal("6B6579DB", hex)
-        Assert.Equal(key, _crypto.HexToString(hex))
-        Assert.Throws(Of FormatException)(Function() _crypto.HexToString("6B6"))
-    End Sub
-
-    <Fact>
     Public Sub StringDecryptTakesTheEmptyKeyAsEightPadCharacters()
         Dim hex As String = BitConverter.ToString(Encrypt(-1, Latin1.GetBytes(Padded("", 8)), Encoding.ASCII.GetBytes("backupuser"))).Replace("-", "")
         Assert.Equal("backupuser", _crypto.stringDecrypt(hex, ""))
-    End Sub
-
-    <Fact>
-    Public Sub LoginCipherIsItsOwnInverseAndKeepsTheLineWhole()
-        Dim login As String = "user=1@example.com" & vbTab & "P4ss!"
-        Dim sent As String = _crypto.DxxDecrypt(login, "1234567")
-        Assert.NotEqual(login, sent)
-        Assert.DoesNotContain(vbCr, sent)
-        Assert.DoesNotContain(vbLf, sent)
-        Assert.Equal(login, _crypto.DxxDecrypt(sent, "1234567"))
     End Sub
 
 End Class

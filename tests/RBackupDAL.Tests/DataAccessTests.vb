@@ -23,6 +23,27 @@ Public Class SetTests
     End Sub
 End Class
 
+Public Class PluginTests
+    Inherits CatalogTest
+
+    <Fact>
+    Public Sub AddedPluginsAreWrittenAndTheAnswerSaysWhether()
+        Dal.InsertSet(1, "Mail", 0)
+        Dal.BUSetID = 1
+        Dal.CreateBackupsetPluginTable()
+        Dal.dtPlugin.Rows.Add("ADDED_PLUGINS", "Exchange Server", "", 1, 2, "N", 0)
+        Assert.True(Dal.InsertPlugins(Dal.dtPlugin))
+        Dal.PopulateAddedPlugins()
+        Assert.Equal("Exchange Server", Dal.dtPlugin.Rows.Cast(Of DataRow)().Single()("FileName"))
+
+        ' a table without the columns InsertPlugins reads: the answer is False
+        Dim wrong As New DataTable()
+        wrong.Columns.Add("FilePath")
+        wrong.Rows.Add("ADDED_PLUGINS")
+        Assert.False(Dal.InsertPlugins(wrong))
+    End Sub
+End Class
+
 Public Class ScheduleTests
     Inherits CatalogTest
 

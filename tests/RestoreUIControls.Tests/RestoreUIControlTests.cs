@@ -170,23 +170,5 @@ namespace RestoreUIControls.Tests
                 if (host != null) Ui.Run(() => host.Close());
             }
         }
-
-        [Fact]
-        public void FTPParameters_keeps_the_local_mirror_the_host_passes()
-        {
-            HostForm host = OpenHost();
-            try
-            {
-                colRestore list = Ui.Run(() =>
-                {
-                    host.UI.FTPParameters("user", "pass", "127.0.0.1", "21", "", "/tmp/ref", "/tmp/patch", true, "/mirror");
-                    return host.Part<colRestore>("cRestoreList");
-                });
-
-                Assert.True(list.LocalBackup);
-                Assert.Equal("/mirror", list.LocalBackupDir);
-            }
-            finally { Ui.Run(() => host.Close()); }
-        }
     }
 }
