@@ -32,7 +32,7 @@ namespace RegAsm
             Type[] classes;
             try
             {
-                assembly = Assembly.LoadFrom(file);
+                assembly = Assembly.LoadFrom(Path.GetFullPath(file));
                 classes = assembly.GetExportedTypes().Where(IsRegistered).ToArray();
             }
             catch (Exception ex)

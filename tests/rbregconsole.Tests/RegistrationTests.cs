@@ -16,16 +16,21 @@ namespace rbregconsole.Tests
             Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"));
         }
 
-        readonly string product = Path.Combine(Root, Guid.NewGuid().ToString("N"));
+        readonly string machine = Path.Combine(Root, Guid.NewGuid().ToString("N"));
+        readonly string product;
         readonly string windir;
 
-        // The product's folder (ClientDB) with one of the DLLs, and a Windows folder holding regasm
+        // The product's folder (ClientDB) with two of the DLLs, RBDBModule's with its dependency beside it,
+        // and beside that folder a Windows folder holding regasm (regasm, started by its Windows path, has the
+        // folder above Windows for its own: inside the product's it would find the dependencies there)
         public RegistrationTests()
         {
             string bin = AppDomain.CurrentDomain.BaseDirectory;
+            product = Path.Combine(machine, "Remote Backup");
             Directory.CreateDirectory(product);
-            File.Copy(Path.Combine(bin, "dalriRo.dll"), Path.Combine(product, "dalriRo.dll"));
-            windir = Path.Combine(product, "Windows");
+            foreach (string dll in new[] { "dalriRo.dll", "RBDBModule.dll", "DataStandIn.dll" })
+                File.Copy(Path.Combine(bin, dll), Path.Combine(product, dll));
+            windir = Path.Combine(machine, "Windows");
             string framework = Path.Combine(windir, "microsoft.net", "Framework", "v2.0.50727");
             Directory.CreateDirectory(framework);
             File.Copy(Path.Combine(bin, "regasm.exe"), Path.Combine(framework, "regasm.exe"));
@@ -35,7 +40,7 @@ namespace rbregconsole.Tests
 
         public void Dispose()
         {
-            Directory.Delete(product, true);
+            Directory.Delete(machine, true);
         }
 
         static string ClassOf(string progId)
@@ -54,17 +59,20 @@ namespace rbregconsole.Tests
         }
 
         [Fact]
-        public void InstallRegistersTheBuiltDllAndLogsTheMissingAndUninstallClearsIt()
+        public void InstallRegistersTheBuiltDllsAndLogsTheMissingAndUninstallClearsThem()
         {
             BuiltProgram.Run("rbregconsole.exe", "install", "windir", windir);
 
             Assert.Equal("dalriRo.BMRAction", ClassOf("dalriRo.BMRAction"));
             Assert.Contains("coclass dalriRo.BMRAction", File.ReadAllText(Path.Combine(product, "dalriRo.tlb")));
+            Assert.Equal("RBDBModule.DBModule", ClassOf("RBDBModule.DBModule"));
+            Assert.Contains("coclass RBDBModule.DBModule", File.ReadAllText(Path.Combine(product, "RBDBModule.tlb")));
             Assert.Contains("Unable to locate input assembly '" + product + "\\ScanLibrary.dll'", Log());
 
             BuiltProgram.Run("rbregconsole.exe", "uninstall", "windir", windir);
 
             Assert.Null(ClassOf("dalriRo.BMRAction"));
+            Assert.Null(ClassOf("RBDBModule.DBModule"));
             Assert.Contains("\"" + product + "\\dalriRo.dll\" /unregister", Log());
         }
 
