@@ -487,7 +487,6 @@ namespace JalriLin
                         }
 
                         RBrestoreUI.AddStatus(sMsg1 + " (" + fileCount + sMsg2);
-                        RBrestoreUI.SearchFinishedDelegate();
                         oleDB.Close();
                     }
                     catch(Exception exception1)
@@ -874,7 +873,6 @@ namespace JalriLin
                         }
 
                         RBrestoreUI.AddStatus(sMsg1 + " (" + fileCount + sMsg2);
-                        RBrestoreUI.SearchFinishedDelegate();
                         sqlConn.Close();
                     }
                     catch(Exception exception2)
