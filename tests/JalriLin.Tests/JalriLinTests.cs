@@ -1,8 +1,8 @@
 using System;
-using System.Data;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
+using Tests.Shared;
 using Xunit;
 using Ui = Tests.Shared.WindowThread;
 
@@ -141,13 +141,15 @@ namespace JalriLin.Tests
             finally { Ui.Run(() => dialog?.Close()); }
         }
 
-        // A caller without a window: the silent form reads the rows marked for delete.
+        // The example as the README starts it: the user opens the dialog, searches, ticks what is found and closes it,
+        // then a caller without a window (the silent form) reads the rows marked for delete; and the program ends.
         [Fact]
-        public void The_silent_form_reads_the_marked_rows()
+        public void The_example_ends_after_its_silent_form_reads_the_ticked_row()
         {
-            catalog.Mark(1, 3);
-            DataSet marked = Ui.Run(() => new jalriLin(true, "").DeleteQuery());
-            Assert.Equal(new long[] { 1, 3 }, marked.Tables[0].Rows.Cast<DataRow>().Select(r => Convert.ToInt64(r["ID"])).OrderBy(i => i));
+            string folder = Path.Combine(catalog.Folder, "example"), output;
+            int? exit = BuiltProgram.Run("JalriLinExample.exe", "\"" + folder + "\" report", 60000, out output, "MONO_REGISTRY_PATH", Path.Combine(folder, "registry"));
+            Assert.Equal(0, exit);
+            Assert.Equal(new[] { "Marked for delete:", @"  1  C:\Users\ann\docs\report.doc  (Documents)" }, output.Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries));
         }
     }
 }
