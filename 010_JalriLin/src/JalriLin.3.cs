@@ -487,6 +487,7 @@ namespace JalriLin
                         }
 
                         RBrestoreUI.AddStatus(sMsg1 + " (" + fileCount + sMsg2);
+                        RBrestoreUI.SearchFinishedDelegate();
                         oleDB.Close();
                     }
                     catch(Exception exception1)
@@ -873,6 +874,7 @@ namespace JalriLin
                         }
 
                         RBrestoreUI.AddStatus(sMsg1 + " (" + fileCount + sMsg2);
+                        RBrestoreUI.SearchFinishedDelegate();
                         sqlConn.Close();
                     }
                     catch(Exception exception2)

@@ -586,7 +586,8 @@ namespace Restore.UIControls
 			}
 			finally
 			{
-				SearchFinishedDelegate();
+				// Not waited for: the host may have reported the end already, and its window may be closed by now.
+				BeginInvoke(new DelSearchFinished(SearchFinished));
 			}
 		}
 
