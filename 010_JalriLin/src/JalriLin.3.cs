@@ -487,8 +487,8 @@ namespace JalriLin
                         }
 
                         RBrestoreUI.AddStatus(sMsg1 + " (" + fileCount + sMsg2);
-                        RBrestoreUI.SearchFinishedDelegate();
                         oleDB.Close();
+                        RBrestoreUI.SearchFinishedDelegate();
                     }
                     catch(Exception exception1)
                     {
@@ -874,8 +874,8 @@ namespace JalriLin
                         }
 
                         RBrestoreUI.AddStatus(sMsg1 + " (" + fileCount + sMsg2);
-                        RBrestoreUI.SearchFinishedDelegate();
                         sqlConn.Close();
+                        RBrestoreUI.SearchFinishedDelegate();
                     }
                     catch(Exception exception2)
                     {

@@ -482,8 +482,8 @@ namespace RBRestoreControl
                             myReader.Close();
                         }
                         RBrestoreUI.AddStatus("Select files to restore (" + i + " Files)");
-                        RBrestoreUI.SearchFinishedDelegate();
                         oleDB.Close();
+                        RBrestoreUI.SearchFinishedDelegate();
                     }
                     catch (Exception ex)
                     {
@@ -894,10 +894,10 @@ namespace RBRestoreControl
                                 RBrestoreUI.AddStatus("Loading Please Wait ... (" + i + ")");
                             }
                             RBrestoreUI.AddStatus("Select files to restore (" + i + " Files)");
-                            RBrestoreUI.SearchFinishedDelegate();
                             myReader_SQL.Close();
                         }
                         sqlConn.Close();
+                        RBrestoreUI.SearchFinishedDelegate();
                     }
 
                     catch (Exception ex)

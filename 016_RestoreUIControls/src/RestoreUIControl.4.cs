@@ -788,6 +788,12 @@ namespace Restore.UIControls
 		{
 			if (!bSilentInterface)
 			{
+				// Hosts report from their search's worker thread too: the label is changed on the window's thread.
+				if (InvokeRequired)
+				{
+					BeginInvoke(new Action<string>(AddStatus), strStatus);
+					return;
+				}
 				string strUpdate;
 				if (strStatus.Length > 60)
 				{

@@ -259,12 +259,14 @@ namespace DisasterRecovery.Tests
                     Until("the window opens", () => window != null || run.Messages.Count > 0);
                     Assert.Equal(catalog, window.DBPath);
                     RestoreUIControl ui = Ui.Part<RestoreUIControl>(window, "RBrestoreUI");
-                    Ui.Run(() =>
+                    // The click starts the restore's timer: until then "the restore ends" would hold already.
+                    Assert.True(Ui.Run(() =>
                     {
                         foreach (TreeNode n in Ui.Search(ui, "All"))
                             n.Checked = ((cRestore)n.Tag).FileName == report.Path;
                         Click(ui, "btnRestore");
-                    });
+                        return Ui.Part<System.Windows.Forms.Timer>(ui, "tmrRestore").Enabled;
+                    }), "the restore begins");
                     Until("the restore ends", () => Ui.Run(() => !Ui.Part<System.Windows.Forms.Timer>(ui, "tmrRestore").Enabled));
                 }
                 finally

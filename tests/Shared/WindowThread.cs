@@ -1,4 +1,5 @@
 using System;
+using System.Runtime.ExceptionServices;
 using System.Threading;
 using System.Windows.Forms;
 
@@ -13,18 +14,27 @@ namespace Tests.Shared
         static WindowThread()
         {
             Form pump = null;
+            ExceptionDispatchInfo failed = null;
             var ready = new ManualResetEvent(false);
             var thread = new Thread(() =>
             {
-                pump = new Form();
-                IntPtr handle = pump.Handle;
-                ready.Set();
-                Application.Run();
+                // A window that can't be made fails the tests that use the thread, rather than leaving them waiting.
+                try
+                {
+                    pump = new Form();
+                    IntPtr handle = pump.Handle;
+                }
+                catch (Exception e) { failed = ExceptionDispatchInfo.Capture(e); }
+                finally { ready.Set(); }
+                if (failed == null)
+                    Application.Run();
             });
             thread.SetApartmentState(ApartmentState.STA);
             thread.IsBackground = true;
             thread.Start();
             ready.WaitOne();
+            if (failed != null)
+                failed.Throw();
             Pump = pump;
         }
 
