@@ -93,7 +93,7 @@ namespace System.Management.HyperV
             {
                 throw new HyperVException("ReturnCode != Completed but also no Job returned! ReturnCode == " + result.ReturnCode);
             }
-            result.Job.WaitOn(JobState.Starting, JobState.Running);
+            result.Job.WaitOn(JobState.New, JobState.Starting, JobState.Running);
             if (result.Job.State != JobState.Completed)
             {
                 if(result.Job.State == JobState.Exception)
