@@ -186,10 +186,11 @@ namespace System.Management
                 var snapshot = Add(New(SystemSettings));
                 CopyProperties(Settings(vm).First(s => Is(s, SystemSettings) && !IsSnapshot(s)), snapshot);
                 var now = DateTime.Now;
-                Set(snapshot, "InstanceID", "Microsoft:" + Guid.NewGuid().ToString().ToUpperInvariant(), "SettingType", 5, "Parent", vm["Name"], "Caption", "Snapshot Setting Data",
+                Set(snapshot, "InstanceID", "Microsoft:" + Guid.NewGuid().ToString().ToUpperInvariant(), "SettingType", 5, "Caption", "Snapshot Setting Data",
                     "CreationTime", ManagementDateTimeConverter.ToDmtfDateTime(now), "ElementName", string.Format(CultureInfo.InvariantCulture, "{0} - ({1:M/d/yyyy - h:mm:ss tt})", vm["ElementName"], now));
                 ManagementBaseObject last;
                 SnapshotParent[snapshot] = LastSnapshot.TryGetValue(vm, out last) ? last : null;
+                snapshot["Parent"] = ParentPath(last);
                 LastSnapshot[vm] = snapshot;
                 Link(vm, snapshot);
                 Link(job, vm);
@@ -231,7 +232,10 @@ namespace System.Management
                 var removed = tree ? Tree(snapshot) : new List<ManagementBaseObject> { snapshot };
                 var parent = SnapshotParent[snapshot];
                 foreach (var child in SnapshotParent.Where(p => p.Value == snapshot && !removed.Contains(p.Key)).Select(p => p.Key).ToList())
+                {
                     SnapshotParent[child] = parent;
+                    child["Parent"] = ParentPath(parent);
+                }
                 var vm = Linked(snapshot).First(r => Is(r, ComputerSystem));
                 ManagementBaseObject last;
                 if (LastSnapshot.TryGetValue(vm, out last) && removed.Contains(last))
@@ -242,6 +246,12 @@ namespace System.Management
                     SnapshotParent.Remove(mo);
                 }
             });
+        }
+
+        // a snapshot's Parent: the object path of the snapshot it was taken after, none for the first
+        private static string ParentPath(ManagementBaseObject parent)
+        {
+            return parent == null ? null : PathOf(parent).Path;
         }
 
         private static List<ManagementBaseObject> Tree(ManagementBaseObject snapshot)

@@ -17,9 +17,9 @@ namespace System.Management.HyperV.Model
         {
             get
             {
-                using (var searcher = new ManagementObjectSearcher(this.WmiInstance.Scope, new ObjectQuery(string.Format("SELECT * FROM Msvm_VirtualSystemSettingData WHERE Parent = '{0}' ", Name))))
+                using (var related = this.WmiInstance.GetRelated("Msvm_VirtualSystemSettingData"))
                 {
-                    return searcher.Get().OfType<ManagementObject>().Select(mo => new Snapshot(mo)).ToArray();
+                    return related.OfType<ManagementObject>().Where(mo => (SettingType)mo["SettingType"] == SettingType.VirtualSystemSnapshot).Select(mo => new Snapshot(mo)).ToArray();
                 }
             }
         }
