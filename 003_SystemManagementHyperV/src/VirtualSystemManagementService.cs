@@ -47,8 +47,8 @@ namespace System.Management.HyperV
 
             using (var inputParameters = this.ManagementServiceInstance.GetMethodParameters(method))
             {
-                inputParameters["ComputerSystem"] = targetVm;
-                inputParameters["SnapshotSettingData"] = snapshot;
+                inputParameters["ComputerSystem"] = targetVm.Path.Path;
+                inputParameters["SnapshotSettingData"] = snapshot.Path.Path;
 
                 this.InvokeMethod(method, inputParameters);
             }
