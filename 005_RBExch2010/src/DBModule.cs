@@ -36,8 +36,13 @@ namespace RBExch2010
                     rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FennoVik, Inc.\Remote Backup\Settings", true);
                     if (rk == null)
                         rk = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings", true);
-                    _DBPath = AppendBS(Convert.ToString(rk.GetValue("ClientDB")));
-                    _DBPath = _DBPath + "backup.mdb";
+                    string sClientDB = Convert.ToString(rk.GetValue("ClientDB"));
+                    _DBPath = null;
+                    if (!string.IsNullOrEmpty(sClientDB))
+                    {
+                        _DBPath = AppendBS(sClientDB);
+                        _DBPath = _DBPath + "backup.mdb";
+                    }
 
                     if (_DBPath == null)
                         _DBPath = @"C:\Program Files\Remote Backup\backup.mdb";           // Default Location if Registry settings are not present 
