@@ -192,7 +192,7 @@ namespace RBExch2010
                     count = 0;
                     this.AddDebugMessage(TraceType.DEBUG, "Getting Exchange mailboxes");
                     this.bIsProcessing = true;
-                    str = new string[ExchMailBoxes.Count - 1];
+                    str = new string[ExchMailBoxes.Count];
                     foreach (Mailbox mailbox in ExchMailBoxes)
                     {
                         if (!mailbox.Name.Contains("DiscoverySearchMailbox"))
@@ -201,6 +201,7 @@ namespace RBExch2010
                             count++;
                         }
                     }
+                    Array.Resize(ref str, count);
                     this.bIsProcessing = false;
                 }
                 else if ((strObj == null) && (strExchPath == null))

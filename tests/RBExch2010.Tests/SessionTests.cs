@@ -122,6 +122,16 @@ namespace RBExch2010.Tests
             Assert.True(File.Exists(Path.Combine(m_Site.MailboxFolder, "Sent Items", "reply.eml")));
         }
 
+        [Theory]
+        [InlineData(true)]
+        [InlineData(false)]
+        public void TheMailboxListLeavesTheDiscoveryMailboxOut(bool discoveryMailbox)
+        {
+            if (!discoveryMailbox)
+                Directory.Delete(Directory.GetDirectories(Path.GetDirectoryName(m_Site.MailboxFolder), "DiscoverySearchMailbox*").Single(), true);
+            Assert.Equal(new[] { SampleSite.MailboxName }, m_Site.Connect().GetMailBoxes("MailBoxes", ""));
+        }
+
         [Fact]
         public void WrongPasswordEndsWithTheSessionError()
         {
