@@ -241,6 +241,7 @@ namespace JalriLin
                                         patchName = this.RBrestoreUI.AppendBS(this.getPatchRefPath()) + patchFile;
                                     }
                                 }
+                                patchExists = false;
                                 if((patchName != null) && File.Exists(patchName))
                                 {
                                     patchExists = true;
@@ -380,7 +381,7 @@ namespace JalriLin
                                     }
                                     else if(plugIn.Length > 15)
                                     {
-                                        if(plugIn.Substring(1, 15) == "Exchange Server")
+                                        if(plugIn.Substring(0, 15) == "Exchange Server")
                                         {
                                             filePlugin = "Exchange Server";
                                             displayName = reader.GetString(reader.GetOrdinal("File"));
@@ -627,7 +628,9 @@ namespace JalriLin
                                 else
                                 {
                                     patchFile = reader2.GetString(reader2.GetOrdinal("PatchName"));
+                                    patchName = this.RBrestoreUI.AppendBS(this.getPatchRefPath()) + patchFile;
                                 }
+                                patchExists = false;
                                 if((patchName != null) && File.Exists(patchName))
                                 {
                                     patchExists = true;
@@ -767,7 +770,7 @@ namespace JalriLin
                                     }
                                     else if(plugIn.Length > 15)
                                     {
-                                        if(plugIn.Substring(1, 15) == "Exchange Server")
+                                        if(plugIn.Substring(0, 15) == "Exchange Server")
                                         {
                                             filePlugin = "Exchange Server";
                                             displayName = reader2.GetString(reader2.GetOrdinal("File"));
