@@ -212,6 +212,7 @@ namespace JalriLin
                                 {
                                     bPatchBaseExists = false;
                                 }
+                                break;
                             }
                             else
                             {
@@ -423,6 +424,7 @@ namespace JalriLin
                                         {
                                             bPatchBaseExists = false;
                                         }
+                                        break;
                                     }
                                     else
                                     {
