@@ -207,6 +207,7 @@ namespace JalriLin
 				                    bBaseExists = false;
 				                }
                        
+				                break;
 				            }
 				            else
                             {
@@ -401,6 +402,7 @@ namespace JalriLin
 										{
 										    bBaseExists = false;
 										}
+										break;
 									}
 									else
 									{
@@ -457,7 +459,7 @@ namespace JalriLin
 							bBaseExists = false;
 						}
 
-						sqlReader.Close();
+						readBase.Close();
 					}
                     
 					readSets.Close();
