@@ -678,7 +678,7 @@ namespace JalriLin
             {
                 if (strA.StartsWith("/"))
                 {
-                    strC = strA.Substring(0, strA.Length - 2);
+                    strC = strA;
                 }
                 else
                 {
@@ -929,9 +929,9 @@ namespace JalriLin
                 if (_ConnString == null)
                 {
                     if (!string.IsNullOrEmpty(sDBUser))
-                        _ConnString = @"Provider=SQLOLEDB;Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";UserId=" + sDBUser + ";Password=" + sDBPass + ";";
+                        _ConnString = "Data Source=" + sDBServer + ";user id=" + sDBUser + ";password=" + sDBPass + ";Initial Catalog=" + sDBDatabase + ";";
                     else
-                        _ConnString = @"Provider=SQLOLEDB;Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";Integrated Security=SSPI;";
+                        _ConnString = "Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";Integrated Security=SSPI;";
                 }
 
                 sqlcon = new SqlConnection(_ConnString);
