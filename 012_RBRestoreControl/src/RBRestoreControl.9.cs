@@ -196,6 +196,7 @@ namespace RBRestoreControl
                                     // No patch files exist for the delta file, restore not possible!
                                     bPatchExist = false;
                                 }
+                                break;
                             }
                             else
                             {
@@ -412,6 +413,7 @@ namespace RBRestoreControl
                                             // No patch files exist for the delta file, restore not possible!
                                             bPatchExist = false;
                                         }
+                                        break;
                                     }
                                     else
                                     {
