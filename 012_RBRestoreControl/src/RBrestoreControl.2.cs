@@ -314,7 +314,7 @@ namespace RBRestoreControl
 							}
 							//Delete source folder(if its empty) under Manager.strVMBackupPath & "Temp"
 							if (Directory.Exists(Manager.AppendBS(Manager.strVMBackupPath) + "Temp")) {
-								string[] AryfileLst = Directory.GetFiles(Manager.AppendBS(Manager.strVMBackupPath) + "Temp");
+								string[] AryfileLst = Directory.GetFiles(Manager.AppendBS(Manager.strVMBackupPath) + "Temp", "*", SearchOption.AllDirectories);
 								if (AryfileLst.Length <= 0) {
 									Directory.Delete(Manager.AppendBS(Manager.strVMBackupPath) + "Temp", true);
 								}
