@@ -314,15 +314,15 @@ namespace RBRestoreControl
                                   {
                                   if (sBackupLocation == "Local")
                                   {
-                                      sSQL += "AND Mid(FullCatalog.BackupLocation,2,1)='1' ";
+                                      sSQL += " AND Substring(FullCatalog.BackupLocation,2,1)='1' ";
                                   }
                                   else if (sBackupLocation == "Cloud")
                                   {
-                                      sSQL += "AND Mid(FullCatalog.BackupLocation,3,1)='1' "; // MID SQL
+                                      sSQL += " AND Substring(FullCatalog.BackupLocation,3,1)='1' "; // FULL SQL
                                   }
                                   else if (sBackupLocation == "Server")
                                   {
-                                      sSQL += "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
+                                      sSQL += " AND Substring(FullCatalog.BackupLocation,1,1)='1' ";
                                   }
                                 }
                                 else if (iSFolder == 1)
@@ -510,7 +510,7 @@ namespace RBRestoreControl
                           oConn = new System.Data.SqlClient.SqlConnection(_ConnString);
                           System.Data.SqlClient.SqlCommand oCmd = new SqlCommand(sSQL, oConn);
                           oConn.Open();
-                          SqlDataReader oRes = oCmd.ExecuteReader();
+                          SqlDataReader oRes = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
                           oConRest = oRes;
                       }
                       catch (Exception err)
