@@ -129,6 +129,7 @@ namespace RBRestoreControl
                                     isBaseExists = true;
                                 else
                                     isBaseExists = false;
+                                break;
                             }
                             else
                             {
@@ -170,7 +171,6 @@ namespace RBRestoreControl
                         }
                     }
 
-                    AdditionalQuery = "SELECT * FROM Catalog";
                     cmd.CommandText = AdditionalQuery;
                     cmd.Parameters.Clear();
                     if (RBrestoreUI.bDevLog) Manager.WriteLog("PopulateRestore() Query(2) - " + cmd.CommandText, 3);
@@ -260,13 +260,13 @@ namespace RBRestoreControl
                             else
                                 strBaseSub = oleBaseReader.GetString(oleBaseReader.GetOrdinal("SubFolder"));
                             if (oleBaseReader["OrigSize"] == null || oleBaseReader["OrigSize"] == System.DBNull.Value)
-                                dOriginalSize = 0;
+                                dBaseOrigSize = 0;
                             else
-                                dOriginalSize = Convert.ToDouble(oleBaseReader["OrigSize"]);
+                                dBaseOrigSize = Convert.ToDouble(oleBaseReader["OrigSize"]);
                             if (oleBaseReader["PrepSize"] == null || oleBaseReader["PrepSize"] == System.DBNull.Value)
-                                dPrepSize = 0;
+                                dBasePrepSize = 0;
                             else
-                                dPrepSize = Convert.ToDouble(oleBaseReader["PrepSize"]);
+                                dBasePrepSize = Convert.ToDouble(oleBaseReader["PrepSize"]);
                             if (strBasePath.Length > 255)
                                 strAdd = strBasePath.Substring(0, 250);
                             else
@@ -288,6 +288,7 @@ namespace RBRestoreControl
                                             isBaseExists = true;
                                         else
                                             isBaseExists = false;
+                                        break;
                                     }
                                     else
                                     {
