@@ -38,17 +38,18 @@ namespace RBRestoreControl {
           /* decrypt recover.dat to a variable
            */
 
+          System.Diagnostics.Process proc = null;
           if (Manager.sCommArg == "DR")
           {
             if (Manager.bsDRLog) rbManager.WriteLog("Process.Start().", 0);
-            System.Diagnostics.Process.Start("RBRecovery.exe", strFile + "$$$" + Manager.sCommArg);
+            proc = System.Diagnostics.Process.Start("RBRecovery.exe", strFile + "$$$" + Manager.sCommArg);
           }
           else
           {
             if (Manager.bsDRLog) rbManager.WriteLog("Process.Start()...", 0);
             try
             {
-              System.Diagnostics.Process.Start("RBRecovery.exe", strFile);
+              proc = System.Diagnostics.Process.Start("RBRecovery.exe", strFile);
             }
             catch (Exception ex)
             {
@@ -60,12 +61,12 @@ namespace RBRestoreControl {
                 if (Manager.sCommArg == "DR")
                 {
                   if (Manager.bsDRLog) rbManager.WriteLog("Process.Start().", 0);
-                  System.Diagnostics.Process.Start(path1, strFile + "$$$" + Manager.sCommArg);
+                  proc = System.Diagnostics.Process.Start(path1, strFile + "$$$" + Manager.sCommArg);
                 }
                 else
                 {
                   if (Manager.bsDRLog) rbManager.WriteLog("Process.Start()...", 0);
-                  System.Diagnostics.Process.Start(path1, strFile);
+                  proc = System.Diagnostics.Process.Start(path1, strFile);
                 }
 
                 if (Manager.bsDRLog) rbManager.WriteLog("Process.End().", 0);
@@ -81,7 +82,7 @@ namespace RBRestoreControl {
            */
 
           btnNext.Enabled = false;
-          System.Threading.Thread.Sleep(3000);
+          WaitForRecovery(proc);
           btnNext.Enabled = true;
 
 
@@ -392,15 +393,16 @@ namespace RBRestoreControl {
           /* decrypt recover.dat to a variable
            */
 
+          System.Diagnostics.Process proc = null;
           if (Manager.sCommArg == "DR")
           {
             if (Manager.bsDRLog) rbManager.WriteLog("Process.Start().", 0);
-            System.Diagnostics.Process.Start("RBRecovery.exe", strFile + "$$$" + Manager.sCommArg);
+            proc = System.Diagnostics.Process.Start("RBRecovery.exe", strFile + "$$$" + Manager.sCommArg);
           }
           else
           {
             if (Manager.bsDRLog) rbManager.WriteLog("Process.Start()...", 0);
-            System.Diagnostics.Process.Start("RBRecovery.exe", strFile);
+            proc = System.Diagnostics.Process.Start("RBRecovery.exe", strFile);
           }
 
 
@@ -413,7 +415,7 @@ namespace RBRestoreControl {
            */
 
           btnNext.Enabled = false;
-          System.Threading.Thread.Sleep(3000);
+          WaitForRecovery(proc);
           btnNext.Enabled = true;
 
 
@@ -696,6 +698,19 @@ namespace RBRestoreControl {
       }
 
       return result;
+    }
+
+    // RBRecovery writes the settings file before it ends: wait for its end with the window answering; without its process, three seconds.
+    private static void WaitForRecovery(System.Diagnostics.Process proc)
+    {
+      if (proc == null)
+      {
+        System.Threading.Thread.Sleep(3000);
+        return;
+      }
+      while (!proc.WaitForExit(100))
+        Application.DoEvents();
+      proc.Dispose();
     }
 
   }
