@@ -922,7 +922,7 @@ namespace RBRestoreControl
 						miFailsafeIX += 1;
 						if (miFailsafeIX >= miFailsafeCount)
 						{
-							miFailsafeIX = 1;
+							miFailsafeIX = 0;
 							strCurrentIP = null;
 						}
 						else
