@@ -130,7 +130,10 @@ namespace RBRestoreControl
                                         break;
                                 }
                                 else
+                                {
                                     setDisplayText(sFTPError);
+                                    break;
+                                }
                             }
                         }
                     }
