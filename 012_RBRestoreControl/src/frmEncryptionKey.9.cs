@@ -59,7 +59,7 @@ namespace RBRestoreControl
 												arrTimeStamp = mEntry.TimeStamp.Split(' ');
 
 												if (arrTimeStamp.Length >= 2)
-													strTimestamp = arrTimeStamp[0] + " " + arrTimeStamp[1] + " " + System.DateTime.Now.Year.ToString() + " " + arrTimeStamp[2];
+													strTimestamp = ListingTimeStamp(arrTimeStamp[0], arrTimeStamp[1], arrTimeStamp[2]);
 												else
 													strTimestamp = "Jan 01" + " " + "1990" + " " + "12:00";
 											}
@@ -653,6 +653,15 @@ namespace RBRestoreControl
 			{
 				rbManager.WriteLog("Error in WriteRegistry() - " + ex.Message.ToString(), 0);
 			}
+		}
+
+		// A listing gives the time and no year for a file of the last months: the year is this one, or the last one where the date would lie ahead.
+		private static string ListingTimeStamp(string strMonth, string strDay, string strTime)
+		{
+			int intYear = System.DateTime.Now.Year;
+			if (Convert.ToDateTime(strMonth + " " + strDay + " " + intYear.ToString() + " " + strTime) > System.DateTime.Now.AddDays(1))
+				intYear--;
+			return strMonth + " " + strDay + " " + intYear.ToString() + " " + strTime;
 		}
 	}
 }
