@@ -48,7 +48,10 @@ namespace RBRestoreControl
                                 
                 Manager.WriteLog("Step 1 - " + bCancelled.ToString(), 0);
                 if(bCancelled)
+                {
                     this.Close();
+                    return null;
+                }
                 Manager.WriteLog("Step 2 - " + strLatestFolder, 0);
                 if (strLatestFolder != null)
                 {
@@ -292,11 +295,17 @@ namespace RBRestoreControl
                                         strCatalogBase = ReadBaseInfo(System.IO.Path.Combine(frmMyServer.txtTempLocation.Text, "%session$info.ini"));
                                         if (System.IO.File.Exists(System.IO.Path.Combine(frmMyServer.txtTempLocation.Text, "%session$info.ini")))
                                             System.IO.File.Delete(System.IO.Path.Combine(frmMyServer.txtTempLocation.Text, "%session$info.ini"));
-                                        strBase = strCatalogBase.Split(new char[]{'/'});
-                                        if(strBase.Length > 0)
+                                        strBase = (strCatalogBase ?? "").Split(new char[]{'/'});
+                                        if(strBase.Length > 1)
                                         {
                                             strBasePath = strBase[0];
                                             strBaseFile = strBase[1];
+                                        }
+                                        else
+                                        {
+                                            MessageBox.Show("Base Catalog File not found", "File Not Found", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                                            ShowDisplay(true);
+                                            return null;
                                         }
                                         setDisplayText("Downloading Base Catalog...");
                                         rtn = DlFile(GetPathInFolder(frmMyServer.txtTempLocation.Text, strBaseFile), strBaseFile, strBasePath);
@@ -485,6 +494,8 @@ namespace RBRestoreControl
             catch(Exception ex)
             {
 			    Manager.WriteLog("Error in DoServerDisaster() - " + ex.Message.ToString(), 0);
+                MessageBox.Show("Error: " + ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                ShowDisplay(true);
             }
             if (strFinalPath != null)
                 HandOnKey(txtKey.Text, chkAscii.Checked, null);
