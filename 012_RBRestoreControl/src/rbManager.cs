@@ -269,13 +269,13 @@ namespace RBRestoreControl
             if ((sIn != "") && (sIn != null))
             {
                 intIndex = sIn.LastIndexOf('.');
-                if (intIndex >= 0)
+                if (intIndex >= 12)
                 {
-                    strDate = sIn.Substring(intIndex - 8, 2) + sIn.Substring(intIndex - 6, 2) + sIn.Substring(intIndex - 12, 4);
-                    strTime = sIn.Substring(intIndex - 4, 2) + sIn.Substring(intIndex - 2, 2);
+                    strDate = sIn.Substring(intIndex - 8, 2) + "/" + sIn.Substring(intIndex - 6, 2) + "/" + sIn.Substring(intIndex - 12, 4);
+                    strTime = sIn.Substring(intIndex - 4, 2) + ":" + sIn.Substring(intIndex - 2, 2);
                     try
                     {
-                        dtUpdated = Convert.ToDateTime(strDate + " " + strTime);
+                        dtUpdated = Convert.ToDateTime(strDate + " " + strTime, System.Globalization.CultureInfo.InvariantCulture);
 
                     }
                     catch (Exception e)
@@ -427,7 +427,7 @@ namespace RBRestoreControl
                             intValue = (Convert.ToInt32(numValue) + 1);
                             strFileName = strFileName.Substring(0, (strFileName.LastIndexOf("_") + 1)) + intValue.ToString();
                         }
-                        else break;
+                        else strFileName = strFileName + "_1";
                     }
                     else break;
 
