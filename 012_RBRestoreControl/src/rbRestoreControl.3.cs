@@ -138,7 +138,7 @@ namespace RBRestoreControl
 				if(strA != "")
 				{
 					if(strA.StartsWith("/"))
-						strName = strA.Substring(0, strA.Length -2);
+						strName = strA;
 					else 
 						strName = "/" + strA;
 				}
@@ -304,10 +304,10 @@ namespace RBRestoreControl
 			{
 				if(_ConnString == null)
 				{
-					if(sDBUser == null || sDBUser == "")
-						_ConnString = "Provider=SQLOLEDB;Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";UserId=" + sDBUser + ";Password=" + sDBPass + ";";
+					if(!(sDBUser == null || sDBUser == ""))
+						_ConnString = "Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";User ID=" + sDBUser + ";Password=" + sDBPass + ";";
 					else 
-						_ConnString = "Provider=SQLOLEDB;Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";Integrated Security=SSPI;";
+						_ConnString = "Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";Integrated Security=SSPI;";
 				}
 
 				SqlConnection conn = new SqlConnection(_ConnString);
