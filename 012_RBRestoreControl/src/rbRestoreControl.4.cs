@@ -488,7 +488,9 @@ namespace RBRestoreControl
                     catch (Exception ex)
                     {
                         Manager.WriteLog("Error in RBrestoreUI_SearchStarted() - " + ex.Message.ToString());
+                        RBrestoreUI.AddStatus("Select files to restore (" + i + " Files)");
                         oleDB.Close();
+                        RBrestoreUI.SearchFinishedDelegate();
                     }
                 }
                 else if (Manager.DBType == 1)
@@ -749,6 +751,57 @@ namespace RBRestoreControl
                                     strVMBSName = "";
                                     strvmBSNames = "";
                                 }
+                                if ((!myReader_SQL["SetName"].Equals(DBNull.Value)) && (Convert.ToString(myReader_SQL["SetName"]) == "Hyper-V"))
+                                {
+                                    if (strFlPath == "")
+                                    {
+                                        strFlPath = strFilName;
+                                        sFilePlugIn = strFlPath.Replace(RBrestoreUI.FileNameOnly(strFlPath), RBrestoreUI.FileNameOnly(sFilType));
+                                    }
+                                    else
+                                    {
+                                        if (sFilePlugIn == strFlPath)
+                                        {
+                                            sFilePlugIn = strFlPath.Replace(RBrestoreUI.FileNameOnly(strFlPath), RBrestoreUI.FileNameOnly(sFilType));
+                                        }
+                                        else
+                                        {
+                                            strFlPath = strFilName;
+                                            sFilePlugIn = strFlPath.Replace(RBrestoreUI.FileNameOnly(strFlPath), RBrestoreUI.FileNameOnly(sFilType));
+                                        }
+                                    }
+                                    strHVBSName = "Hyper-V - " + RBrestoreUI.FileNameOnly(strFlPath).Replace(".vhdx", "");
+                                    if (strPatchName != null)
+                                        strPatchName = strPatchName.Replace("BitBackup", "Hyperv");
+                                    strPatchName = "Hyperv";
+                                    //duplicate check start
+                                    if (vmFilePath.Count > 0)
+                                    {
+                                        if (!vmFilePath.Contains(sFilePlugIn))
+                                        {
+                                            vmFilePath.Add(sFilePlugIn);
+                                            bHVBSName = true;
+                                        }
+                                        else
+                                        {
+                                            bHVBSName = true;
+                                        }
+                                    }
+                                    else
+                                    {
+                                        vmFilePath.Add(sFilePlugIn);
+                                        bHVBSName = true;
+                                    }
+                                    //duplicate check End
+
+                                    Manager.strHVFilePath = sFilType;
+                                    Manager.bSIsHVBackup = true;
+                                }
+                                else
+                                {
+                                    strHVBSName = "";
+                                    strFlPath = "";
+                                }
 
                                 cRestore sRestore = new cRestore(lFileID, sFilType, sExtension, sSubFolder, lSetNoID, dStamp, sAttribute, sFilType, iStoreMethod, sStorePath, iEncryptMethod, sFilePlugIn, strFilName, dblOrigSize, dblPrepSize, lPatch, "", false, "");
                                 sRestore.bPathID = bLPath;
@@ -903,7 +956,9 @@ namespace RBRestoreControl
                     catch (Exception ex)
                     {
                         Manager.WriteLog("Error in RBrestoreUI_SearchStarted() - " + ex.Message.ToString());
+                        RBrestoreUI.AddStatus("Select files to restore (" + i + " Files)");
                         sqlConn.Close();
+                        RBrestoreUI.SearchFinishedDelegate();
                     }
                 }
             }
