@@ -158,6 +158,8 @@ namespace RBRestoreControl
                     OleDbCommand cmd1 = new OleDbCommand();
                     try
                     {
+                        if (oleDB == null || oleDB.State != ConnectionState.Open)
+                            InitiateConnection();
                         cmd1.Connection = oleDB;
                         cmd1.CommandText = strSQL;
                         System.Data.OleDb.OleDbDataReader oData = cmd1.ExecuteReader();
@@ -180,6 +182,8 @@ namespace RBRestoreControl
                     SqlCommand cmd1 = new SqlCommand();
                     try
                     {
+                        if (sqlConn == null || sqlConn.State != ConnectionState.Open)
+                            InitiateConnection();
                         cmd1.Connection = sqlConn;
                         cmd1.CommandText = strSQL;
                         System.Data.SqlClient.SqlDataReader oData = cmd1.ExecuteReader();
