@@ -455,7 +455,7 @@ namespace RBRestoreControl
 							if(sExtnSrchStr != null)
 								sCmd = sCmd.Substring(0 , i ) + " WHERE FullCatalog.Extension " + sExtnSrchStr;
 							else
-								sCmd = sCmd.Substring(0 , i ) + " WHERE FullCatalog.SetNameID = " + lngSetID;
+								sCmd = sCmd.Substring(0 , i ) + " WHERE FullCatalog.SetNameID = " + lngSetID + " ";
 
 							if (!bAllDate)
 							{
