@@ -178,8 +178,9 @@ namespace ExchangeBackup
 					}
 				}
 			}
-			catch(Exception)
+			catch(Exception exp)
 			{
+				OnItemFailed(new BackuperItemFailedEventArgs(currentLevelPath + backupItem.Name, exp));
 			}
 		}
 
@@ -403,6 +404,7 @@ namespace ExchangeBackup
 
 				//SharpZipLib zipstream to return
 				ZipOutputStream zos = new ZipOutputStream(destination);
+				zos.IsStreamOwner = false;
 				zos.SetLevel(6);
 
 				//Create and copy the source item into the new stream
@@ -764,6 +766,7 @@ namespace ExchangeBackup
 			try
 			{
 				zipArchive.BeginUpdate(ze, null);
+				ArrayList copiedFiles = new ArrayList();
 				string[] itemList = Directory.GetFiles(strPath,"*.rbexag");
 				foreach(string itemPath in itemList)
 				{
@@ -776,7 +779,7 @@ namespace ExchangeBackup
 								DiskFile itemFile = new DiskFile(itemPath);
 								itemFile.CopyTo(ze, null, zipArchive, true);
 								cnt = cnt + 1;
-								itemFile.Delete();
+								copiedFiles.Add(itemPath);
 							} 
 
 						}
@@ -792,6 +795,17 @@ namespace ExchangeBackup
 					}
 				}
 				zipArchive.EndUpdate(ze, null);
+				foreach(string copiedPath in copiedFiles)
+				{
+					try
+					{
+						new DiskFile(copiedPath).Delete();
+					}
+					catch(Exception exp)
+					{
+						upSess.backupErrorNotify(copiedPath,"Failed to remove item after archiving :" + exp.Message);
+					}
+				}
 				if (Continue) 
 				{
 					CommitZipFile(strPath, strItem, addDate, Count + 1);
