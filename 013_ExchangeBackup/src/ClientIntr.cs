@@ -138,7 +138,7 @@ namespace ExchangeBackup
                     ArrayList dAlist = getIDirectories(rootDir, nodeDirs[0], ref retDir);
                     IDirectory tmpDir = retDir;
                     //loop while retrieveing successive sub dirs
-                    for (int x = 0; x < nodeDirs.Length; x++)
+                    for (int x = 0; x < nodeDirs.Length && tmpDir != null; x++)
                     {
                         if ((x + 1) >= nodeDirs.Length)
                         {
@@ -396,8 +396,15 @@ namespace ExchangeBackup
             while (strNodeName != _nodeState.path)
             {
                 tempstate = _nodeState;
+                foundNew = false;
 
                 retDir = _nodeState.tag as IDirectory;
+                if (retDir == null)
+                {
+                    _sess.SessionError = "Error in finding Object: " + strNodeName;
+                    bSuccess = false;
+                    break;
+                }
                 retDir.Open();
                 foreach (IDirectory IDR in retDir.GetDirectories())
                 {

@@ -87,6 +87,16 @@ namespace ExchangeBackup.Tests
             Assert.Equal(entries, string.Join(",", Entries(Archive(Path.Combine(target, folder)))));
         }
 
+        [Fact]
+        public void AFolderTwoLevelsIntoAMailboxIsFoundAndBackedUp()
+        {
+            FolderStore.CreateFolder(FolderStore.Locate(SampleStore.Mailbox + "/Inbox/Archive"));
+            string target = Backup("MailBoxes", "jdoe@example.com\\Inbox\\Archive");
+
+            Assert.True(_session.isBackupSuccess, _session.SessionError);
+            Assert.Equal("directory.metadata.rbexag", string.Join(",", Entries(Archive(target))));
+        }
+
         [Theory]
         [InlineData(false)]
         [InlineData(true)]
