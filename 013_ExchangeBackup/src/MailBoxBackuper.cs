@@ -74,9 +74,9 @@ namespace ExchangeBackup
 					targetPath.Create();
 				}
 
-				if (!File.Exists(targetPath.FullName + Configuration.MetaDataFileName) || mode == BackupMode.Overwrite)
+				if (!File.Exists(Path.Combine(targetPath.FullName, Configuration.MetaDataFileName)) || mode == BackupMode.Overwrite)
 				{
-					using(System.IO.Stream metadataStream = File.Create(targetPath.FullName + Configuration.MetaDataFileName + ".rbexag"))
+					using(System.IO.Stream metadataStream = File.Create(Path.Combine(targetPath.FullName, Configuration.MetaDataFileName + ".rbexag")))
 					{
 						Metadata.MetadataSerializer.Serialize(metadataStream, backupItem.Metadata);
 					}
