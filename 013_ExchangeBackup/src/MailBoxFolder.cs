@@ -119,7 +119,6 @@ namespace ExchangeBackup
 						write = true;
 						break;					
 				}
-				write = true;
 				if(write)
 				{
 					propList.Add(new MetadataProperty(rs.Name, rs.Value.ToString()));
