@@ -123,6 +123,7 @@ namespace ExchangeBackup
 			catch (Exception)
 			{
 				_items.Clear();
+				throw;
 			}
 			finally
 			{
