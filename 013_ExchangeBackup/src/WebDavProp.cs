@@ -197,7 +197,7 @@ namespace ExchangeBackup
                 resp = (HttpWebResponse)req.GetResponse();
 				if (resp != null)
 				{
-                    if (((int)resp.StatusCode) > 500)
+                    if (resp.StatusCode == (HttpStatusCode)207)
                     {
                         respStream = resp.GetResponseStream();
                         //Convert response to XML
@@ -206,9 +206,14 @@ namespace ExchangeBackup
 
                         respStream.Close();
                         resp.Close();
-                        throw new Exception("Failed. update property. Uri " + uriPath +
-                          ". Property name " + propName + ". Property Value:" + propValue +
-                          ". Response Body: " + xmlResp.InnerXml);
+                        foreach (XmlNode statusNode in xmlResp.GetElementsByTagName("status", "DAV:"))
+                        {
+                            string[] statusParts = statusNode.InnerText.Trim().Split(' ');
+                            if (statusParts.Length < 2 || !statusParts[1].StartsWith("2"))
+                                throw new Exception("Failed. update property. Uri " + uriPath +
+                                  ". Property name " + propName + ". Property Value:" + propValue +
+                                  ". Response Body: " + xmlResp.InnerXml);
+                        }
 
                     }
                     else
