@@ -177,17 +177,17 @@ namespace dalriRo
 
             if (string.IsNullOrEmpty(overridePCheck))
             {
-                cParams = " operation=restore source=" + bmrBackupFilePath + " destination=" + bmrVolume + " pCheck=90";
+                cParams = " operation=restore source=\"" + bmrBackupFilePath + "\" destination=" + bmrVolume + " pCheck=90";
             }
             else
             {
                 if (overridePCheck == "0")
                 {
-                    cParams = " operation=restore source=" + bmrBackupFilePath + " destination=" + bmrVolume;
+                    cParams = " operation=restore source=\"" + bmrBackupFilePath + "\" destination=" + bmrVolume;
                 }
                 else
                 {
-                    cParams = " operation=restore source=" + bmrBackupFilePath + " destination=" + bmrVolume + " pCheck=" + overridePCheck.ToString();
+                    cParams = " operation=restore source=\"" + bmrBackupFilePath + "\" destination=" + bmrVolume + " pCheck=" + overridePCheck.ToString();
                 }
             }
             
@@ -529,7 +529,18 @@ namespace dalriRo
             }
 
             if (BMRAction.CreateLogFile("BMR Restore Action - Process Restore Started") == true) { }
-            restore.Start();
+            try
+            {
+                restore.Start();
+            }
+            catch (Exception ex)
+            {
+                if (BMRAction.CreateLogFile("BMR Restore Action - Process Error : " + ex.Message.ToString()) == true) { }
+                RegistryKey clientRegistryErr = Registry.LocalMachine.CreateSubKey(Uses64BitKey ? REG_CLIENT_SETTINGS_64 : REG_CLIENT_SETTINGS);
+                clientRegistryErr.SetValue("BMRStatusR", "Error");
+                clientRegistryErr.Close();
+                return;
+            }
 
             if (Uses64BitKey)
             {

@@ -92,10 +92,12 @@ namespace dalriRo.Tests
             Assert.Equal("BMR Action - Status : VHDB_WRONG_COMMAND_LINE", Setting("BMRExitMsg"));
         }
 
-        [Fact]
-        public void RestoreWritesTheImageBackAndEndsReadyUnderTheSettingsKey()
+        [Theory]
+        [InlineData("D.vhd")]
+        [InlineData("Image files/D.vhd")]
+        public void RestoreWritesTheImageBackAndEndsReadyUnderTheSettingsKey(string imageName)
         {
-            string image = Path.Combine(work, "D.vhd");
+            string image = Path.Combine(work, imageName);
             new BMRAction().BackupProcess(Tool, Volume("D", "kept"), image, "", "", "");
             Assert.Equal("Ready", WaitFor("BMRStatus"));
             string target = Path.Combine(work, "E");
@@ -108,6 +110,14 @@ namespace dalriRo.Tests
             Assert.Equal("BMR Action - Status : VHDB_RUN_OK", Setting("BMRExitMsgR"));
             Assert.Equal("kept", File.ReadAllText(Path.Combine(target, "docs", "a.txt")));
             Assert.Null(Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\FennoVik, Inc.\Remote Backup\Settings"));
+        }
+
+        [Fact]
+        public void RestoreWithoutTheToolEndsInError()
+        {
+            new BMRAction().RestoreProcess(Path.Combine(work, "missing.exe"), Path.Combine(work, "E"), Path.Combine(work, "D.vhd"));
+
+            Assert.Equal("Error", WaitFor("BMRStatusR"));
         }
 
         [Fact]
