@@ -12,7 +12,7 @@ namespace Exchange.Mailbox.Backup
         public ManagamentRole(PSObject ob)
         {
            
-            Indentity = (string)ob.Members["Indentity"].Value;
+            Indentity = Convert.ToString(ob.Members["Identity"].Value);
 
         }
 
