@@ -485,6 +485,7 @@ public partial class RestoreUIControl : UserControl
                     Manager.CanClose = true;
                     cRestoreList.ReleaseFTPComponent();
                     this.OnCancelled(e);
+                    break;
                 }
                 else
                 {
@@ -570,7 +571,7 @@ public partial class RestoreUIControl : UserControl
                                 
                              }
                          }
-                        if (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount < cRestoreList.DownloadDoneCount)
+                        if (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount < cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount)
                         {
                             try
                             {
