@@ -433,7 +433,10 @@ namespace Restore.UIControls
 							}
 						}
 						else
+						{
 							AddStatus(cRestoreList.FtpError);
+							break;
+						}
 
 					}
 					else
@@ -450,7 +453,10 @@ namespace Restore.UIControls
 							}
 						}
 						else
+						{
 							AddStatus(cRestoreList.FtpError);
+							break;
+						}
 					}
 				}
 			}
