@@ -623,7 +623,6 @@ namespace Restore.UIControls
 								cRestoreList.UpdateExchItems(exchItem, "Exchange Server Folder Restore Finished Successfully.",4);
 								this.Invoke(new UpdateStatus(AddThreadStatus), new object[] {"Update Successful, " + exchItem});
 								cRestoreList.RemoveExchangeItem(exchItem);
-								bItemFailed = false;
 								rExch2010.hasRestoreErrors = false;
 								hasExchangeRestoreErrors = true;
 
@@ -729,6 +728,7 @@ namespace Restore.UIControls
 
 					foreach (string exchItem in itemList)
 					{
+						bool bCurItemFailed = false;
 
 						Manager.WriteLog("Restore Exchange Item " + exchItem, 0);
 
@@ -796,6 +796,7 @@ namespace Restore.UIControls
 										cRestoreList.UpdateExchItems(exchItem, "Exchange Item Copy Failed.", 5);
 										cRestoreList.RemoveExchangeItem(exchItem);
 										bItemFailed = true;
+										bCurItemFailed = true;
 										hasExchangeRestoreErrors = true;
 									}
 								}
@@ -805,17 +806,18 @@ namespace Restore.UIControls
                                     Manager.WriteLog("Exchange Redirected path does not exist.", 0);
 									cRestoreList.RemoveExchangeItem(exchItem);
 									bItemFailed = true;
+									bCurItemFailed = true;
 									hasExchangeRestoreErrors = true;
 								}
 
 							}
 
-							if (!bItemFailed)
+							if (!bCurItemFailed)
 							{
 								cRestoreList.UpdateExchItems(exchItem, "Exchange Server Folder Restore Finished Successfully.",4);
 								this.Invoke(new UpdateStatus(AddThreadStatus), new object[] {"Copy Successful, " + exchItem});
 								cRestoreList.RemoveExchangeItem(exchItem);
-								bItemFailed = false;
+								bCurItemFailed = false;
 							}
 				
 						}					

@@ -109,13 +109,14 @@ namespace PluginRestore.Tests
         {
             string mailbox = Lab.MailboxBackup();
             string work = Lab.Folder("exchfail");
-            Item item = Lab.Exchange("Nobody", mailbox);
+            Item item = Lab.Exchange("Nobody", mailbox), restored = Lab.Exchange(SampleSite.MailboxName, mailbox);
 
-            RestoreUIControl ui = Lab.Restore(work, Path.Combine(work, "restored"), new List<Item> { item }, ToTheStore);
+            RestoreUIControl ui = Lab.Restore(work, Path.Combine(work, "restored"), new List<Item> { restored, item }, ToTheStore);
             try
             {
                 Assert.Equal("Restore Completed With Errors.", Lab.Status(ui));
                 Assert.Equal(RestoreStatus.Error, item.Entry.Status);
+                Assert.Equal(RestoreStatus.ExtractPatchFinish, restored.Entry.Status);
                 string[] errors = RBRestoreControl.Tests.Ui.Run(() => RBRestoreControl.Tests.Ui.Part<GlacialList>(ui, "EProgressGLList").Items.Cast<GLItem>().Select(g => g.SubItems[4].Text).ToArray());
                 Assert.Equal(new[] { item.Entry.SubStatus }, errors);
                 Assert.StartsWith(@"Exchange Server Folder Restore Failed, Path(Exchange Server\MailBoxes\Nobody)", item.Entry.SubStatus);
