@@ -111,6 +111,7 @@ namespace Restore.UIControls
                                         UpdateStatus updateDelegate = new UpdateStatus(AddThreadStatus);
                                         this.Invoke(updateDelegate, new object[] { "Update Failed, " + restoreItem });
                                         Manager.WriteLog("Exchange Server Folder Restore Failed, Path(" + restoreItem + ") Reason: " + rbexch.RestoreErrorMessage, 0);
+                                        cRestoreList.RemoveExchangeItem(restoreItem);
                                         psBlocked = true;
                                         hasExchangeRestoreErrors = true;
                                     }
@@ -314,6 +315,7 @@ namespace Restore.UIControls
                                 cRestoreList.RemoveExchangeItem(restoreItem);
                                 updateDelegate1 = new UpdateStatus(AddThreadStatus);
                                 this.Invoke(updateDelegate1, new object[] { "Error in Updating Exchange Objects,Error: " + Exceps.Message });
+                                psBlocked = true;
                                 hasExchangeRestoreErrors = true;
                             }
                         }
@@ -462,6 +464,7 @@ namespace Restore.UIControls
                                             UpdateStatus updateDelegate = new UpdateStatus(AddThreadStatus);
                                             this.Invoke(updateDelegate, new object[] { "Update Failed, " + restoreItem });
                                             Manager.WriteLog("Exchange Server Folder Restore Failed, Path(" + restoreItem + ") Reason: " + exchBackup.RestoreErrorMessage, 0);
+                                            cRestoreList.RemoveExchangeItem(restoreItem);
                                             psBlocked = true;
                                             hasExchangeRestoreErrors = true;
                                         }
@@ -613,6 +616,7 @@ namespace Restore.UIControls
                                 cRestoreList.RemoveExchangeItem(restoreItem);
                                 updateDelegate1 = new UpdateStatus(AddThreadStatus);
                                 this.Invoke(updateDelegate1, new object[] { "Error in Updating Exchange Objects,Error: " + Exceps.Message });
+                                psBlocked = true;
                                 hasExchangeRestoreErrors = true;
                             }
                         }
