@@ -303,7 +303,7 @@ namespace Restore.UIControls
 
             
 
-            gCulture = regKey1.GetValue("Culture").ToString();
+            gCulture = Convert.ToString(regKey1.GetValue("Culture"));
             Manager.DBServer = sDBServer;
             Manager.DBName = sDBDatabase;
             Manager.DBUser = sDBUser;
@@ -456,7 +456,7 @@ namespace Restore.UIControls
 
             
 
-            gCulture = regKey1.GetValue("Culture").ToString();
+            gCulture = Convert.ToString(regKey1.GetValue("Culture"));
             Manager.DBServer = sDBServer;
             Manager.DBName = sDBDatabase;
             Manager.DBUser = sDBUser;
