@@ -440,7 +440,7 @@ namespace RBRestoreControl
 												{
 													tempTime = subFile.TimeStamp.Split(' ');
 													if (tempTime.Length >= 2) 
-														timefrom = tempTime[0] + " " + tempTime[1] + " " + DateTime.Now.Year.ToString() + " " + tempTime[2];
+														timefrom = ListingTimeStamp(tempTime[0], tempTime[1], tempTime[2]);
 													else timefrom = "Jan 01 1990 12:00";
 												} 
 												else timefrom = subFile.TimeStamp;
@@ -515,7 +515,7 @@ namespace RBRestoreControl
 										{
 											tempTime = subFile.TimeStamp.Split(' ');
 											if (tempTime.Length >= 2) 
-												timefrom = tempTime[0] + " " + tempTime[1] + " " + DateTime.Now.Year.ToString() + " " + tempTime[2];
+												timefrom = ListingTimeStamp(tempTime[0], tempTime[1], tempTime[2]);
 											else timefrom = "Jan 01 1990 12:00";
 										} 
 										else timefrom = subFile.TimeStamp;

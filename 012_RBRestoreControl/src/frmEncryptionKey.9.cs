@@ -144,7 +144,7 @@ namespace RBRestoreControl
 										arrTimeStamp = mEntry.TimeStamp.Split(' ');
 
 										if (arrTimeStamp.Length >= 2)
-											strTimestamp = arrTimeStamp[0] + " " + arrTimeStamp[1] + " " + System.DateTime.Now.Year.ToString() + " " + arrTimeStamp[2];
+											strTimestamp = ListingTimeStamp(arrTimeStamp[0], arrTimeStamp[1], arrTimeStamp[2]);
 										else
 											strTimestamp = "Jan 01" + " " + "1990" + " " + "12:00";
 									}

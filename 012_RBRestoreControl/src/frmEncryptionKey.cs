@@ -550,7 +550,7 @@ namespace RBRestoreControl
                                             {
                                                 strTime = le1.TimeStamp.Split(new char[]{' '});
                                                 if (strTime.Length >= 2)
-                                                    strTemp = strTime[0] + " " + strTime[1] + " " + DateTime.Now.Year.ToString() + " " + strTime[2];
+                                                    strTemp = ListingTimeStamp(strTime[0], strTime[1], strTime[2]);
                                                 else
                                                     strTemp = "Jan 01 1990 12:00";
                                             }
