@@ -162,6 +162,7 @@ namespace JalriLin
                                 {
                                     bPatchExists = false;
                                 }
+                                break;
                             }
                             else
                             {
@@ -403,6 +404,7 @@ namespace JalriLin
                                         {
                                             bPatchExists = false;
                                         }
+                                        break;
                                     }
                                     else
                                     {

@@ -140,6 +140,7 @@ namespace RBRestoreControl
 									bBasePatchExists = true;
 								else
 									bBasePatchExists = false;
+								break;
 							}
 							else
 								bBasePatchExists = false;
@@ -316,6 +317,7 @@ namespace RBRestoreControl
 											bBasePatchExists = true;
 										else
 											bBasePatchExists = false;
+										break;
 									}
 									else
 										bBasePatchExists = false;
@@ -501,6 +503,7 @@ namespace RBRestoreControl
 											bFullFilePatchExists = true;
 										else
 											bFullFilePatchExists = false;
+										break;
 									}
 									else
 										bFullFilePatchExists = false;
