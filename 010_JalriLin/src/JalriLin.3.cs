@@ -495,6 +495,7 @@ namespace JalriLin
                     {
                         Manager.WriteLog("ERROR in RBrestoreUI_SearchStarted() - " + exception1.Message.ToString());
                         oleDB.Close();
+                        RBrestoreUI.SearchFinishedDelegate();
                     }
                 }
                 else if (Manager.DBType == 1)
@@ -884,6 +885,7 @@ namespace JalriLin
                     {
                         Manager.WriteLog("ERROR in RBrestoreUI_SearchStarted() - " + exception2.Message.ToString());
                         sqlConn.Close();
+                        RBrestoreUI.SearchFinishedDelegate();
                     }
                 }
             }

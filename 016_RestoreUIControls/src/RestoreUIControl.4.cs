@@ -306,7 +306,7 @@ namespace Restore.UIControls
 
 						if (miFailsafeIX >= miFailsafeCount)
 						{
-							miFailsafeIX = 1; //reset at 1 only as the intial index is 1 
+							miFailsafeIX = 0;
 							sRetVal = null;
 						}
 						else
