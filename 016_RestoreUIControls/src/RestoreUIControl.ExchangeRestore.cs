@@ -817,7 +817,6 @@ namespace Restore.UIControls
 								cRestoreList.UpdateExchItems(exchItem, "Exchange Server Folder Restore Finished Successfully.",4);
 								this.Invoke(new UpdateStatus(AddThreadStatus), new object[] {"Copy Successful, " + exchItem});
 								cRestoreList.RemoveExchangeItem(exchItem);
-								bCurItemFailed = false;
 							}
 				
 						}					
