@@ -775,23 +775,9 @@ namespace RBRestoreControl
                                         strPatchName = strPatchName.Replace("BitBackup", "Hyperv");
                                     strPatchName = "Hyperv";
                                     //duplicate check start
-                                    if (vmFilePath.Count > 0)
-                                    {
-                                        if (!vmFilePath.Contains(sFilePlugIn))
-                                        {
-                                            vmFilePath.Add(sFilePlugIn);
-                                            bHVBSName = true;
-                                        }
-                                        else
-                                        {
-                                            bHVBSName = true;
-                                        }
-                                    }
-                                    else
-                                    {
+                                    if (!vmFilePath.Contains(sFilePlugIn))
                                         vmFilePath.Add(sFilePlugIn);
-                                        bHVBSName = true;
-                                    }
+                                    bHVBSName = true;
                                     //duplicate check End
 
                                     Manager.strHVFilePath = sFilType;
