@@ -1432,8 +1432,8 @@ Public Class clVersions
         ' with no empty lines between them.
         strDevNotes.Append("RBS Server:").AppendLine.AppendLine()
         strDevNotes.Append("1. When I run the backup on RBS Server small window and RBS Manager window it shows ZERO FILES. See the attached screen shot.").AppendLine()
-        strDevNotes.Append("1.  IXZ-217-13456 - Rbs server was not able to get the correct mac address from the server.").AppendLine.AppendLine.AppendLine()
-        strDevNotes.Append("    Rbs server fixed it in rbsmgr.exe and rbs.exe.").AppendLine.AppendLine()
+        strDevNotes.Append("1.  IXZ-217-13456 - Rbs server was not able to get the correct mac address from the server.").AppendLine()
+        strDevNotes.Append("    Rbs server fixed it in rbsmgr.exe and rbs.exe.").AppendLine.AppendLine.AppendLine()
 
         strDevNotes.Append("Development Notes for Release 11.10.002 ::").AppendLine()
         strDevNotes.Append("--------------------------------").AppendLine()
