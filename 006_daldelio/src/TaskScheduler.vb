@@ -76,8 +76,8 @@ Public Class TaskScheduler
 
     ''' <summary>
     ''' Steps run in a fixed order: create the task, set its program, then its parameters, then its
-    ''' schedule flags, then its user. Any runtime error jumps to ErrHandler and the call returns
-    ''' without raising it to the caller.
+    ''' schedule flags, then its user. Any runtime error jumps to ErrHandler and is raised again to
+    ''' the caller.
     ''' </summary>
     Public Sub CreateWindowsTask(ByVal strTaskName As String, ByVal strUser As String, ByVal strPass As String, ByVal strFlags As String, Optional ByVal intTaskStatus As Integer = 0, Optional ByVal bSilent As Boolean = False)
         On Error GoTo ErrHandler
@@ -120,8 +120,11 @@ Public Class TaskScheduler
                     If bSilent Then
                     Else
                     End If
+                    Throw New System.InvalidOperationException("Setting the task parameters failed for rb-" & strTaskName & ".")
                 End If
-                SetScheduleFlags("rb-" & strTaskName, strFlags)
+                If SetScheduleFlags("rb-" & strTaskName, strFlags) <> 0 Then
+                    Throw New System.InvalidOperationException("Setting the schedule flags failed for rb-" & strTaskName & ".")
+                End If
                 ' If either the user or the password is empty, the placeholder user "P" is set
                 ' with type 0 instead of the given account.
                 If strUser = "" Or strPass = "" Then
@@ -144,6 +147,7 @@ ErrHandler:
         If bSilent Then
         Else
         End If
+        Err.Raise(Err.Number, Err.Source, Err.Description)
 
     End Sub
 
@@ -169,7 +173,7 @@ ErrHandler:
                 ' A return of 1 counts as failure only if the status read also gives 1; otherwise
                 ' the task is taken to exist.
                 If RetStatus = 1 Then
-                    getTaskStatus(strTaskName, itTaskStatus)
+                    getTaskStatus(Mid(strTaskName, 4), itTaskStatus)
                     If itTaskStatus = 1 Then
                         If bSilent Then
                         Else
