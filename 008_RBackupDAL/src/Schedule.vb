@@ -1,5 +1,6 @@
 Option Strict Off
 Imports System.Data.SqlClient
+Imports System.Globalization
 Public Class Schedule
 
     ''' <summary>
@@ -19,8 +20,8 @@ Public Class Schedule
             DBConnection.PrepareAll(cmd, conn)
             cmd.CommandType = CommandType.Text
             ' The #...# delimiters are the Access date literal form. Today is turned into text
-            ' with the current culture's date format.
-            cmd.CommandText = "SELECT Schedule.* FROM Schedule Inner Join SetNames  ON Schedule.SetNameID=SetNames.ID Where Schedule.Frequency <> 4 and  Schedule.SetDate <= #" & Today & "# Order By Schedule.StartTime, Schedule.SetNameID"
+            ' in month-first order, independent of the current culture.
+            cmd.CommandText = "SELECT Schedule.* FROM Schedule Inner Join SetNames  ON Schedule.SetNameID=SetNames.ID Where Schedule.Frequency <> 4 and  Schedule.SetDate <= #" & Today.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "# Order By Schedule.StartTime, Schedule.SetNameID"
             da = DA_Access.GetAdapter(DBConnection.Provider)
             da.SelectCommand = cmd
             dt = New DataTable
@@ -28,6 +29,7 @@ Public Class Schedule
             da.Fill(ds)
             dt = ds.Tables(0)
         Catch exp As Exception
+            Throw
         Finally
             If Not (conn Is Nothing) Then
                 conn.Dispose()
@@ -93,9 +95,9 @@ Public Class Schedule
 
             cmd.CommandType = CommandType.Text
             If strDBType = "1" Then
-                cmd.CommandText = "SELECT Schedule.* FROM Schedule Inner Join SetNames  ON Schedule.SetNameID=SetNames.ID Where Schedule.Frequency <> 4 and  Schedule.SetDate <= '" & Today & "' Order By Schedule.StartTime, Schedule.SetNameID"
+                cmd.CommandText = "SELECT Schedule.* FROM Schedule Inner Join SetNames  ON Schedule.SetNameID=SetNames.ID Where Schedule.Frequency <> 4 and  Schedule.SetDate <= '" & Today.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "' Order By Schedule.StartTime, Schedule.SetNameID"
             Else
-                cmd.CommandText = "SELECT Schedule.* FROM Schedule Inner Join SetNames  ON Schedule.SetNameID=SetNames.ID Where Schedule.Frequency <> 4 and  Schedule.SetDate <= #" & Today & "# Order By Schedule.StartTime, Schedule.SetNameID"
+                cmd.CommandText = "SELECT Schedule.* FROM Schedule Inner Join SetNames  ON Schedule.SetNameID=SetNames.ID Where Schedule.Frequency <> 4 and  Schedule.SetDate <= #" & Today.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "# Order By Schedule.StartTime, Schedule.SetNameID"
             End If
 
             da = DA_Access.GetAdapter(DBConnection.Provider)
@@ -105,6 +107,7 @@ Public Class Schedule
             da.Fill(ds)
             dt = ds.Tables(0)
         Catch exp As Exception
+            Throw
         Finally
             If Not (conn Is Nothing) Then
                 conn.Dispose()

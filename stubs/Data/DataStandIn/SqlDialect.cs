@@ -9,7 +9,7 @@ namespace DataStandIn
 {
     /// <summary>
     /// Given SQL stays as it is; only these forms change: <c>CREATE PROC x AS</c> to a view, <c>#date#</c> and date
-    /// text in quotes to ISO text, <c>TOP n</c> to <c>LIMIT n</c>, one-argument <c>IsNull(x)</c> to <c>(x IS NULL)</c>,
+    /// text in quotes (T-SQL's <c>yyyyMMdd</c> too) to ISO text, <c>TOP n</c> to <c>LIMIT n</c>, one-argument <c>IsNull(x)</c> to <c>(x IS NULL)</c>,
     /// <c>IsNull(a,b)</c> to <c>ifnull(a,b)</c>, <c>First(x)</c> to <c>(x)</c>, <c>Mid(</c> to <c>substr(</c>, an
     /// <c>AUTOINCREMENT</c> column to SQLite's integer key, <c>@name</c> markers to <c>?</c>, a table and column in
     /// one bracket <c>[T.C]</c> to <c>[T].[C]</c>, and a number run into a following <c>AND</c>/<c>OR</c> (<c>= 1AND</c>)
@@ -23,6 +23,7 @@ namespace DataStandIn
         private static readonly CultureInfo UnitedStates = CultureInfo.GetCultureInfo("en-US");
         private static readonly Regex SlashDate = new Regex(@"^\d{1,2}/\d{1,2}/\d{4}(\s+\d{1,2}:\d{2}(:\d{2})?(\s*[AaPp][Mm])?)?$");
         private static readonly Regex IsoDate = new Regex(@"^\d{4}-\d{2}-\d{2}([ T]\d{2}:\d{2}(:\d{2}(\.\d+)?)?)?$");
+        private static readonly Regex CompactDate = new Regex(@"^\d{8}$");   // T-SQL's yyyyMMdd
         private static readonly Regex TimeOnly = new Regex(@"^\d{1,2}:\d{2}:\d{2}(\s*[AaPp][Mm])?$");
         private static readonly Regex TableColumn = new Regex(@"^\[(\w+)\.(\w+)\]$");
         private static readonly Regex NumberAnd = new Regex(@"^(\d+)(AND|OR)$", RegexOptions.IgnoreCase);
@@ -180,6 +181,8 @@ namespace DataStandIn
             string s = text.Trim();
             DateTime d;
             var styles = DateTimeStyles.AllowWhiteSpaces | DateTimeStyles.NoCurrentDateDefault;
+            if (!jetLiteral && CompactDate.IsMatch(s))
+                return DateTime.TryParseExact(s, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, out d) ? "'" + FormatDate(d) + "'" : null;
             if (!jetLiteral && !SlashDate.IsMatch(s) && !IsoDate.IsMatch(s) && !TimeOnly.IsMatch(s) && !CurrentCultureDate(s))
                 return null;
             if (IsoDate.IsMatch(s))
