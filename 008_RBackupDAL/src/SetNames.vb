@@ -65,6 +65,7 @@ Public Class SetNames
             dt = ds.Tables(0)
             ds = Nothing
         Catch exp As Exception
+            Throw
         Finally
             If Not (conn Is Nothing) Then
                 conn.Dispose()
@@ -99,6 +100,7 @@ Public Class SetNames
             dt = ds.Tables(0)
             ds = Nothing
         Catch exp As Exception
+            Throw
         Finally
             If Not (conn Is Nothing) Then
                 conn.Dispose()
@@ -133,6 +135,7 @@ Public Class SetNames
             dt = ds.Tables(0)
             ds = Nothing
         Catch exp As Exception
+            Throw
         Finally
             If Not (conn Is Nothing) Then
                 conn.Dispose()
