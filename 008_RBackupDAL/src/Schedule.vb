@@ -66,6 +66,7 @@ Public Class Schedule
             dt = ds.Tables(0)
             ds = Nothing
         Catch exp As Exception
+            Throw
         Finally
             If Not (conn Is Nothing) Then
                 conn.Dispose()
