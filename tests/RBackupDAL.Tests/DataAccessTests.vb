@@ -84,6 +84,14 @@ Public Class ScheduleTests
         Dal.FillSchedule(1, ds, Nothing)
         Assert.Equal(2, CInt(ds.Tables(0).Rows(0)("PatchMode")))
     End Sub
+
+    <Fact>
+    Public Sub AFailedQueryIsRaisedNotReadAsNoRows()
+        ' a catalog without its tables: each query fails
+        DBConnection.ConnectionString = "Driver=SQLite3;Database=" & Path.Combine(Folder, "empty.db")
+        Assert.ThrowsAny(Of Exception)(Function() Schedule.GetSchedule())
+        Assert.ThrowsAny(Of Exception)(Function() SetNames.GetSetNames())
+    End Sub
 End Class
 
 Public Class FileSelectionTests

@@ -109,6 +109,10 @@ Public Class DaldelioTests
         Assert.Equal("Task has not Run", scheduler.getTaskStatus("daily", status))
         Assert.Equal(5, status)
         Assert.Contains("Parameters=run daily", File.ReadAllText(Path.Combine(work, "Windows", "Tasks", "rb-daily.job")))
+
+        ' the task is there already: it takes the new schedule
+        scheduler.CreateWindowsTask("daily", "", "", "WEEKLY MON 03:00")
+        Assert.Contains("Flags=WEEKLY MON 03:00", File.ReadAllText(Path.Combine(work, "Windows", "Tasks", "rb-daily.job")))
     End Sub
 
     <Fact>
