@@ -70,7 +70,7 @@ Public Class TaskScheduler
             ' a read error.
             TaskStatusText = "Unknown Status Flag"
         End If
-        getTaskStatus = CStr(TaskStatusText)
+        getTaskStatus = TaskStatusText
 
     End Function
 

@@ -11,7 +11,6 @@ Public Class Preferences
         Dim DA_Access As New DataAccess()
         conn = Nothing
         cmd = Nothing
-        Dim strSQL As String
         Dim dt As DataTable = Nothing
         Dim ds As DataSet
 

@@ -12,7 +12,6 @@ Public Class Schedule
         Dim da As IDbDataAdapter, cmd As IDbCommand, conn As IDbConnection, DA_Access As New DataAccess()
         conn = Nothing
         cmd = Nothing
-        Dim strSQL As String
         Dim dt As DataTable = Nothing
         Dim ds As DataSet
 
@@ -50,7 +49,6 @@ Public Class Schedule
         Dim da As IDbDataAdapter, cmd As IDbCommand, conn As IDbConnection, DA_Access As New DataAccess()
         conn = Nothing
         cmd = Nothing
-        Dim strSQL As String
         Dim dt As DataTable = Nothing
         Dim ds As DataSet
 
@@ -87,7 +85,6 @@ Public Class Schedule
         Dim da As IDbDataAdapter, cmd As IDbCommand, conn As IDbConnection, DA_Access As New DataAccess()
         conn = Nothing
         cmd = Nothing
-        Dim strSQL As String
         Dim dt As DataTable = Nothing
         Dim ds As DataSet
 

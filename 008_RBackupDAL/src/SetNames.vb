@@ -8,7 +8,6 @@ Public Class SetNames
     ''' No primary key or constraint is set, so duplicate IDs are accepted.
     ''' </summary>
     Public Sub CreateSetTable()
-        dtSet = New DataTable
         dtSet = New DataTable("SetNames")
         Try
             Dim col As New DataColumn("ID")
@@ -49,7 +48,6 @@ Public Class SetNames
         Dim da As IDbDataAdapter, cmd As IDbCommand, conn As IDbConnection, DA_Access As New DataAccess()
         conn = Nothing
         cmd = Nothing
-        Dim strSQL As String
         Dim dt As DataTable = Nothing
         Dim ds As DataSet
 
@@ -82,7 +80,6 @@ Public Class SetNames
         Dim da As IDbDataAdapter, cmd As IDbCommand, conn As IDbConnection, DA_Access As New DataAccess()
         conn = Nothing
         cmd = Nothing
-        Dim strSQL As String
         Dim dt As DataTable = Nothing
         Dim ds As DataSet
 
@@ -119,7 +116,6 @@ Public Class SetNames
         Dim da As IDbDataAdapter, cmd As IDbCommand, conn As IDbConnection, DA_Access As New DataAccess()
         conn = Nothing
         cmd = Nothing
-        Dim strSQL As String
         Dim dt As DataTable = Nothing
         Dim ds As DataSet
 
