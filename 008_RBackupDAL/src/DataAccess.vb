@@ -1042,7 +1042,7 @@ Public Class DataAccess
                         ' The minus one drops the separator before the name. For a folder directly
                         ' under a root, "C:\Data" gives FilePath "C:" with no trailing backslash,
                         ' which is the form the ancestor walk looks up.
-                        strFilePath = strfl.Substring(0, strfl.IndexOf(strFileName.ToString) - 1)
+                        strFilePath = strfl.Substring(0, strfl.LastIndexOf(strFileName.ToString) - 1)
                         strDirName = di.Parent.Name
                         strParentpath = di.Parent.FullName.ToString
                         strOSDrive = di.Root.ToString

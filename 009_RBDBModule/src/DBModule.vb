@@ -33,13 +33,13 @@ Public Class DBModule
                 gConnectionString = "Initial Catalog=" & strDBName & ";Data Source=" & strSerName & ";integrated security=SSPI;persist security info=false;"
             End If
 
-            DB_SQL_Connection.ConnectionString = gConnectionString
-
             'Check whether the state of  connection is open ,if yes close it.
 
             If (DB_SQL_Connection.State = ConnectionState.Open) Then
                 DB_Close()
             End If
+
+            DB_SQL_Connection.ConnectionString = gConnectionString
 
 
             'open connection if close
@@ -404,7 +404,9 @@ Public Class DBModule
             Return AffectedRows
         Catch ex As Exception
 
-            ' Any non-SQL exception is swallowed and the current AffectedRows is returned.
+            ' Any non-SQL exception is swallowed: the connection is closed and the current AffectedRows is
+            ' returned.
+            DB_Close()
             Return AffectedRows
         End Try
 
@@ -432,6 +434,7 @@ Public Class DBModule
 
             Return AffectedRows
         Catch ex As Exception
+            DB_Close()
             Return AffectedRows
         End Try
 
@@ -460,6 +463,7 @@ Public Class DBModule
 
             Return AffectedRows
         Catch ex As Exception
+            DB_Close()
             Return AffectedRows
         End Try
 

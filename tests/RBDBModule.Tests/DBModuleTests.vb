@@ -52,4 +52,12 @@ Public Class DBModuleTests
         Assert.Equal(0, Db.DeleteRecordstoDB("DELETE FROM Items", "NoSuchDatabase", "127.0.0.1", "", ""))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM Items"))
     End Sub
+
+    <Fact>
+    Public Sub AConnectionLeftOpenIsReopenedAndAStatementThatCannotRunClosesIt()
+        Assert.True(Db.DB_Open("", "Sales", "127.0.0.1", "", ""))
+        Assert.True(Db.DB_Open("", "Sales", "127.0.0.1", "", ""))
+        Assert.Equal(0, Db.InsertRecordstoDB(Nothing, "Sales", "127.0.0.1", "", ""))
+        Assert.Equal(ConnectionState.Closed, Db.DB_SQL_Connection.State)
+    End Sub
 End Class

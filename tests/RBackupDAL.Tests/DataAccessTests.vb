@@ -130,6 +130,16 @@ Public Class FileSelectionTests
         Apply(3, file)
         Assert.Equal({Path.GetFileName(Folder) & "|Data|2|2"}, Rows())
     End Sub
+
+    <Fact>
+    Public Sub AFolderIsStoredUnderItsOwnParentWhenAnAncestorStartsWithItsName()
+        Dim data As String = Path.Combine(Folder, "Datasets", "Data")
+        Directory.CreateDirectory(data)
+        Dal.InsertSet(1, "Documents", 0)
+
+        Apply(1, data)
+        Assert.Equal({"Datasets|Data|2|2"}, Rows())
+    End Sub
 End Class
 
 Public Class PreferenceTests
