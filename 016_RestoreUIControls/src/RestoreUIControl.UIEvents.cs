@@ -68,7 +68,7 @@ namespace Restore.UIControls
                             Manager.strVMBackupPath = strRedirect;
                             Manager.sDPathNew=strRedirect;
                             RegistryKey key = Registry.LocalMachine;
-                            RegistryKey regkey = key.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
+                            RegistryKey regkey = key.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings", true);
                             try
                             {
                                 regkey.SetValue("RestoreFolder", strRedirect);
@@ -328,7 +328,7 @@ namespace Restore.UIControls
                                     Manager.strVMBackupPath = strRedirect;
                                     Manager.sDPathNew = strRedirect;
                                     RegistryKey key = Registry.LocalMachine;
-                                    RegistryKey regkey = key.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings");
+                                    RegistryKey regkey = key.OpenSubKey("Software\\FennoVik, Inc.\\Remote Backup\\Settings", true);
                                     try
                                     {
                                         regkey.SetValue("RestoreFolder", strRedirect);
@@ -633,7 +633,7 @@ namespace Restore.UIControls
 
 
                             }
-                            if (this.cRest.PlugIn.ToUpper() == "FULL IMAGE BACKUP")
+                            if (this.cRest.PlugIn != null && this.cRest.PlugIn.ToUpper() == "FULL IMAGE BACKUP")
                             {
                                 bBMRItemSelected = true;
                             }

@@ -113,6 +113,52 @@ namespace RestoreUIControls.Tests
         }
 
         [Fact]
+        public void Marking_a_file_without_a_plugin_name_adds_it_to_the_selection()
+        {
+            HostForm host = OpenHost();
+            try
+            {
+                const string name = @"C:\Users\ann\misc\todo.txt";
+                var entry = new cRestore(7, name, "txt", "set1", 1, Catalog.Day1, "", name, 0, "f7.rbz", 1, null, "todo.txt", 100, 100, 0, "", false, "");
+                Ui.Run(() => host.UI.DelegateAddItem("C:\\", name, entry));
+
+                Ui.Run(() => Node(host, name).Checked = true);
+
+                Assert.Equal(new long[] { 7 }, host.Marked);
+                Assert.Equal("1", Ui.Run(() => host.Part<Label>("lblFilesSelected").Text));
+            }
+            finally { Ui.Run(() => host.Close()); }
+        }
+
+        [Fact]
+        public void A_redirect_folder_chosen_at_Restore_is_kept_in_the_settings()
+        {
+            string folder = System.IO.Directory.CreateDirectory(System.IO.Path.Combine(catalog.Folder, "redirect")).FullName;
+            HostForm host = OpenHost();
+            try
+            {
+                Search(host, "beach", "All", 0, Catalog.Day1, Catalog.Day2);
+                Ui.Run(() => Node(host, @"C:\Users\ann\pics\beach.jpg").Checked = true);
+                Ui.Run(() => host.Part<FolderBrowserDialog>("fldrRestore").SelectedPath = folder);
+
+                // Restore; "Yes" to redirect, OK on the folder; the restore that starts then is stopped.
+                IAsyncResult click = Ui.Post(() => { host.Part<Button>("btnRestore").PerformClick(); host.Part<Timer>("tmrRestore").Enabled = false; });
+                Form box = Ui.WaitFor(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.GetType().Name == "MessageBoxForm"));
+                Ui.Run(() => box.Controls.OfType<Button>().First(b => b.Text == "Yes").PerformClick());
+                Form browse = Ui.WaitFor(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f != box && f.Modal));
+                Ui.Run(() => ((Button)browse.AcceptButton).PerformClick());
+                Assert.True(click.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(20)));
+
+                Assert.Equal(folder, Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings").GetValue("RestoreFolder"));
+            }
+            finally
+            {
+                Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\Remote Backup\Settings", true).SetValue("RestoreFolder", "");
+                Ui.Run(() => host.Close());
+            }
+        }
+
+        [Fact]
         public void Clearing_the_search_empties_the_tree_and_the_selection()
         {
             HostForm host = OpenHost();
