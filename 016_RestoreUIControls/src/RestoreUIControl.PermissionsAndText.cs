@@ -152,6 +152,7 @@ namespace Restore.UIControls
 							}
 							else
 							{
+								hasFailed = false;
 								exchBackup.initiateRestore(sItemPath, bOverWrite);
 								while (exchBackup.isRestoreRunning)
 								{
