@@ -585,6 +585,7 @@ namespace RBRestoreControl
                     try
                     {
                         objFI.CopyTo(DestFN);
+                        bOK = true;
                     }
                     catch (Exception ex)
                     {
@@ -697,7 +698,7 @@ namespace RBRestoreControl
                     return false;
                 }
                 else
-                    return (true);
+                    return (bOK);
             }
         }
         public static bool DecryptFileinMemory(string EncryptFN, ref string sOutput, string sKey, int iEncryptMethod, bool bTextKey)
