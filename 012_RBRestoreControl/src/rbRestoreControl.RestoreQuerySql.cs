@@ -37,13 +37,12 @@ namespace RBRestoreControl
               {
                   try
                   {
-                      using (oConn = new System.Data.SqlClient.SqlConnection(_ConnString))
-                      {
-                          System.Data.SqlClient.SqlCommand oCmd = new SqlCommand(sSQL, oConn);
-                          oConn.Open();
-                          SqlDataReader oRes = oCmd.ExecuteReader();
-                          oConRest = oRes;
-                      }
+                      sSQL = "SELECT * FROM FullCatalog WHERE [Restore]=-1";
+                      oConn = new System.Data.SqlClient.SqlConnection(_ConnString);
+                      System.Data.SqlClient.SqlCommand oCmd = new SqlCommand(sSQL, oConn);
+                      oConn.Open();
+                      SqlDataReader oRes = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
+                      oConRest = oRes;
                       return oConRest;
                   }
                   catch (Exception err)
