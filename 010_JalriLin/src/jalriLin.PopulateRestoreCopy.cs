@@ -86,6 +86,12 @@ namespace JalriLin
                 iCatalogID = cRestCopy.RcdID;
 				
 				bPathID = cRestCopy.bPathID;
+				if (bPathID)
+				{
+					OleDbCommand cmdPathID = new OleDbCommand("SELECT LongPathID FROM FullCatalog WHERE ID = ?", oleDB);
+					cmdPathID.Parameters.AddWithValue("ID", iCatalogID);
+					iPathID = Convert.ToInt64(cmdPathID.ExecuteScalar());
+				}
 
                 sFileName = cRestCopy.FileName;
 
@@ -346,16 +352,6 @@ namespace JalriLin
                                 PSize = Convert.ToDouble(dr["PrepSize"]);
                             }
 
-                            // SET FILENAME FOR SQL
-                            if (sNetworkPath.Length > 255)
-                            {
-                                sName = sNetworkPath.Substring(0, 250);
-                            }
-                            else
-                            {
-                                sName = sNetworkPath;
-                            }
-
                             dr.Close();
 
                             if (iBasePathID > 0)
@@ -375,6 +371,16 @@ namespace JalriLin
                                 }
 
                                 drL.Close();
+                            }
+
+                            // SET FILENAME FOR SQL
+                            if (sNetworkPath.Length > 255)
+                            {
+                                sName = sNetworkPath.Substring(0, 250);
+                            }
+                            else
+                            {
+                                sName = sNetworkPath;
                             }
 
                             sQuery = "SELECT * FROM Patch WHERE FileName = '" + sName.Replace("'", "''") + "' AND SetNameID = " + iSetNameID + " AND PatchStatus = 0";
@@ -620,7 +626,7 @@ namespace JalriLin
                         }
 
                         // SET FILENAME FOR SQL
-                        if (sNetworkPath.Length > 255)
+                        if (sNetworkPath != null && sNetworkPath.Length > 255)
                         {
                             sName = sNetworkPath.Substring(0, 250);
                         }
@@ -662,7 +668,7 @@ namespace JalriLin
                                     sPatchPath = RBrestoreUI.AppendBS(getPatchRefPath()) +
                                                  drP.GetString(drP.GetOrdinal("BasePatchName"));
 
-                                    File.Exists(sPatchPath);
+                                    bPatchExists = File.Exists(sPatchPath);
                                 }
                             }
                         }

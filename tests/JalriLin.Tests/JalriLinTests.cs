@@ -1,7 +1,9 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
+using Restore.UIControls;
 using Tests.Shared;
 using Xunit;
 using Ui = Tests.Shared.WindowThread;
@@ -139,6 +141,51 @@ namespace JalriLin.Tests
                 }
             }
             finally { Ui.Run(() => dialog?.Close()); }
+        }
+
+        // What the restore asks of the dialog (its caller without a window) for a searched item before it starts: the
+        // item's base and whether the base's kept patch is there. Row 11 is a patch on row 10, or a file kept beside
+        // row 10 (a patch, in folder D1); both by name or by long path (LongPaths row 50, the Filename left empty).
+        [Theory]
+        [InlineData(false, 2L, "")]
+        [InlineData(true, 2L, "")]
+        [InlineData(false, 0L, "D1")]
+        [InlineData(true, 0L, "D1")]
+        public void The_restore_information_names_the_base_and_finds_its_kept_patch(bool longPath, long patch, string dependentFolder)
+        {
+            const string name = @"C:\Users\ann\music\song.mp3";
+            string patches = Path.Combine(catalog.Folder, "patches");
+            Directory.CreateDirectory(Path.Combine(patches, "BitBackup"));
+            File.WriteAllText(Path.Combine(patches, "BitBackup", "f10.base"), "base");
+            using (var db = catalog.Open())
+            {
+                db.Execute("UPDATE Preferences SET PatchRefPath = ?", patches);
+                db.Execute("INSERT INTO LongPaths (PathID, LongPath) VALUES (50, ?)", name);
+                db.Execute("INSERT INTO Patch (SetNameID, CatalogID, FileName, BasePatchName) VALUES (1, 10, ?, 'f10.base')", name);
+                foreach (object[] r in new[] { new object[] { 10, 1, dependentFolder }, new object[] { 11, patch, "" } })
+                    db.Execute("INSERT INTO Catalog (ID, DateStamp, SetNameID, Extension, File, Filename, LongPathID, Attributes, StoreMethod, StoreName, SubFolder, Patch, Status) " +
+                        "VALUES (?, ?, 1, 'mp3', 'song.mp3', ?, ?, '', 1, ?, ?, ?, 2)",
+                        r[0], new DateTime(2021, 3, (int)r[0]), longPath ? null : name, longPath ? (object)50 : null, "f" + r[0] + ".rbz", r[2], r[1]);
+            }
+            var item = new cRestore(11, name, "mp3", "", 1, new DateTime(2021, 3, 11), "", name, 1, "f11.rbz", 0, "", name, 1000, 800, patch, "", false, "")
+                { bPathID = longPath, FullPFolder = "", DependentFolder = dependentFolder };
+            jalriLin silent = Ui.Run(() => new jalriLin(true, ""));
+            try
+            {
+                MethodInfo populate = typeof(jalriLin).GetMethod("PopulateRestore", BindingFlags.Instance | BindingFlags.NonPublic, null, new[] { typeof(cRestore) }, null);
+                cRestore info = Ui.Run(() => (cRestore)populate.Invoke(silent, new object[] { item }));
+                Assert.Equal(1, info.HasFullInformation);
+                Assert.Equal(10, info.bRcdID);
+                Assert.Equal("f10.rbz", info.bStoreName);
+                Assert.True(info.bBaseExists);
+            }
+            finally
+            {
+                Ui.Run(() => silent.Dispose());
+                using (var db = catalog.Open())
+                    foreach (string undo in new[] { "DELETE FROM Catalog WHERE ID >= 10", "DELETE FROM LongPaths", "DELETE FROM Patch", "UPDATE Preferences SET PatchRefPath = ''" })
+                        db.Execute(undo);
+            }
         }
 
         // The example as the README starts it: the user opens the dialog, searches, ticks what is found and closes it,
