@@ -596,7 +596,7 @@ namespace JalriLin {
 					}
 					myQuery= cmdQuery.ExecuteReader();
 			} catch (Exception) {
-				;
+				throw;
 			}
 		}
 		return myQuery;

@@ -877,8 +877,9 @@ namespace JalriLin
 					}
 					myReader = command.ExecuteReader();
 				}
-				catch (Exception ex) 
+				catch (Exception) 
 				{
+					throw;
 				}
 			}
 			return myReader;
