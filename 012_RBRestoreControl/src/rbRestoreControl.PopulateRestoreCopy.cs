@@ -94,6 +94,12 @@ namespace RBRestoreControl
 
 				RcdID = cRestCopy.RcdID;
 				bPathIsID = cRestCopy.bPathID;
+				if (bPathIsID)
+				{
+					OleDbCommand cmdPathID = new OleDbCommand("SELECT LongPathID FROM FullCatalog WHERE ID = ?", oleDB);
+					cmdPathID.Parameters.AddWithValue("ID", RcdID);
+					longFullPathID = Convert.ToInt64(cmdPathID.ExecuteScalar());
+				}
 				FileName = cRestCopy.FileName;
 				//added to properly handle Patch files and Base Patches
 				strFullFilePath = cRestCopy.File;
@@ -280,11 +286,6 @@ namespace RBRestoreControl
 							else
 								prepSize = Convert.ToDouble(myOleDbReader["PrepSize"]);
 
-							if (fileName.Length > 255)
-								short_pf_Name = fileName.Substring(0, 250);
-							else
-								short_pf_Name = fileName;
-
 							myOleDbReader.Close();
 
 							if (lngTmpLPathID > 0)
@@ -298,6 +299,11 @@ namespace RBRestoreControl
 									fileName = pOleDbReader.GetString(pOleDbReader.GetOrdinal("LongPath"));
 								pOleDbReader.Close();
 							}
+
+							if (fileName.Length > 255)
+								short_pf_Name = fileName.Substring(0, 250);
+							else
+								short_pf_Name = fileName;
 
 							strTmpQuery = "SELECT * FROM Patch WHERE FileName = '" +
 								short_pf_Name.Replace("'", "''") + "' AND SetNameID = " + SNID + " AND PatchStatus = 0";
@@ -470,7 +476,7 @@ namespace RBRestoreControl
 							else
 								longPatchStatus = myOleDbReader.GetInt32(myOleDbReader.GetOrdinal("Patch"));
 
-							if (fileName.Length > 255)
+							if (fileName != null && fileName.Length > 255)
 								short_pf_Name = fileName.Substring(0, 250);
 							else
 								short_pf_Name = fileName;

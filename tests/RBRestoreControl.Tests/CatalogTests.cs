@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.IO;
+using System.Reflection;
 using Xunit;
 
 namespace RBRestoreControl.Tests
@@ -45,6 +46,44 @@ namespace RBRestoreControl.Tests
                         marked.Add(Convert.ToString(reader["OrigName"]));
             });
             Assert.Equal(new[] { "C:\\docs\\b.txt" }, marked);
+        }
+
+        // The information the restore asks for each marked file: row 11 is a patch on row 10, by name or by long path
+        // (LongPaths row 50, the Filename left empty), or a file kept beside row 10 in folder D1 by long path.
+        [Theory]
+        [InlineData(false, 2L, "")]
+        [InlineData(true, 2L, "")]
+        [InlineData(true, 0L, "D1")]
+        public void TheRestoreInformationNamesTheBaseOfAFileKeptByNameOrByLongPath(bool longPath, long patch, string dependentFolder)
+        {
+            const string name = @"C:\Users\ann\music\song.mp3";
+            string folder = Ui.Folder("populate"), mdb = Path.Combine(folder, "backup.mdb");
+            DataStandIn.Catalog.CreateFile(mdb);
+            Directory.CreateDirectory(Path.Combine(folder, "BitBackup"));
+            File.WriteAllText(Path.Combine(folder, "BitBackup", "f10.base"), "base");
+            using (DataStandIn.Database db = DataStandIn.Database.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + mdb))
+            {
+                db.Execute("INSERT INTO Preferences (PatchRefPath) VALUES (?)", folder);
+                db.Execute("INSERT INTO SetNames (ID, Name) VALUES (1, 'Music')");
+                db.Execute("INSERT INTO LongPaths (PathID, LongPath) VALUES (50, ?)", name);
+                db.Execute("INSERT INTO Patch (SetNameID, CatalogID, FileName, BasePatchName, PatchStatus) VALUES (1, 10, ?, 'f10.base', 0)", name);
+                foreach (object[] r in new[] { new object[] { 10, 1, dependentFolder }, new object[] { 11, patch, "" } })
+                    db.Execute("INSERT INTO Catalog (ID, DateStamp, SetNameID, Extension, File, Filename, LongPathID, Attributes, StoreMethod, StoreName, SubFolder, Patch, Status) " +
+                        "VALUES (?, ?, 1, 'mp3', 'song.mp3', ?, ?, '', 1, ?, ?, ?, 2)",
+                        r[0], new DateTime(2021, 3, (int)r[0]), longPath ? null : name, longPath ? (object)50 : null, "f" + r[0] + ".rbz", r[2], r[1]);
+            }
+            var item = new Restore.UIControls.cRestore(11, name, "mp3", "", 1, new DateTime(2021, 3, 11), "", name, 1, "f11.rbz", 0, "", name, 1000, 800, patch, "", false, "")
+                { bPathID = longPath, FullPFolder = dependentFolder, DependentFolder = dependentFolder };
+            Restore.UIControls.Manager.DBType = 0;
+            Restore.UIControls.cRestore info = Ui.Run(() =>
+            {
+                using (var w = new rbRestoreControl(false, null, null) { DBPath = mdb })
+                    return (Restore.UIControls.cRestore)typeof(rbRestoreControl).GetMethod("PopulateRestore", BindingFlags.Instance | BindingFlags.NonPublic,
+                        null, new[] { typeof(Restore.UIControls.cRestore) }, null).Invoke(w, new object[] { item });
+            });
+            Assert.Equal(1, info.HasFullInformation);
+            Assert.Equal(10, info.bRcdID);
+            Assert.Equal("f10.rbz", info.bStoreName);
         }
     }
 }
