@@ -47,7 +47,7 @@ namespace ExchangeBackup
                     di.Create();
                 }
 
-                if (!File.Exists(di.FullName + Configuration.MetaDataFileName) || mode == BackupMode.Overwrite)
+                if (!File.Exists(di.FullName + Configuration.MetaDataFileName + ".rbexag") || mode == BackupMode.Overwrite)
                 {
                     // save metadata
                     using (Stream fs = File.Create(di.FullName + Configuration.MetaDataFileName + ".rbexag"))

@@ -74,7 +74,7 @@ namespace ExchangeBackup
 					targetPath.Create();
 				}
 
-				if (!File.Exists(Path.Combine(targetPath.FullName, Configuration.MetaDataFileName)) || mode == BackupMode.Overwrite)
+				if (!File.Exists(Path.Combine(targetPath.FullName, Configuration.MetaDataFileName + ".rbexag")) || mode == BackupMode.Overwrite)
 				{
 					using(System.IO.Stream metadataStream = File.Create(Path.Combine(targetPath.FullName, Configuration.MetaDataFileName + ".rbexag")))
 					{

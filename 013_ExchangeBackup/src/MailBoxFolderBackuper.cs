@@ -42,7 +42,7 @@ namespace ExchangeBackup
                         di.Delete(true);
                         di.Create();
                     }
-                    if (!(File.Exists(di.FullName + Configuration.MetaDataFileName)) || mode == BackupMode.Overwrite)
+                    if (!(File.Exists(di.FullName + Configuration.MetaDataFileName + ".rbexag")) || mode == BackupMode.Overwrite)
                     {
                         // save metadata
                         using (Stream fs = File.Create(di.FullName + Configuration.MetaDataFileName + ".rbexag"))
@@ -96,7 +96,7 @@ namespace ExchangeBackup
                                 try
                                 {
                                     // don't download item, if not overwrite
-                                    if (mode == BackupMode.Overwrite || !(File.Exists(path)))
+                                    if (mode == BackupMode.Overwrite || !(File.Exists(path + ".rbexag")))
                                     {
                                         item = new CDO.ItemClass();
                                         item.DataSource.Open(href, connection, ADODB.ConnectModeEnum.adModeRead, ADODB.RecordCreateOptionsEnum.adFailIfNotExists, ADODB.RecordOpenOptionsEnum.adOpenSource, null, null);
@@ -229,7 +229,7 @@ namespace ExchangeBackup
                         try
                         {
                             // don't download item, if not overwrite
-                            if (mode == BackupMode.Overwrite || !(File.Exists(path)))
+                            if (mode == BackupMode.Overwrite || !(File.Exists(path + ".rbexag")))
                             {
                                 item = new CDO.ItemClass();
                                 item.DataSource.Open(href, connection, ADODB.ConnectModeEnum.adModeRead, ADODB.RecordCreateOptionsEnum.adFailIfNotExists, ADODB.RecordOpenOptionsEnum.adOpenSource, null, null);

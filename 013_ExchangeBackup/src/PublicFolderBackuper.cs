@@ -55,7 +55,7 @@ namespace ExchangeBackup
                     di.Create();
 				}
 				//Backup the metadata
-				if (!File.Exists(di.FullName + Configuration.MetaDataFileName) || mode == BackupMode.Overwrite)
+				if (!File.Exists(di.FullName + Configuration.MetaDataFileName + ".rbexag") || mode == BackupMode.Overwrite)
 				{
 					using (Stream s = File.Create(di.FullName + Configuration.MetaDataFileName + ".rbexag"))
 					{
@@ -117,7 +117,7 @@ namespace ExchangeBackup
 							try
 							{
 								// check for overwrite----------------------------------------------------------								
-								if (mode == BackupMode.Overwrite || !File.Exists(externalFileName))
+								if (mode == BackupMode.Overwrite || !File.Exists(externalFileName + ".rbexag"))
 								{
 									// create new cdo item instance
 									item = new CDO.ItemClass();
@@ -259,7 +259,7 @@ namespace ExchangeBackup
 						try
 						{
 							// check for overwrite----------------------------------------------------------								
-							if (mode == BackupMode.Overwrite || !File.Exists(externalFileName))
+							if (mode == BackupMode.Overwrite || !File.Exists(externalFileName + ".rbexag"))
 							{
 								// create new cdo item instance
 								item = new CDO.ItemClass();

@@ -44,9 +44,9 @@ namespace ExchangeBackup.Tests
             return _temp + "Exchange Server\\" + type + "\\" + name;
         }
 
-        private string Backup(string type, string name)
+        private string Backup(string type, string name, bool overwrite = true)
         {
-            _session.initiateBackup(type, name, "", _temp, NodePath(type, name), true, 1, Path.Combine(_work, "backup.mdb"), "");
+            _session.initiateBackup(type, name, "", _temp, NodePath(type, name), overwrite, 1, Path.Combine(_work, "backup.mdb"), "");
             while (_session.isBackupRunning) Thread.Sleep(20);
             return NodePath(type, name).Replace('\\', '/');
         }
@@ -85,6 +85,23 @@ namespace ExchangeBackup.Tests
             Assert.True(_session.isBackupSuccess, _session.SessionError);
             Assert.False(_session.hasBackupErrors, _session.BackupErrorMessage);
             Assert.Equal(entries, string.Join(",", Entries(Archive(Path.Combine(target, folder)))));
+        }
+
+        [Theory]
+        [InlineData("MailBoxes", "jdoe@example.com", "Inbox", "Report.EML.item.rbexag")]
+        [InlineData("Public Folders", "Projects", "", "Kickoff.EML.item.rbexag")]
+        public void BackupWithoutOverwriteKeepsAnItemAlreadyExported(string type, string node, string folder, string entry)
+        {
+            string exported = Path.Combine(NodePath(type, node).Replace('\\', '/'), folder, entry);
+            Directory.CreateDirectory(Path.GetDirectoryName(exported));
+            File.WriteAllText(exported, "exported earlier");
+
+            string target = Backup(type, node, false);
+
+            Assert.True(_session.isBackupSuccess, _session.SessionError);
+            using (ZipFile zip = new ZipFile(Archive(Path.Combine(target, folder))))
+            using (StreamReader reader = new StreamReader(zip.GetInputStream(zip.GetEntry(entry))))
+                Assert.Equal("exported earlier", reader.ReadToEnd());
         }
 
         [Fact]
