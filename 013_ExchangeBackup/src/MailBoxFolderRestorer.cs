@@ -68,7 +68,7 @@ namespace ExchangeBackup
 						sSQL += " FROM \"" + _folderPath + "\"";
 						sSQL += " WHERE \"DAV:ishidden\" = False";
 
-						rs.Open(sSQL, conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockUnspecified, 0);
+						rs.Open(sSQL, conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, 0);
 						Record rec = new RecordClass();
 						rec.Open(_folderPath, conn, ConnectModeEnum.adModeReadWrite, RecordCreateOptionsEnum.adFailIfNotExists, RecordOpenOptionsEnum.adOpenSource, null, null);
 
