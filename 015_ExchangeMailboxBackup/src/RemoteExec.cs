@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.IO;
 using System.DirectoryServices;
+using System.Globalization;
 using System.Management.Automation;
 using System.Management.Automation.Runspaces;
 using System.Security;
@@ -328,7 +329,7 @@ namespace Exchange.Mailbox.Backup{
             try
             {
                 ExectedCommand = "New-MailboxExportRequest -Mailbox " + MailboxName +
-                    " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat) +
+                    " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat, CultureInfo.InvariantCulture) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat, CultureInfo.InvariantCulture) +
                     "\")} -IncludeFolders " +
                     IncludeFolders +
                     " -FilePath " + StorePath;
@@ -359,7 +360,7 @@ namespace Exchange.Mailbox.Backup{
             try
             {
                 ExectedCommand = "New-MailboxExportRequest -Mailbox " + MailboxName +
-                    " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat) +
+                    " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat, CultureInfo.InvariantCulture) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat, CultureInfo.InvariantCulture) +
                     "\")} -ExcludeFolders " +
                     ExcludeFolders +
                     " -FilePath " + StorePath;
@@ -391,7 +392,7 @@ namespace Exchange.Mailbox.Backup{
             try
             {
                 string IncrementalBackupMailbox = "New-MailboxExportRequest -Mailbox " + MailboxName +
-                    " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat) +
+                    " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat, CultureInfo.InvariantCulture) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat, CultureInfo.InvariantCulture) +
                     "\")} -ExcludeFolders " +
                     ExcludeFolders +
                     " -IncludeFolders " +
@@ -423,7 +424,7 @@ namespace Exchange.Mailbox.Backup{
             try
             {
                 ExectedCommand = "New-MailboxExportRequest -Mailbox " + MailboxName +
-                    " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat) +
+                    " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat, CultureInfo.InvariantCulture) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat, CultureInfo.InvariantCulture) +
                     "\")} -FilePath " + StorePath;
 				Mailbox.WriteLog("ExectedCommand : " + ExectedCommand, 0);
                 Collection<PSObject> col = this.ExecExchangeCommand(ExectedCommand);

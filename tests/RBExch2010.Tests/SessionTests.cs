@@ -2,6 +2,7 @@
 // Exchange stand-in on a store each test makes afresh.
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
@@ -79,15 +80,28 @@ namespace RBExch2010.Tests
             Assert.Equal(new[] { "Sent Items/reply.eml" }, Messages(file));
         }
 
-        [Fact]
-        public void IncrementalBackupHoldsOnlyMessagesReceivedSinceTheLastBackup()
+        [Theory]
+        [InlineData(null)]
+        [InlineData("th-TH")]
+        public void IncrementalBackupHoldsOnlyMessagesReceivedSinceTheLastBackup(string culture)
         {
-            m_Site.RecordBackup(@"Exchange Server\MailBoxes\John Smith\jsmith#1#.rbexag", 2, DateTime.Now.AddDays(-5));
-            session s = m_Site.Connect();
-            s.SetID = 2;
-            string file = Backup(s, "John Smith");
-            Assert.True(s.isBackupSuccess(), s.sessionerror());
-            Assert.Equal(new[] { "Inbox/meeting.eml", "Sent Items/reply.eml" }, Messages(file));
+            CultureInfo before = CultureInfo.CurrentCulture;
+            if (culture != null)
+                CultureInfo.DefaultThreadCurrentCulture = Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo(culture);
+            try
+            {
+                m_Site.RecordBackup(@"Exchange Server\MailBoxes\John Smith\jsmith#1#.rbexag", 2, DateTime.Now.AddDays(-5));
+                session s = m_Site.Connect();
+                s.SetID = 2;
+                string file = Backup(s, "John Smith");
+                Assert.True(s.isBackupSuccess(), s.sessionerror());
+                Assert.Equal(new[] { "Inbox/meeting.eml", "Sent Items/reply.eml" }, Messages(file));
+            }
+            finally
+            {
+                CultureInfo.DefaultThreadCurrentCulture = null;
+                Thread.CurrentThread.CurrentCulture = before;
+            }
         }
 
         [Fact]
