@@ -552,7 +552,7 @@ namespace RBExch2010
                             bRestoreInProgress = true;
                             this.AddDebugMessage(TraceType.VERBOSE, "Mailbox Restore is in progress");
                         }
-                        else if (GetAllRestoreRequest.Status == "Completed")
+                        else if ((GetAllRestoreRequest.Status == "Completed") || (GetAllRestoreRequest.Status == "CompletedWithWarning"))
                         {
                             bRestoreInProgress = false;
                             bRestoreSucessful = true;
@@ -560,7 +560,7 @@ namespace RBExch2010
                             this.AddDebugMessage(TraceType.DEBUG, "Mailbox Restore Completed");
                             this.RemoveRestoreRequest(this.RequestID);
                         }
-                        else if (GetAllRestoreRequest.Status == "Failed")
+                        else if ((GetAllRestoreRequest.Status == "Failed") || (GetAllRestoreRequest.Status == "Suspended") || (GetAllRestoreRequest.Status == "AutoSuspended"))
                         {
                             bRestoreInProgress = false;
                             bRestoreSucessful = false;
@@ -592,7 +592,7 @@ namespace RBExch2010
                             this.bBackupInProgress = true;
                             this.AddDebugMessage(TraceType.VERBOSE, "Mailbox Backup is in progress");
                         }
-                        else if (GetAllBackupRequest.Status == "Completed")
+                        else if ((GetAllBackupRequest.Status == "Completed") || (GetAllBackupRequest.Status == "CompletedWithWarning"))
                         {
                             this.bBackupInProgress = false;
                             this.bBackupSuccessful = true;
@@ -600,7 +600,7 @@ namespace RBExch2010
                             this.AddDebugMessage(TraceType.DEBUG, "Mailbox Backup Completed");
                             this.RemoveBackupRequest(this.RequestID);
                         }
-                        else if (GetAllBackupRequest.Status == "Failed")
+                        else if ((GetAllBackupRequest.Status == "Failed") || (GetAllBackupRequest.Status == "Suspended") || (GetAllBackupRequest.Status == "AutoSuspended"))
                         {
                             this.strSessionError = "Mailbox Backup Failed";
                             this.bBackupHasErrors = true;
