@@ -69,8 +69,8 @@ Public Class DBModule
     End Sub
     Public Sub DB_Begin_Transaction()
         ' The connection must already be open. While this transaction is pending, SqlClient
-        ' rejects any command on this connection whose Transaction is not set. Of the commands
-        ' here, only DB_Execute_Non_Query sets it.
+        ' rejects any command on this connection whose Transaction is not set, so every command
+        ' here sets it.
         mytransaction = DB_SQL_Connection.BeginTransaction(IsolationLevel.ReadCommitted)
 
 
@@ -221,6 +221,7 @@ Public Class DBModule
 
             DB_SQL_Command.Connection = DB_SQL_Connection
             DB_SQL_Command.CommandTimeout = 15
+            DB_SQL_Command.Transaction = mytransaction
             DB_SQL_Command.CommandType = CommandType.Text
             DB_SQL_Command.CommandText = DB_SP_Name
 
@@ -231,7 +232,9 @@ Public Class DBModule
                 Next
             End If
             'execute command
-            DB_Response = CType(DB_SQL_Command.ExecuteScalar(), String)
+            Dim DB_Value As Object = DB_SQL_Command.ExecuteScalar()
+            ' A database NULL is returned as Nothing, as for a query that returns no row.
+            DB_Response = If(IsDBNull(DB_Value), Nothing, CType(DB_Value, String))
             DB_Error_String = ""
             Return DB_Response
 
@@ -273,6 +276,7 @@ Public Class DBModule
 
         DB_SQL_Command.Connection = DB_SQL_Connection
         DB_SQL_Command.CommandTimeout = 15
+        DB_SQL_Command.Transaction = mytransaction
 
         DB_SQL_Command.CommandType = CommandType.Text
         DB_SQL_Command.CommandText = DB_SP_Name
@@ -344,6 +348,7 @@ Public Class DBModule
 
             DB_SQL_Command.Connection = DB_SQL_Connection
             DB_SQL_Command.CommandTimeout = 15
+            DB_SQL_Command.Transaction = mytransaction
             ' Unlike the other Execute methods, this one treats DB_SP_Name as a stored procedure
             ' name.
             DB_SQL_Command.CommandType = CommandType.StoredProcedure

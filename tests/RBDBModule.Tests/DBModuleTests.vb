@@ -36,6 +36,7 @@ Public Class DBModuleTests
         Assert.Equal("1", Scalar("SELECT COUNT(*) FROM Items"))
         Assert.Equal("tape", Scalar("SELECT Name FROM Items"))
         Assert.Equal("12", Scalar("SELECT Qty FROM Items"))
+        Assert.Null(Scalar("SELECT MAX(Qty) FROM Items WHERE Name = 'disk'"))
     End Sub
 
     <Fact>
