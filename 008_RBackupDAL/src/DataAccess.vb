@@ -980,7 +980,8 @@ Public Class DataAccess
         strOSDrive = ""
         Try
             ' The helper methods called in the loop open and dispose their own connections through
-            ' the Conn field. cmd stays bound to the connection opened here.
+            ' the Conn field. cmd stays bound to the connection opened here, which Finally closes
+            ' with cmd.
             PrepareAll(cmd, Conn)
 
             'Temp path
@@ -1199,6 +1200,7 @@ Public Class DataAccess
             GenericExceptionHandler(ex, sProcName, Me.RBackupDALVersion)
         Finally
             If Not Conn Is Nothing Then Conn.Dispose()
+            If Not cmd Is Nothing AndAlso Not cmd.Connection Is Nothing Then cmd.Connection.Dispose()
             If Not cmd Is Nothing Then cmd.Dispose()
         End Try
     End Sub
@@ -1433,9 +1435,9 @@ Public Class DataAccess
             cmd.CommandText = strSql
             dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
             Do While dr.Read
-                ' The result is one above the current maximum, so a maximum of 41 gives 42. On
-                ' failure the error is logged and 0 is returned.
-                MaxId = CType(dr(0) + 1, Integer)
+                ' The result is one above the current maximum, so a maximum of 41 gives 42 and an
+                ' empty table gives 1. On failure the error is logged and 0 is returned.
+                MaxId = CType(If(IsDBNull(dr(0)), 0, dr(0)) + 1, Integer)
             Loop
             Return MaxId
         Catch ex As Exception

@@ -7,6 +7,7 @@ Public Class SetTests
 
     <Fact>
     Public Sub SetsAreAddedRenamedAndRemovedWithReservedNamesHidden()
+        Assert.Equal(1, Dal.GetMaxID("ID", "SetNames"))
         Dal.InsertSet(3, "Documents", 0)
         Dal.InsertSet(2, "vmware", 0)
         Dal.InsertSet(5, "Mail", 1)
