@@ -634,9 +634,8 @@ namespace JalriLin
                         {
                             sName = sNetworkPath;
                         }
-
-                        dr.Close();
                     }
+                    dr.Close();
 
                     if (iMarkType == 1)
                     {

@@ -480,9 +480,8 @@ namespace RBRestoreControl
 								short_pf_Name = fileName.Substring(0, 250);
 							else
 								short_pf_Name = fileName;
-
-							myOleDbReader.Close();
 						}
+						myOleDbReader.Close();
 
 						if (longPatchStatus == 1)
 						{
