@@ -622,6 +622,7 @@ namespace Exchange.Mailbox.Backup{
 				{
 					ExchangePSException ex = new ExchangePSException(this.m_ExchangePS.Streams.Error);
 					this.m_ExchangePS.Streams.Error.Clear();
+					throw ex;
 				}
 				return result;
 			}
