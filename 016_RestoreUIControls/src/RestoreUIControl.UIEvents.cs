@@ -234,6 +234,8 @@ namespace Restore.UIControls
                                     Manager.RestoreLocation = fldrRestore.SelectedPath;
                                     Manager.IsVhdRestore = false;
                                 }
+                                else
+                                    return;
                             }
                             else
                             {
@@ -524,6 +526,7 @@ namespace Restore.UIControls
                                 if (this.cRest.FileName != null)
                                 {
                                     this.cRestoreList.Remove(this.cRest);
+                                    ClearUnselectedKinds();
                                     sTemp = this.cRestoreList.FileCount.ToString();
                                     if (bLoadCustom)
                                     {
@@ -716,6 +719,7 @@ namespace Restore.UIControls
                         if (this.cRest.FileName != null)
                         {
                             this.cRestoreList.Remove(this.cRest);
+                            ClearUnselectedKinds();
                             sTemp = this.cRestoreList.FileCount.ToString();
                             if (bLoadCustom)
                             {
@@ -770,6 +774,25 @@ namespace Restore.UIControls
 
             }
             AddStatus(sMsg1 + this.cRestoreList.FileCount.ToString() + sMsg2);
+        }
+
+        // Clears the flags that btnRestore_Click reads for image, Exchange, VMware and Hyper-V items once no item
+        // of that kind is left in the selection.
+        private void ClearUnselectedKinds()
+        {
+            bool bBMR = false, bExch = false, bVMware = false, bHyperV = false;
+            for (int k = 0; k < this.cRestoreList.Count; k++)
+            {
+                cRestore c = this.cRestoreList.EntryByIndex(k);
+                bBMR |= c.PlugIn != null && c.PlugIn.ToUpper() == "FULL IMAGE BACKUP";
+                bExch |= c.PlugIn == "Exchange Server";
+                bVMware |= c.PatchName == "VMBackup";
+                bHyperV |= c.PatchName == "Hyperv";
+            }
+            bBMRItemSelected &= bBMR;
+            bExchItemSelected &= bExch;
+            sVM &= bVMware;
+            sHV &= bHyperV;
         }
 
         private void btnAdd_Click(object sender, System.EventArgs e)

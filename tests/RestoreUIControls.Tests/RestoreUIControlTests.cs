@@ -158,6 +158,53 @@ namespace RestoreUIControls.Tests
             }
         }
 
+        // Presses Restore and answers each question with the next of the answers, else No or Cancel; a folder
+        // dialog is cancelled. Returns the questions' titles once Restore has returned.
+        private static List<string> Restore(HostForm host, params string[] answers)
+        {
+            var titles = new List<string>();
+            IAsyncResult click = Ui.Post(() => { host.Part<Button>("btnRestore").PerformClick(); host.Part<Timer>("tmrRestore").Enabled = false; });
+            while (!click.AsyncWaitHandle.WaitOne(100))
+            {
+                Form shown = Ui.Run(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.Modal));
+                if (shown == null)
+                    continue;
+                if (shown.GetType().Name == "MessageBoxForm")
+                    titles.Add(Ui.Run(() => shown.Text));
+                string answer = titles.Count <= answers.Length ? answers[titles.Count - 1] : "";
+                Ui.Run(() =>
+                {
+                    var buttons = shown.Controls.OfType<Button>().ToList();
+                    (buttons.FirstOrDefault(b => b.Text == answer) ?? buttons.FirstOrDefault(b => b.Text == "No") ?? (Button)shown.CancelButton).PerformClick();
+                });
+                Ui.WaitFor(() => shown.Visible ? null : shown);
+            }
+            return titles;
+        }
+
+        [Fact]
+        public void Restore_asks_about_an_image_only_while_one_is_marked_and_ends_when_its_volume_folder_is_cancelled()
+        {
+            HostForm host = OpenHost();
+            try
+            {
+                const string image = @"C:\Images\volume-c.vhd", doc = @"C:\Users\ann\misc\todo.txt";
+                Ui.Run(() =>
+                {
+                    host.UI.DelegateAddItem("C:\\", image, new cRestore(8, image, "vhd", "set3", 3, Catalog.Day1, "", image, 0, "f8.rbz", 1, "Full Image Backup", "volume-c.vhd", 100, 100, 0, "", false, ""));
+                    host.UI.DelegateAddItem("C:\\", doc, new cRestore(7, doc, "txt", "set1", 1, Catalog.Day1, "", doc, 0, "f7.rbz", 1, null, "todo.txt", 100, 100, 0, "", false, ""));
+                    Node(host, image).Checked = true;
+                    Node(host, image).Checked = false;
+                    Node(host, doc).Checked = true;
+                });
+                Assert.Equal(new[] { "Redirect Restore" }, Restore(host, "Cancel"));
+
+                Ui.Run(() => { Node(host, doc).Checked = false; Node(host, image).Checked = true; });
+                Assert.Equal(new[] { "Full Image Backup - Restore to VHD file?", "Redirect Restore" }, Restore(host, "No", "Yes"));
+            }
+            finally { Ui.Run(() => host.Close()); }
+        }
+
         [Fact]
         public void Clearing_the_search_empties_the_tree_and_the_selection()
         {
